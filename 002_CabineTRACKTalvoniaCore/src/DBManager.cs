@@ -1,0 +1,161 @@
+using RenleTro.Data;
+using System;
+using System.Net.Mime;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using System.Threading;
+using Microsoft.VisualBasic.CompilerServices;
+#pragma warning disable 528,1718
+using System.Data.SqlClient;
+using RenleTro.Logger;
+using RenleTro.CabineTRACK.PRITAVIK.Comm.UI;
+
+namespace CabineTRACK.Talvonia.Core
+{
+	public class DBManager : SqlConnectionManager
+	{
+		public delegate void SqlConnectionStateChangeDelegate(bool IsOpen, string ErrMsg);
+
+		private static SqlConnectionStateChangeDelegate SqlConnectionStateChangeEvent;
+		public static event SqlConnectionStateChangeDelegate SqlConnectionStateChange
+		{
+			add
+			{
+				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				do
+				{
+					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
+					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Combine(sqlConnectionStateChangeDelegate, value);
+					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+				}
+				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+			}
+			remove
+			{
+				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				do
+				{
+					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
+					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Remove(sqlConnectionStateChangeDelegate, value);
+					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+				}
+				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+			}
+		}
+
+		private static bool lastKnownSqlState;
+
+		internal static bool VerifyConnection(SqlConnection sqlConnection, [Optional, DefaultParameterValue("")] ref string ErrMsg)
+		{
+			bool Retval = false;
+			try
+			{
+				sqlConnection.Open();
+				Retval = sqlConnection.State == System.Data.ConnectionState.Open;
+			}
+			catch (Exception ex)
+			{
+				ProjectData.SetProjectError(ex);
+				Exception ex2 = ex;
+				Retval = false;
+				ErrMsg = ex2.Message;
+                AppLogger.LogMsg(LogLevel.Error, "*** Database connection error: {0}", new object[]
+				{
+					ex2.Message
+				});
+				ProjectData.ClearProjectError();
+			}
+			SqlConnectionStateChanged(Retval, ErrMsg);
+			return Retval;
+		}
+
+		private static void SqlConnectionStateChanged(bool IsOpen, string ErrMsg)
+		{
+			if (DBManager.lastKnownSqlState != IsOpen)
+			{
+				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
+				if (SqlConnectionStateChangeDelegate != null)
+				{
+					SqlConnectionStateChangeDelegate(IsOpen, ErrMsg);
+				}
+				DBManager.lastKnownSqlState = IsOpen;
+			}
+		}
+
+		public static List<StationMaster> GetStationList()
+		{
+			List<StationMaster> list = new List<StationMaster>();
+			try
+			{
+				using (var sqlConnection = new SqlConnection(Globals.GetMSSQLCsString()))
+				{
+					string ErrMsg = "";
+					if (VerifyConnection(sqlConnection, ref ErrMsg))
+					{
+                        using (SqlCommand sqlCommand = new SqlCommand("SELECT [Name], [Description], [IPAddress], [StationAlias] FROM [tStations] WHERE [AppType] = 3", sqlConnection))
+						{
+							using (SqlDataReader sqlDataReader = sqlCommand.ExecuteReader())
+							{
+								while (sqlDataReader.Read())
+								{
+									StationMaster sm = new StationMaster();
+									sm.Name = GetStringValue(sqlDataReader["Name"], "None", true);
+									sm.Description = GetStringValue(sqlDataReader["Description"], "", true);
+									sm.IPAddress = GetStringValue(sqlDataReader["IPAddress"], "127.0.0.1", true);
+                                    sm.StationAlias = GetStringValue(sqlDataReader["StationAlias"], null, true);
+                                    list.Add(sm);
+								}
+							}
+						}
+					}
+				}
+			}
+			catch (Exception ex)
+			{
+				ProjectData.SetProjectError(ex);
+				Exception ex2 = ex;
+				AppLogger.LogMsg(LogLevel.Info, "Getting Scale List failed. See error. {0}", new object[]
+				{
+					ex2
+				});
+				ProjectData.ClearProjectError();
+			}
+			return list;
+		}
+
+        public static bool LogEvent(DateTime Timestamp, string Level, string Message)
+        {
+            var retval = false;
+            try
+            {
+                using (var sqlConnection = new SqlConnection(Globals.GetMSSQLCsString()))
+                {
+                    string ErrMsg = "";
+                    if (VerifyConnection(sqlConnection, ref ErrMsg))
+                    {
+                        using (SqlCommand sqlCommand = new SqlCommand("INSERT INTO [EventLog] ([Timestamp], [Level], [Message]) VALUES(@Timestamp, @Level, @Message)", sqlConnection))
+                        {
+                            sqlCommand.Parameters.Add(AsSqlParameter("@Timestamp", Timestamp));
+                            sqlCommand.Parameters.Add(AsSqlParameter("@Level", Level, 20));
+                            sqlCommand.Parameters.Add(AsSqlParameter("@Message", Message, 500));
+                            retval = sqlCommand.ExecuteNonQuery() == 1;
+                        }
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ProjectData.SetProjectError(ex);
+                Exception ex2 = ex;
+                AppLogger.LogMsg(LogLevel.Info, "Error writing log message to table: {0}", new object[]
+                {
+                    ex2
+                });
+                ProjectData.ClearProjectError();
+            }
+            return retval;
+        }
+	}
+}

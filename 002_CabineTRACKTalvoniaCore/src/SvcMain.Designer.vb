@@ -1,0 +1,35 @@
+Imports System.ServiceProcess
+
+Namespace CabineTRACK.Talvonia.Core
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class SvcMain
+    Inherits System.ServiceProcess.ServiceBase
+
+    'Service overrides dispose to clean up the component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing Then
+                If (Not (Me.components Is Nothing)) Then
+                    Me.components.Dispose()
+                End If
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    'Required by the Component Designer
+    Private components As System.ComponentModel.IContainer
+
+    ' NOTE: The following procedure is required by the Component Designer
+    ' It can be modified using the Component Designer. 
+    ' Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container()
+        ServiceName = "CabineTRACK.Talvonia.Service"
+    End Sub
+
+End Class
+End Namespace

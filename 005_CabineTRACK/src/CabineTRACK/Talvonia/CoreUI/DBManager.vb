@@ -1,0 +1,93 @@
+Imports System.ServiceModel
+Imports RenleTro.CabineTRACK.PRITAVIK.Comm.UI
+Imports RenleTro.Logger
+
+Namespace CabineTRACK.Talvonia.CoreUI
+Public Class DBManager
+
+    ''' <summary>
+    ''' All clients share this one InstanceContext, so duplex callbacks from the service reach the
+    ''' same CoreUIHandler instance.
+    ''' </summary>
+    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUIHandler)
+    Public Shared Function GetStationList() As List(Of StationMaster)
+        Dim Item As List(Of StationMaster) = New List(Of StationMaster)
+        Dim _Client As CoreUIClient = Nothing
+        Try
+            ' A new client is opened per call and closed once it returns; on failure it is aborted
+            ' instead, as a faulted channel cannot be closed cleanly.
+            _Client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            Item = _Client.GetStationList()
+            _Client.Close()
+        Catch ex As Exception
+            App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
+            _Client.Abort()
+            ' On failure this returns Nothing rather than an empty list, so callers can tell a
+            ' failed fetch from a list with no stations.
+            Item = Nothing
+            AbortAndReinstantiate()
+        End Try
+        Return Item
+    End Function
+
+    Public Shared Function UpdateStation(ByVal StnInfo As StationMaster) As Boolean
+        Dim _client As CoreUIClient = Nothing
+        ' Result stays False if the call throws, so False means either the service refused the
+        ' update or the call failed.
+        Dim Result As Boolean = False
+        Try
+            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            Result = _client.UpdateStation(StnInfo)
+            _client.Close()
+        Catch ex As Exception
+            _client.Abort()
+            App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
+            AbortAndReinstantiate()
+        End Try
+
+        Return Result
+
+    End Function
+    ''' <summary>
+    ''' Private; callers reach it through AddStation.
+    ''' </summary>
+    Private Shared Function InsertStation(ByVal StnInfo As StationMaster) As Boolean
+
+        Dim _client As CoreUIClient = Nothing
+        Dim Result As Boolean = False
+        Try
+            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            Result = _client.InsertStation(StnInfo)
+            _client.Close()
+        Catch ex As Exception
+            App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
+            _client.Abort()
+            AbortAndReinstantiate()
+        End Try
+
+        Return Result
+
+    End Function
+
+    Public Shared Function DeleteStation(LineNumber As String) As Boolean
+        Dim _client As CoreUIClient = Nothing
+        Dim Result As Boolean = False
+        Try
+            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            Result = _client.DeleteStation(LineNumber)
+            _client.Close()
+        Catch ex As Exception
+            App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
+            _client.Abort()
+            AbortAndReinstantiate()
+        End Try
+        Return Result
+    End Function
+
+    Public Shared Function AddStation(ByVal StnInfo As StationMaster, ByVal SeqNum As Integer) As Boolean
+
+        Return InsertStation(StnInfo)
+
+    End Function
+End Class
+End Namespace

@@ -94,7 +94,7 @@ Public Class CALVENEX96Factory
         Return Me.Create(-1, Gen2PC, EPCData)
     End Function
     Public Overloads Overrides Function Create(NumBits As Integer, Gen2PC As UShort, EPCData As UShort()) As NonEPCTag
-        Dim Tag As NonEPCTag
+        Dim Tag As CALVENEX96
 
         ' The PC word is checked before any tag is built, so a word of the wrong type yields
         ' Nothing instead of reaching the constructor.

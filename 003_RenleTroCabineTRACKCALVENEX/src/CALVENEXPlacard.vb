@@ -76,6 +76,16 @@ Public Class CALVENEXPlacard
     ''' </summary>
     Public Const UriRegexPatternTagShort As String = "^(?i)" & UriTagType & ":(?-i)" & UriRegexPatternTagBody & "$"
 
+    ''' <summary>
+    ''' The Tag URI of this tag from Header, SubHeader and the color code, as UriRegexPatternTag reads it.
+    ''' </summary>
+    Private Const UriTagBodyStringFormat As String = UriRegexPatternPrefix & "{0}.{1}.{2}"
+
+    ''' <summary>
+    ''' The separator between the PC hex and the EPC hex in the text handed to EPCEncodingFactory.TryParseHex.
+    ''' </summary>
+    Private Const HeaderBody As String = "-"
+
 
 #Region " Header Field Ranges "
 

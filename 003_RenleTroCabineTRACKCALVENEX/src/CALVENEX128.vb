@@ -53,7 +53,7 @@ Partial Public Class CALVENEX128
     ''' <summary>
     ''' The regular expression pattern representing a filter value's valid content.
     ''' </summary>
-    Private Const UriRegexPattern_FilterValue As String = "[0-3]"
+    Private Const UriRegexPattern_FilterValue As String = "[0-2]"
 
     ''' <summary>
     ''' The regular expression pattern representing a process code's valid content.
@@ -63,7 +63,7 @@ Partial Public Class CALVENEX128
     ''' <summary>
     ''' The regular expression pattern representing an item number's valid content.
     ''' </summary>
-    Public Const RegexPattern_ItemNumber As String = "[A-Z][0-9]{7,12}"
+    Public Const RegexPattern_ItemNumber As String = "[A-Z][0-9]{6,12}"
 
     ''' <summary>
     ''' The regular expression pattern representing a manufacturer code's valid content.
@@ -138,7 +138,7 @@ Partial Public Class CALVENEX128
     ''' <summary>
     ''' Indicates the maximum filter value that can be stored in the epc content.
     ''' </summary>
-    Public Const MaxFilterValue As Byte = &H7
+    Public Const MaxFilterValue As Byte = &H2
 
     ''' <summary>
     ''' Indicates the minimum process code that can be stored in the epc content.
@@ -292,7 +292,7 @@ Partial Public Class CALVENEX128
 
             ' The filter value is taken from the AFI with bit 3 cleared, so AFI &H9 gives
             ' filter 1. Validating on read makes the getter throw EPCFieldOutOfRangeException
-            ' if the result is outside 0 to 7.
+            ' if the result is outside 0 to 2.
             Dim oFilterValue As FilterValues = AFIToFilterValue(Me.AFI)
             ValidateFilterValue(oFilterValue)
 
@@ -556,9 +556,7 @@ Partial Public Class CALVENEX128
     Public ReadOnly Property UniqueData() As String Implements IAWCTag.UniqueData
 
         Get
-            ' ShiftDate is formatted with the current culture's default date and time pattern,
-            ' not ShiftDateFormat, so this text varies by culture.
-            Return String.Format("{0}.{1}.{2}.{3}.{4}.{5}", MfrCode, PlantCode, StationId, ShiftDate, Shift, SerialNumber)
+            Return String.Format("{0}.{1}.{2}.{3:yyyy-MM-dd}.{4}.{5}", MfrCode, PlantCode, StationId, ShiftDate, Shift, SerialNumber)
         End Get
 
     End Property
@@ -658,9 +656,8 @@ Partial Public Class CALVENEX128
     '''
     Public Overloads Overrides Function GetEncodingString() As String Implements IAWCTag.GetEncodingString
 
-        ' Format is "(filter,item data,unique data)", with commas between the three groups and
-        ' dots within each group.
-        Return String.Format("({0},{1},{2})", FilterValue, ItemData, UniqueData)
+        ' The tag URI body, as UriRegexPatternTagBody reads it.
+        Return String.Format("{0}.{1}.{2}.{3}.{4}.{5}.{6}.{7:yyyy-MM-dd}.{8}.{9}", CByte(FilterValue), CByte(ProcCode), ItemNumber, CByte(ProcCodeCheck), MfrCode, PlantCode, StationId, ShiftDate, Shift, SerialNumber)
 
     End Function
 
@@ -745,7 +742,7 @@ Partial Public Class CALVENEX128
     ''' </list>
     ''' </returns>
     '''
-    Public Function Equals(ByVal other As CALVENEX128) As Boolean Implements System.IEquatable(Of CALVENEX128).Equals
+    Public Overloads Function Equals(ByVal other As CALVENEX128) As Boolean Implements System.IEquatable(Of CALVENEX128).Equals
 
         ' Equality means Compare returns 0, so two tags are equal when their EPC content
         ' compares equal.
@@ -807,7 +804,7 @@ Partial Public Class CALVENEX128
         ' by decoding them rather than by a min/max range, because their valid values are not
         ' one contiguous span. Only the EPC bits are checked here; the filter value in the
         ' protocol control is not.
-        isValidChk = MyBase.IsEPCFieldInRange("RFU", 127, 104, MinProcCode, MaxProcCode) _
+        isValidChk = MyBase.IsEPCFieldInRange("RFU", 127, 104, 0, 0) _
                      AndAlso MyBase.IsEPCFieldInRange("Proc Code", 103, 101, MinProcCode, MaxProcCode) _
                      AndAlso IsItemNumberValid(MyBase.GetEPCField("Item Number", 100, 51)) _
                      AndAlso MyBase.IsEPCFieldInRange("Proc Code Check", 50, 48, MinProcCode, MaxProcCode) _
@@ -1011,7 +1008,7 @@ Partial Public Class CALVENEX128
     Public Shared Function ParseTagEncodingURI(ByVal Uri As String) As CALVENEX128
 
         If Regex.IsMatch(Uri, UriRegexPatternTagShort) = True Then
-            Uri = UriRegexPatternPrefix & Uri
+            Uri = UriMelleLioTagTypePrefix & Uri
         End If
 
         ' The pattern is anchored with ^ and $. Only the prefix is case-insensitive; (?-i)
@@ -1489,7 +1486,7 @@ Partial Public Class CALVENEX128
         ' base tag.
         If oAFI < &H8 OrElse oAFI > &HA Then
 
-            Throw New ArgumentException(String.Format("The given Gen2 AFI value {0} in PC {1} is not valid for an CALVENEX-128 tag.", Gen2PC, oAFI), "Gen2PC")
+            Throw New ArgumentException(String.Format("The given Gen2 AFI value {0} in PC {1} is not valid for an CALVENEX-128 tag.", oAFI, Gen2PC), "Gen2PC")
 
         End If
 

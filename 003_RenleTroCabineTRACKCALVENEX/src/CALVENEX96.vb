@@ -22,7 +22,7 @@ Partial Public Class CALVENEX96
 
 #Region "Validation Regex Patterns"
 
-    Private Const r_generic as string = "[0-3]"
+    Private Const r_generic as string = "[0-2]"
     Private Const r_gen1a As String = "[0-7]"
     Public Const RegexPattern_ItemNumber As String = "[WXTP][0-9]{7,12}"
     Public Const RegexPattern_MfgCode As String = "([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])"
@@ -47,12 +47,12 @@ Partial Public Class CALVENEX96
 #End Region
 
 #Region "Validation Min/Max Values"
-    Public Const MinFilterValue As Byte = 0, MaxFilterValue As Byte = 7
+    Public Const MinFilterValue As Byte = 0, MaxFilterValue As Byte = 2
     Public Const MinProcCode As Byte = 0, MaxProcCode As Byte = 7
     ''' <summary>
-    ''' The length counts the leading letter, so 7 to 13 characters means 6 to 12 digits.
+    ''' The length counts the leading letter, so 8 to 13 characters means 7 to 12 digits.
     ''' </summary>
-    Public Const MinItemRefLength As Integer = 7, MaxItemRefLength As Integer = 13
+    Public Const MinItemRefLength As Integer = 8, MaxItemRefLength As Integer = 13
     Public Const MinItemAlphaCodeValue As Byte = 0, MaxItemAlphaCodeValue As Byte = 3
     ''' <summary>
     ''' Twelve nines is the largest value allowed in the 40 bits below the alpha code.
@@ -84,7 +84,7 @@ Partial Public Class CALVENEX96
     Public Property FilterValue As FilterValues Implements IAWCTag.FilterValue
         Get
             ' The AFI held by the base class is turned back into a filter value and checked to
-            ' be 0 to 7 on every read.
+            ' be 0 to 2 on every read.
             Dim AFI As FilterValues = AFIToFilterValue(MyBase.AFI)
             ValidateFilterValue(AFI)
             Return AFI
@@ -278,7 +278,7 @@ Partial Public Class CALVENEX96
         Return MyBase.GetEPCData
     End Function
     Public Overrides Function GetEncodingString() As String Implements IAWCTag.GetEncodingString
-        Return String.Format("FilterValue:{0}, ItemData:{1}, UniqueData:{2}", FilterValue, ItemData, UniqueData)
+        Return String.Format("{0}.{1}.{2}.{3}.{4}.{5}.{6}.{7:yyyy-MM-dd}.{8}.{9}", CByte(FilterValue), CByte(ProcCode), ItemNumber, CByte(ProcCodeCheck), MfrCode, PlantCode, StationId, ShiftDate, Shift, SerialNumber)
     End Function
     Public Function GetDisplayString() As String Implements IAWCTag.GetDisplayString
         Return String.Format("Item Data:{0}, Unique Data:{1}", ItemData, UniqueData)
@@ -388,13 +388,12 @@ Partial Public Class CALVENEX96
     End Function
     Public Shared Function ParseTagEncodingURI(Uri As String) As CALVENEX96
         ' The short form "calvenex-96:..." is turned into the full URN so one pattern handles
-        ' both. This test is case-sensitive, while the prefix in the pattern below is not.
-        If Regex.IsMatch(Uri, "^" & CALVENEX96.UriTagType) Then
+        ' both.
+        If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
             Uri = "urn:mellelio:tag:" & Uri
         End If
-        ' This pattern has no ^ or $ anchors, so a match anywhere in the string is enough. The
-        ' body is then taken by position after the split.
-        Dim calvenex96rx As Regex = New Regex("(?i)" & UriRegexPatternPrefix & "(?-i)" & UriRegexPatternTagBody)
+        ' The pattern is anchored, so nothing may stand before or after the URI.
+        Dim calvenex96rx As Regex = New Regex(UriRegexPatternTag)
         Dim matches As Match = calvenex96rx.Match(Uri)
         If matches.Success() Then
             ' The full prefix contains four colons, so the fifth colon-separated part is the

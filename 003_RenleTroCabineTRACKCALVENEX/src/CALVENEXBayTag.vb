@@ -54,10 +54,10 @@ Public Class CALVENEXBayTag
     ''' </summary>
     Private Const UriRegexPatternWarehouseRef As String = "[0-9A-Z]{1}"             ' alphanumeric character
     Private Const UriRegexPatternAisleRef As String = "[0-9A-Z]{2}"               ' alphanumeric text
-    Private Const UriRegexPatternBay As String = "[0-9]{2}"                         ' numeric text (00-127)
-    Private Const UriRegexPatternShelf As String = "[0-9]{2}"                         ' numeric text (00-127)
-    Private Const UriRegexPatternSlot As String = "[0-9]{3}"                         ' numeric text (000-1023)
-    Private Const UriRegexPatternAntennaConfig As String = "[0-9]{3}"                         ' numeric text (0-65535)
+    Private Const UriRegexPatternBay As String = "[0-9]{1,3}"                       ' numeric text (0-127)
+    Private Const UriRegexPatternShelf As String = "[0-9]{1,3}"                       ' numeric text (0-127)
+    Private Const UriRegexPatternSlot As String = "[0-9]{1,4}"                       ' numeric text (0-1023)
+    Private Const UriRegexPatternAntennaConfig As String = "[0-9]{1,5}"                       ' numeric text (0-65535)
 
     ''' <summary>
     ''' The full and short patterns switch (?i) off before this body. Only the prefix ignores case,
@@ -524,14 +524,14 @@ Public Class CALVENEXBayTag
     ''' <exception cref="RenleTro.RFID.EPCglobal.TDS.EPCUriInvalidException">Invalid URI string</exception> 
     Public Shared Function ParseTagEncodingURI(ByVal Uri As String) As CALVENEXBayTag
         If (Regex.IsMatch(Uri, UriRegexPatternTagShort)) Then
-            Uri = UriRegexPatternPrefix + Uri
+            Uri = UriMelleLioTagTypePrefix + Uri
         End If
         If (Regex.Match(Uri, UriRegexPatternTag).Success) Then
             ' Splitting "urn:mellelio:tag:calvenex-baytag:<body>" on ':' puts the body at index 4.
             ' The body itself contains no ':'.
             Dim fields As String() = Uri.Split(":"c)(4).Split("."c)
-            ' The pattern admits only digits here, so the conversions cannot fail on format. Two
-            ' digits fit a Byte and three fit a UInt16.
+            ' The pattern admits only digits here, so the conversions cannot fail on format. A value
+            ' past its field's range throws, here or in the constructor.
             Dim header As Byte = CByte(fields(0))
             ' Header and sub-header are not passed on. The pattern already pins them to 1 and 2,
             ' which the constructor writes itself.

@@ -421,7 +421,7 @@ Return False
             ElseIf (BadgeId.Length > CALVENEXEmployee.MaxBadgeIdRefLength) Then
                 Reason = My.Resources.EmployeeBadgeIdGreaterThan8
                 Return False
-            ElseIf Not System.Text.RegularExpressions.Regex.IsMatch(BadgeId, CALVENEXEmployee.UriRegexPatternEmployeeBadgeId) Then
+            ElseIf Not System.Text.RegularExpressions.Regex.IsMatch(BadgeId, "^" & CALVENEXEmployee.UriRegexPatternEmployeeBadgeId & "$") Then
                 Reason = My.Resources.EmployeeBadgeIdUriFriendlyRegex
                 Return False
             End If
@@ -456,7 +456,7 @@ Dim bw As New ByteWriter
 bw.Write(EncodedBadgeId And CALVENEXEmployee.MaxBadgeIdNumericValue)
 ' Applies the same byte-to-text steps as DecodeBadgeId, so IsValid accepts what
 ' BadgeId can read.
-Return System.Text.RegularExpressions.Regex.IsMatch(System.Text.Encoding.UTF8.GetString(bw.Data, 0, bw.Data.Length).Trim.Replace(My.Resources.FormatControlCharacters, ""), CALVENEXEmployee.UriRegexPatternEmployeeBadgeId)
+Return System.Text.RegularExpressions.Regex.IsMatch(System.Text.Encoding.UTF8.GetString(bw.Data, 0, bw.Data.Length).Trim.Replace(My.Resources.FormatControlCharacters, ""), "^" & CALVENEXEmployee.UriRegexPatternEmployeeBadgeId & "$")
 End Function
 
 ''' <summary>
@@ -469,7 +469,7 @@ If (BadgeId.Length < CALVENEXEmployee.MinBadgeIdRefLength) Then
 Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, My.Resources.FieldIdBadgeId, BadgeId, "is below the minimum length")
 ElseIf (BadgeId.Length > CALVENEXEmployee.MaxBadgeIdRefLength) Then
 Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, My.Resources.FieldIdBadgeId, BadgeId, "is beyond the max length")
-ElseIf (Not System.Text.RegularExpressions.Regex.IsMatch(BadgeId, CALVENEXEmployee.UriRegexPatternEmployeeBadgeId)) Then
+ElseIf (Not System.Text.RegularExpressions.Regex.IsMatch(BadgeId, "^" & CALVENEXEmployee.UriRegexPatternEmployeeBadgeId & "$")) Then
 Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, My.Resources.FieldIdBadgeId, BadgeId, "failed to meet URI-Regex friendliness")
 Else
 ' Padding to 8 characters always gives 8 bytes, which is 64 bits. For example,
@@ -489,7 +489,7 @@ Return New ByteReader(Ret).ReadUInt64
         ' Trim removes the space padding added by EncodeBadgeId, so "AB12" round-trips to
         ' "AB12".
         Dim Str As String = System.Text.Encoding.UTF8.GetString(bw.Data, 0, bw.Data.Length).Trim.Replace(My.Resources.FormatControlCharacters, "")
-        If (Not System.Text.RegularExpressions.Regex.IsMatch(Str, CALVENEXEmployee.UriRegexPatternEmployeeBadgeId)) Then
+        If (Not System.Text.RegularExpressions.Regex.IsMatch(Str, "^" & CALVENEXEmployee.UriRegexPatternEmployeeBadgeId & "$")) Then
             ' Throws rather than returning, so reading BadgeId on content that fails the
             ' pattern raises EPCFieldInvalidException.
             Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, "BadgeId", EncodedBadgeId, "decode did not meet Uri-Regex Pattern friendliness")

@@ -233,7 +233,7 @@ Public Class CALVENEXPlacard
         Writer.Write(CUInt(EncodedColorCode And &HFFFFFFFFUL))
         ' Trim drops the space padding that EncodeColorCode adds, and Replace drops zero
         ' bytes, so "RED " is checked as "RED".
-        Return Regex.IsMatch(Encoding.UTF8.GetString(Writer.Data, 0, Writer.Data.Length).Trim().Replace(vbNullChar, ""), UriRegexPatternTagDisplayTextCode)
+        Return Regex.IsMatch(Encoding.UTF8.GetString(Writer.Data, 0, Writer.Data.Length).Trim().Replace(vbNullChar, ""), "^" & UriRegexPatternTagDisplayTextCode & "$")
     End Function
 
     ''' <summary>
@@ -251,7 +251,7 @@ Public Class CALVENEXPlacard
         If ColorCode.Length > 4 Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code cannot exceed 4 characters.")
         End If
-        If Not Regex.IsMatch(ColorCode, UriRegexPatternTagDisplayTextCode) Then
+        If Not Regex.IsMatch(ColorCode, "^" & UriRegexPatternTagDisplayTextCode & "$") Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code has invalid character(s).")
         End If
 
@@ -275,7 +275,7 @@ Public Class CALVENEXPlacard
         ' EncodeColorCode. An all-zero field decodes to an empty string and fails the check
         ' below.
         Dim Code As String = Encoding.UTF8.GetString(Writer.Data, 0, Writer.Data.Length).Trim().Replace(vbNullChar, "")
-        If Not Regex.IsMatch(Code, UriRegexPatternTagDisplayTextCode) Then
+        If Not Regex.IsMatch(Code, "^" & UriRegexPatternTagDisplayTextCode & "$") Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_COLOR_CODE", EncodedColorCode, "The encoded color code has invalid character(s).")
         End If
         Return Code
@@ -593,7 +593,7 @@ Public Class CALVENEXPlacard
             Return False
         End If
 
-        If Not Regex.IsMatch(ColorCode, UriRegexPatternTagDisplayTextCode) Then
+        If Not Regex.IsMatch(ColorCode, "^" & UriRegexPatternTagDisplayTextCode & "$") Then
             Reason = "TAG_DISPLAY_TEXT_CODE has invalid character(s)."
             Return False
         End If

@@ -1,0 +1,302 @@
+' Part of the SQL Server stand-in (stands in for SQL Server, which can't be had here): splits T-SQL
+' into tokens and turns the few T-SQL forms that CabineTRACK's SQL uses into SQLite's. Nothing more:
+' [names], N'text', dbo., TOP (n) -> LIMIT, CONVERT(type, x) -> CAST, text + 'literal' -> ||,
+' GETDATE() and friends, ISNULL, LEN, SCOPE_IDENTITY()/@@IDENTITY, (MAX) sizes, IDENTITY(1,1) columns.
+
+Friend Enum TokKind
+    Word    ' identifier or keyword
+    Quoted  ' [name] or "name"; Text holds the name
+    Str     ' 'text' or N'text'; Text holds the text
+    Num
+    Var     ' @name; Text holds the name in lower case
+    SysVar  ' @@name; Text holds the name in upper case
+    Op
+End Enum
+
+Friend Class Tok
+    Public Kind As TokKind
+    Public Text As String
+
+    Public Sub New(kind As TokKind, text As String)
+        Me.Kind = kind
+        Me.Text = text
+    End Sub
+
+    Public Function IsWord(ParamArray words() As String) As Boolean
+        If Kind <> TokKind.Word Then Return False
+        For Each w In words
+            If String.Equals(w, Text, StringComparison.OrdinalIgnoreCase) Then Return True
+        Next
+        Return False
+    End Function
+
+    Public Function IsOp(op As String) As Boolean
+        Return Kind = TokKind.Op AndAlso Text = op
+    End Function
+
+    Public Function Upper() As String
+        Return If(Kind = TokKind.Word, Text.ToUpperInvariant(), "")
+    End Function
+End Class
+
+''' <summary>An error as SQL Server reports it (number, class); it reaches the client as an ERROR token.</summary>
+Friend Class TSqlError
+    Inherits Exception
+    Public ReadOnly Number As Integer
+    Public ReadOnly Severity As Byte
+
+    Public Sub New(number As Integer, severity As Byte, message As String)
+        MyBase.New(message)
+        Me.Number = number
+        Me.Severity = severity
+    End Sub
+End Class
+
+Friend Module TSqlTranslator
+
+    Private ReadOnly TypeNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "bigint", "int", "smallint", "tinyint", "bit", "float", "real", "decimal", "numeric", "money",
+        "smallmoney", "datetime", "datetime2", "smalldatetime", "date", "time", "char", "nchar", "varchar",
+        "nvarchar", "text", "ntext", "binary", "varbinary", "image", "uniqueidentifier"}
+
+    Public Function Tokenize(sql As String) As List(Of Tok)
+        Dim toks As New List(Of Tok)
+        Dim i = 0, n = sql.Length
+        While i < n
+            Dim c = sql(i)
+            Dim nx = If(i + 1 < n, sql(i + 1), ChrW(0))
+            If Char.IsWhiteSpace(c) Then
+                i += 1
+            ElseIf c = "-"c AndAlso nx = "-"c Then
+                While i < n AndAlso sql(i) <> vbLf
+                    i += 1
+                End While
+            ElseIf c = "/"c AndAlso nx = "*"c Then
+                Dim e = sql.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                i = If(e < 0, n, e + 2)
+            ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso nx = "'"c) Then
+                If c <> "'"c Then i += 1
+                toks.Add(New Tok(TokKind.Str, ReadQuoted(sql, i, "'"c, "'"c)))
+            ElseIf c = "["c Then
+                toks.Add(New Tok(TokKind.Quoted, ReadQuoted(sql, i, "["c, "]"c)))
+            ElseIf c = """"c Then
+                toks.Add(New Tok(TokKind.Quoted, ReadQuoted(sql, i, """"c, """"c)))
+            ElseIf c = "@"c Then
+                Dim sys = nx = "@"c
+                Dim s = i + If(sys, 2, 1)
+                Dim e = s
+                While e < n AndAlso (Char.IsLetterOrDigit(sql(e)) OrElse "_#$@".IndexOf(sql(e)) >= 0)
+                    e += 1
+                End While
+                Dim name = sql.Substring(s, e - s)
+                toks.Add(If(sys, New Tok(TokKind.SysVar, name.ToUpperInvariant()), New Tok(TokKind.Var, name.ToLowerInvariant())))
+                i = e
+            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso Char.IsDigit(nx)) Then
+                Dim e = i
+                While e < n AndAlso (Char.IsDigit(sql(e)) OrElse sql(e) = "."c OrElse
+                    ((sql(e) = "e"c OrElse sql(e) = "E"c) AndAlso e + 1 < n AndAlso (Char.IsDigit(sql(e + 1)) OrElse sql(e + 1) = "-"c)))
+                    If sql(e) = "e"c OrElse sql(e) = "E"c Then e += 1
+                    e += 1
+                End While
+                toks.Add(New Tok(TokKind.Num, sql.Substring(i, e - i)))
+                i = e
+            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
+                Dim e = i
+                While e < n AndAlso (Char.IsLetterOrDigit(sql(e)) OrElse "_#$".IndexOf(sql(e)) >= 0)
+                    e += 1
+                End While
+                toks.Add(New Tok(TokKind.Word, sql.Substring(i, e - i)))
+                i = e
+            Else
+                Dim two = If(i + 1 < n, sql.Substring(i, 2), "")
+                If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" Then
+                    toks.Add(New Tok(TokKind.Op, two))
+                    i += 2
+                Else
+                    toks.Add(New Tok(TokKind.Op, c.ToString()))
+                    i += 1
+                End If
+            End If
+        End While
+        Return toks
+    End Function
+
+    ' Reads a quoted part that starts at i (the opening character); a doubled closing character stands for itself.
+    Private Function ReadQuoted(sql As String, ByRef i As Integer, open As Char, close As Char) As String
+        Dim sb As New StringBuilder
+        Dim p = i + 1
+        Do
+            If p >= sql.Length Then Throw New TSqlError(105, 15, "Unclosed quotation mark after the character string '" & sb.ToString() & "'.")
+            If sql(p) = close Then
+                If p + 1 < sql.Length AndAlso sql(p + 1) = close Then
+                    sb.Append(close)
+                    p += 2
+                    Continue Do
+                End If
+                i = p + 1
+                Return sb.ToString()
+            End If
+            sb.Append(sql(p))
+            p += 1
+        Loop
+    End Function
+
+    ''' <summary>
+    ''' SQLite's text for one T-SQL statement. sysVar gives the SQLite text for an @@name (the caller
+    ''' knows @@ROWCOUNT and @@TRANCOUNT); @name variables stay as SQLite parameters.
+    ''' </summary>
+    Public Function ToSqlite(source As List(Of Tok), sysVar As Func(Of String, String)) As String
+        Dim t = RewriteIdentity(source)
+        Dim o As New List(Of String)
+        Dim depth = 0
+        Dim limits As New Dictionary(Of Integer, String)   ' paren depth -> LIMIT of the SELECT TOP at that depth
+        Dim i = 0
+        While i < t.Count
+            Dim k = t(i)
+            Dim prev = If(i > 0, t(i - 1), Nothing)
+            Dim nxt = If(i + 1 < t.Count, t(i + 1), Nothing)
+            If k.Kind = TokKind.Op Then
+                If k.Text = "(" Then
+                    ' (MAX) after a type name: SQLite takes a type without a size
+                    If nxt IsNot Nothing AndAlso nxt.IsWord("MAX") AndAlso i + 2 < t.Count AndAlso t(i + 2).IsOp(")") Then
+                        i += 3
+                        Continue While
+                    End If
+                    depth += 1
+                    o.Add("(")
+                ElseIf k.Text = ")" Then
+                    If limits.ContainsKey(depth) Then o.Add("LIMIT " & limits(depth)) : limits.Remove(depth)
+                    depth -= 1
+                    o.Add(")")
+                ElseIf k.Text = "+" AndAlso ((prev IsNot Nothing AndAlso prev.Kind = TokKind.Str) OrElse (nxt IsNot Nothing AndAlso nxt.Kind = TokKind.Str)) Then
+                    o.Add("||")
+                Else
+                    o.Add(k.Text)
+                End If
+            ElseIf k.Kind = TokKind.Str Then
+                o.Add("'" & k.Text.Replace("'", "''") & "'")
+            ElseIf k.Kind = TokKind.Var Then
+                o.Add(ParamName(k.Text))
+            ElseIf k.Kind = TokKind.SysVar Then
+                o.Add(If(k.Text = "IDENTITY", "last_insert_rowid()", sysVar(k.Text)))
+            ElseIf k.Kind = TokKind.Num Then
+                o.Add(k.Text)
+            ElseIf (k.Kind = TokKind.Quoted OrElse k.IsWord("dbo")) AndAlso String.Equals(k.Text, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso nxt IsNot Nothing AndAlso nxt.IsOp(".") Then
+                i += 2
+                Continue While
+            ElseIf k.Kind = TokKind.Quoted Then
+                ' a bracketed type after a column name or AS stays a bare type name
+                If TypeNames.Contains(k.Text) AndAlso prev IsNot Nothing AndAlso (prev.Kind = TokKind.Quoted OrElse prev.Kind = TokKind.Word) Then
+                    o.Add(k.Text)
+                Else
+                    o.Add("""" & k.Text.Replace("""", """""") & """")
+                End If
+            ElseIf k.IsWord("TOP") AndAlso prev IsNot Nothing AndAlso prev.IsWord("SELECT", "DISTINCT", "ALL") Then
+                Dim e = If(nxt IsNot Nothing AndAlso nxt.IsOp("("), MatchParen(t, i + 1), i + 1)
+                limits(depth) = ToSqlite(t.GetRange(i + 1, e - i), sysVar)
+                i = e + 1
+                Continue While
+            ElseIf k.IsWord("CONVERT") AndAlso nxt IsNot Nothing AndAlso nxt.IsOp("(") Then
+                ' CONVERT(type, expr [, style]) -> CAST(expr AS affinity)
+                Dim e = MatchParen(t, i + 1)
+                Dim args = SplitTopLevel(t.GetRange(i + 2, e - i - 2))
+                If args.Count < 2 Then Throw New TSqlError(102, 15, "Incorrect syntax near 'CONVERT'.")
+                o.Add("CAST(" & ToSqlite(args(1), sysVar) & " AS " & Affinity(args(0)(0).Text) & ")")
+                i = e + 1
+                Continue While
+            ElseIf k.IsWord("GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP", "GETUTCDATE", "SYSUTCDATETIME") Then
+                o.Add("strftime('%Y-%m-%d %H:%M:%f','now'" & If(k.Text.ToUpperInvariant().Contains("UTC"), "", ",'localtime'") & ")")
+                If nxt IsNot Nothing AndAlso nxt.IsOp("(") Then i += 2 ' the empty ()
+            ElseIf k.IsWord("SCOPE_IDENTITY") Then
+                o.Add("last_insert_rowid")
+            ElseIf k.IsWord("ISNULL") Then
+                o.Add("IFNULL")
+            ElseIf k.IsWord("LEN") Then
+                o.Add("LENGTH")
+            ElseIf k.Kind = TokKind.Word AndAlso (k.Text.Contains("#") OrElse k.Text.Contains("$")) Then
+                o.Add("""" & k.Text & """")
+            Else
+                o.Add(k.Text)
+            End If
+            i += 1
+        End While
+        If limits.ContainsKey(0) Then o.Add("LIMIT " & limits(0))
+        Dim sb As New StringBuilder
+        For j = 0 To o.Count - 1
+            If j > 0 AndAlso o(j - 1) <> "(" AndAlso o(j - 1) <> "." AndAlso o(j) <> ")" AndAlso o(j) <> "," AndAlso o(j) <> "." Then sb.Append(" ")
+            sb.Append(o(j))
+        Next
+        Return sb.ToString()
+    End Function
+
+    ''' <summary>The SQLite parameter for a T-SQL variable: SQLite takes only letters, digits and _ in it (T-SQL also #, $, @).</summary>
+    Public Function ParamName(variable As String) As String
+        Return "@" & RegularExpressions.Regex.Replace(variable, "[^a-z0-9_]", Function(m) "_" & AscW(m.Value(0)).ToString("X") & "_")
+    End Function
+
+    ''' <summary>Index of the ")" that closes the "(" at index open.</summary>
+    Public Function MatchParen(t As List(Of Tok), open As Integer) As Integer
+        Dim depth = 0
+        For i = open To t.Count - 1
+            If t(i).IsOp("(") Then depth += 1
+            If t(i).IsOp(")") Then depth -= 1
+            If depth = 0 Then Return i
+        Next
+        Throw New TSqlError(102, 15, "Incorrect syntax near '('.")
+    End Function
+
+    ''' <summary>Splits at the commas outside parentheses.</summary>
+    Public Function SplitTopLevel(t As List(Of Tok)) As List(Of List(Of Tok))
+        Dim parts As New List(Of List(Of Tok)) From {New List(Of Tok)}
+        Dim depth = 0
+        For Each k In t
+            If k.IsOp("(") Then depth += 1
+            If k.IsOp(")") Then depth -= 1
+            If depth = 0 AndAlso k.IsOp(",") Then
+                parts.Add(New List(Of Tok))
+            Else
+                parts(parts.Count - 1).Add(k)
+            End If
+        Next
+        Return parts
+    End Function
+
+    Private Function Affinity(typeName As String) As String
+        Select Case typeName.ToLowerInvariant()
+            Case "bigint", "int", "smallint", "tinyint", "bit" : Return "INTEGER"
+            Case "float", "real" : Return "REAL"
+            Case "decimal", "numeric", "money", "smallmoney" : Return "NUMERIC"
+            Case Else : Return "TEXT"
+        End Select
+    End Function
+
+    ' In CREATE TABLE, "<name> <type> IDENTITY[(seed, step)] [NOT NULL] [PRIMARY KEY [CLUSTERED]]" becomes
+    ' "<name> INTEGER PRIMARY KEY AUTOINCREMENT [NOT NULL]", SQLite's form of a counting key.
+    Private Function RewriteIdentity(t As List(Of Tok)) As List(Of Tok)
+        If t.Count < 3 OrElse Not t(0).IsWord("CREATE") OrElse Not t(1).IsWord("TABLE") Then Return t
+        Dim open = t.FindIndex(Function(k) k.IsOp("("))
+        If open < 0 Then Return t
+        Dim close = MatchParen(t, open)
+        Dim defs = SplitTopLevel(t.GetRange(open + 1, close - open - 1))
+        Dim result As New List(Of Tok)(t.GetRange(0, open + 1))
+        For d = 0 To defs.Count - 1
+            Dim def = defs(d)
+            Dim at = def.FindIndex(Function(k) k.IsWord("IDENTITY"))
+            If at > 0 Then
+                Dim rest = at + 1
+                If rest < def.Count AndAlso def(rest).IsOp("(") Then rest = MatchParen(def, rest) + 1
+                Dim newDef As New List(Of Tok) From {def(0)}
+                For Each w In {"INTEGER", "PRIMARY", "KEY", "AUTOINCREMENT"}
+                    newDef.Add(New Tok(TokKind.Word, w))
+                Next
+                newDef.AddRange(def.Skip(rest).Where(Function(k) Not k.IsWord("PRIMARY", "KEY", "CLUSTERED", "NONCLUSTERED")))
+                def = newDef
+            End If
+            If d > 0 Then result.Add(New Tok(TokKind.Op, ","))
+            result.AddRange(def)
+        Next
+        result.AddRange(t.Skip(close))
+        Return result
+    End Function
+
+End Module

@@ -87,14 +87,13 @@ Friend Class SqlSession
         If Not keepTransaction AndAlso TranCount > 0 Then Exec("ROLLBACK") : TranCount = 0
     End Sub
 
-    Public Function BeginTran(o As Outcome) As Boolean
+    Public Sub BeginTran(o As Outcome)
         TranCount += 1
-        If TranCount > 1 Then Return False
+        If TranCount > 1 Then Return ' nested: only the outermost one counts, as in SQL Server
         Exec("BEGIN IMMEDIATE")
         TranId += 1
         o.Items.Add(New TranChange With {.Kind = 8, .Id = TranId})
-        Return True
-    End Function
+    End Sub
 
     Public Sub CommitTran(o As Outcome)
         If TranCount = 0 Then Throw New TSqlError(3902, 16, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
@@ -104,17 +103,11 @@ Friend Class SqlSession
         o.Items.Add(New TranChange With {.Kind = 9, .Id = TranId})
     End Sub
 
-    Public Sub RollbackTran(o As Outcome, Optional savepoint As String = "")
+    Public Sub RollbackTran(o As Outcome)
         If TranCount = 0 Then Throw New TSqlError(3903, 16, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If savepoint <> "" Then Exec("ROLLBACK TO """ & savepoint.Replace("""", """""") & """") : Return
         Exec("ROLLBACK")
         TranCount = 0
         o.Items.Add(New TranChange With {.Kind = 10, .Id = TranId})
-    End Sub
-
-    Public Sub SaveTran(name As String)
-        If TranCount = 0 Then Throw New TSqlError(628, 16, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
-        Exec("SAVEPOINT """ & name.Replace("""", """""") & """")
     End Sub
 
     ''' <summary>Runs a batch; variables holds the RPC's parameters (lower-case names without @) and
@@ -241,7 +234,6 @@ Friend Class SqlSession
             Case "ROWCOUNT" : Return RowCount.ToString(CultureInfo.InvariantCulture)
             Case "TRANCOUNT" : Return TranCount.ToString(CultureInfo.InvariantCulture)
             Case "ERROR" : Return "0"
-            Case "VERSION" : Return "'Microsoft SQL Server (CabineTRACK stand-in on SQLite " & Db.ServerVersion & ")'"
             Case Else : Throw New TSqlError(137, 15, "Must declare the scalar variable ""@@" & name & """.")
         End Select
     End Function

@@ -59,86 +59,33 @@ Friend Module TSqlTranslator
         "smallmoney", "datetime", "datetime2", "smalldatetime", "date", "time", "char", "nchar", "varchar",
         "nvarchar", "text", "ntext", "binary", "varbinary", "image", "uniqueidentifier"}
 
+    Private ReadOnly Scanner As New RegularExpressions.Regex(
+        "\s+|--[^\n]*|/\*[\s\S]*?(?:\*/|$)|(?<str>[Nn]?'(?:[^']|'')*')|(?<quoted>\[(?:[^\]]|\]\])*\]|""(?:[^""]|"""")*"")|" &
+        "(?<sys>@@\w+)|(?<var>@[\w#$@]+)|(?<num>(?:\d+\.?\d*|\.\d+)(?:[eE][-+]?\d+)?)|(?<word>[\p{L}_#][\w#$]*)|(?<op><=|>=|<>|!=|\|\||.)")
+
     Public Function Tokenize(sql As String) As List(Of Tok)
         Dim toks As New List(Of Tok)
-        Dim i = 0, n = sql.Length
-        While i < n
-            Dim c = sql(i)
-            Dim nx = If(i + 1 < n, sql(i + 1), ChrW(0))
-            If Char.IsWhiteSpace(c) Then
-                i += 1
-            ElseIf c = "-"c AndAlso nx = "-"c Then
-                While i < n AndAlso sql(i) <> vbLf
-                    i += 1
-                End While
-            ElseIf c = "/"c AndAlso nx = "*"c Then
-                Dim e = sql.IndexOf("*/", i + 2, StringComparison.Ordinal)
-                i = If(e < 0, n, e + 2)
-            ElseIf c = "'"c OrElse ((c = "N"c OrElse c = "n"c) AndAlso nx = "'"c) Then
-                If c <> "'"c Then i += 1
-                toks.Add(New Tok(TokKind.Str, ReadQuoted(sql, i, "'"c, "'"c)))
-            ElseIf c = "["c Then
-                toks.Add(New Tok(TokKind.Quoted, ReadQuoted(sql, i, "["c, "]"c)))
-            ElseIf c = """"c Then
-                toks.Add(New Tok(TokKind.Quoted, ReadQuoted(sql, i, """"c, """"c)))
-            ElseIf c = "@"c Then
-                Dim sys = nx = "@"c
-                Dim s = i + If(sys, 2, 1)
-                Dim e = s
-                While e < n AndAlso (Char.IsLetterOrDigit(sql(e)) OrElse "_#$@".IndexOf(sql(e)) >= 0)
-                    e += 1
-                End While
-                Dim name = sql.Substring(s, e - s)
-                toks.Add(If(sys, New Tok(TokKind.SysVar, name.ToUpperInvariant()), New Tok(TokKind.Var, name.ToLowerInvariant())))
-                i = e
-            ElseIf Char.IsDigit(c) OrElse (c = "."c AndAlso Char.IsDigit(nx)) Then
-                Dim e = i
-                While e < n AndAlso (Char.IsDigit(sql(e)) OrElse sql(e) = "."c OrElse
-                    ((sql(e) = "e"c OrElse sql(e) = "E"c) AndAlso e + 1 < n AndAlso (Char.IsDigit(sql(e + 1)) OrElse sql(e + 1) = "-"c)))
-                    If sql(e) = "e"c OrElse sql(e) = "E"c Then e += 1
-                    e += 1
-                End While
-                toks.Add(New Tok(TokKind.Num, sql.Substring(i, e - i)))
-                i = e
-            ElseIf Char.IsLetter(c) OrElse c = "_"c OrElse c = "#"c Then
-                Dim e = i
-                While e < n AndAlso (Char.IsLetterOrDigit(sql(e)) OrElse "_#$".IndexOf(sql(e)) >= 0)
-                    e += 1
-                End While
-                toks.Add(New Tok(TokKind.Word, sql.Substring(i, e - i)))
-                i = e
-            Else
-                Dim two = If(i + 1 < n, sql.Substring(i, 2), "")
-                If two = "<=" OrElse two = ">=" OrElse two = "<>" OrElse two = "!=" OrElse two = "||" Then
-                    toks.Add(New Tok(TokKind.Op, two))
-                    i += 2
-                Else
-                    toks.Add(New Tok(TokKind.Op, c.ToString()))
-                    i += 1
-                End If
-            End If
-        End While
+        For Each m As RegularExpressions.Match In Scanner.Matches(sql)
+            Dim v = m.Value
+            If m.Groups("str").Success Then
+                v = v.Substring(v.IndexOf("'"c) + 1)
+                toks.Add(New Tok(TokKind.Str, v.Substring(0, v.Length - 1).Replace("''", "'")))
+            ElseIf m.Groups("quoted").Success Then
+                toks.Add(New Tok(TokKind.Quoted, v.Substring(1, v.Length - 2).Replace(If(v(0) = "["c, "]]", """"""), If(v(0) = "["c, "]", """"))))
+            ElseIf m.Groups("sys").Success Then
+                toks.Add(New Tok(TokKind.SysVar, v.Substring(2).ToUpperInvariant()))
+            ElseIf m.Groups("var").Success Then
+                toks.Add(New Tok(TokKind.Var, v.Substring(1).ToLowerInvariant()))
+            ElseIf m.Groups("num").Success Then
+                toks.Add(New Tok(TokKind.Num, v))
+            ElseIf m.Groups("word").Success Then
+                toks.Add(New Tok(TokKind.Word, v))
+            ElseIf m.Groups("op").Success Then
+                If v = "'" OrElse v = "[" OrElse v = """" Then Throw New TSqlError(105, 15, "Unclosed quotation mark after the character string '" & sql.Substring(m.Index + 1) & "'.")
+                toks.Add(New Tok(TokKind.Op, v))
+            End If ' white space and comments
+        Next
         Return toks
-    End Function
-
-    ' Reads a quoted part that starts at i (the opening character); a doubled closing character stands for itself.
-    Private Function ReadQuoted(sql As String, ByRef i As Integer, open As Char, close As Char) As String
-        Dim sb As New StringBuilder
-        Dim p = i + 1
-        Do
-            If p >= sql.Length Then Throw New TSqlError(105, 15, "Unclosed quotation mark after the character string '" & sb.ToString() & "'.")
-            If sql(p) = close Then
-                If p + 1 < sql.Length AndAlso sql(p + 1) = close Then
-                    sb.Append(close)
-                    p += 2
-                    Continue Do
-                End If
-                i = p + 1
-                Return sb.ToString()
-            End If
-            sb.Append(sql(p))
-            p += 1
-        Loop
     End Function
 
     ''' <summary>
@@ -205,7 +152,7 @@ Friend Module TSqlTranslator
                 i = e + 1
                 Continue While
             ElseIf k.IsWord("GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP", "GETUTCDATE", "SYSUTCDATETIME") Then
-                o.Add("strftime('%Y-%m-%d %H:%M:%f','now'" & If(k.Text.ToUpperInvariant().Contains("UTC"), "", ",'localtime'") & ")")
+                o.Add("(strftime('%Y-%m-%d %H:%M:%f','now'" & If(k.Text.ToUpperInvariant().Contains("UTC"), "", ",'localtime'") & "))") ' in ( ) also as a DEFAULT
                 If nxt IsNot Nothing AndAlso nxt.IsOp("(") Then i += 2 ' the empty ()
             ElseIf k.IsWord("SCOPE_IDENTITY") Then
                 o.Add("last_insert_rowid")

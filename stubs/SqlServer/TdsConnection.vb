@@ -21,7 +21,6 @@ Friend Class TdsConnection
 
     ''' <summary>Bytes and state of one TDS channel: the plain connection or one MARS session.</summary>
     Private Class Channel
-        Public Pending As New List(Of Byte)     ' received bytes that don't make a whole packet yet
         Public Message As New MemoryStream      ' the data of the packets of the message being received
         Public MessageType As Byte
         Public MessageStatus As Byte
@@ -97,28 +96,22 @@ Friend Class TdsConnection
         Return buf
     End Function
 
-    ' Takes the bytes of a channel apart into TDS packets; a whole message goes to Dispatch.
-    Private Sub Feed(sid As Integer, bytes As Byte())
+    ' Gathers the packets of a channel's message; a whole message goes to Dispatch. (The client sends
+    ' whole packets, in MARS one in each SMP DATA.)
+    Private Sub Feed(sid As Integer, packet As Byte())
         Dim ch = Channels(sid)
-        ch.Pending.AddRange(bytes)
-        While ch.Pending.Count >= 8
-            Dim length = ch.Pending(2) * 256 + ch.Pending(3)
-            If ch.Pending.Count < length Then Exit While
-            If ch.Message.Length = 0 Then
-                ch.MessageType = ch.Pending(0)
-                ch.MessageStatus = ch.Pending(1)
-            End If
-            Dim eom = (ch.Pending(1) And 1) <> 0
-            ch.Message.Write(ch.Pending.ToArray(), 8, length - 8)
-            ch.Pending.RemoveRange(0, length)
-            If eom Then
-                Dim message = ch.Message.ToArray()
-                ch.Message.SetLength(0)
-                Dispatch(sid, ch.MessageType, ch.MessageStatus, message)
-            ElseIf sid >= 0 Then
-                WriteSmp(sid, 2, New Byte() {}) ' ACK: opens the client's window for the next packet
-            End If
-        End While
+        If ch.Message.Length = 0 Then
+            ch.MessageType = packet(0)
+            ch.MessageStatus = packet(1)
+        End If
+        ch.Message.Write(packet, 8, packet.Length - 8)
+        If (packet(1) And 1) = 0 Then
+            If sid >= 0 Then WriteSmp(sid, 2, New Byte() {}) ' ACK: opens the client's window for the next packet
+            Return
+        End If
+        Dim message = ch.Message.ToArray()
+        ch.Message.SetLength(0)
+        Dispatch(sid, ch.MessageType, ch.MessageStatus, message)
     End Sub
 
     Private Sub Dispatch(sid As Integer, type As Byte, status As Byte, data As Byte())
@@ -136,7 +129,8 @@ Friend Class TdsConnection
                 r.Pos = If(data.Length >= 4, BitConverter.ToInt32(data, 0), 0)   ' ALL_HEADERS
                 Dim w As New TokenWriter
                 If type = 1 Then
-                    WriteOutcome(w, Session.Run(Encoding.Unicode.GetString(data, r.Pos, data.Length - r.Pos), New Dictionary(Of String, Object)), False, Nothing)
+                    Dim o = Session.Run(Encoding.Unicode.GetString(data, r.Pos, data.Length - r.Pos), New Dictionary(Of String, Object))
+                    If Not WriteItems(w, o, False) Then w.Done(&HFD, 0, 0, 0)
                 ElseIf type = 3 Then
                     Rpc(w, r)
                 Else
@@ -184,28 +178,26 @@ Friend Class TdsConnection
         Dim database = field(68)
         If database = "" Then database = "master"
         Dim w As New TokenWriter
+        Dim fail = Sub(number As Integer, severity As Byte, message As String)
+                       w.ErrorToken(number, 1, severity, message)
+                       w.Done(&HFD, 2, 0, 0)
+                       Send(sid, w)
+                       Client.Close()
+                   End Sub
         If Not String.Equals(user, Settings.User, StringComparison.OrdinalIgnoreCase) OrElse password <> Settings.Password Then
-            w.ErrorToken(18456, 1, 14, "Login failed for user '" & user & "'.")
-            w.Done(&HFD, 2, 0, 0)
-            Send(sid, w)
-            Client.Close()
+            fail(18456, 14, "Login failed for user '" & user & "'.")
             Return
         End If
+        Dim cannotOpen = "Cannot open database """ & database & """ requested by the login. "
         If database.IndexOfAny(Path.GetInvalidFileNameChars()) >= 0 OrElse database.StartsWith(".") Then
-            w.ErrorToken(4060, 1, 11, "Cannot open database """ & database & """ requested by the login. The login failed.")
-            w.Done(&HFD, 2, 0, 0)
-            Send(sid, w)
-            Client.Close()
+            fail(4060, 11, cannotOpen & "The login failed.")
             Return
         End If
         Try
             Directory.CreateDirectory(Settings.DataFolder)
             Session = New SqlSession(Path.Combine(Settings.DataFolder, database & ".sqlite"))
         Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
-            w.ErrorToken(4060, 1, 11, "Cannot open database """ & database & """ requested by the login. " & ex.Message)
-            w.Done(&HFD, 2, 0, 0)
-            Send(sid, w)
-            Client.Close()
+            fail(4060, 11, cannotOpen & ex.Message)
             Return
         End Try
         Dim requested = BitConverter.ToInt32(data, 8)
@@ -239,30 +231,31 @@ Friend Class TdsConnection
         End While
         Dim vars As New Dictionary(Of String, Object)
         For Each p In params.Skip(2)
-            vars(p.Name.TrimStart("@"c).ToLowerInvariant()) = p.Value
+            vars(p.Key) = p.Value
         Next
         Dim noCount = Session.NoCount ' SET options inside sp_executesql end with it
         Dim outcome = Session.Run(If(params.Count > 0, CStr(params(0).Value), ""), vars)
         Session.NoCount = noCount
-        WriteOutcome(w, outcome, True, Sub()
-                                             For i = 2 To params.Count - 1
-                                                 If Not params(i).Output Then Continue For
-                                                 Dim p = params(i)
-                                                 Dim col As New ColumnInfo With {.Kind = p.Kind, .Precision = p.Precision, .Scale = p.Scale, .Max = p.Kind = ColKind.Text OrElse p.Kind = ColKind.Binary}
-                                                 Dim v As Object = Nothing
-                                                 Try
-                                                     v = SqlSession.ConvertTo(p.Kind, vars(p.Name.TrimStart("@"c).ToLowerInvariant()), p.Scale)
-                                                 Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
-                                                 End Try
-                                                 w.B(&HAC) : w.U16(i) : w.BVar(p.Name) : w.B(1) : w.I32(0) : w.U16(0)
-                                                 w.TypeInfo(col) : w.Value(col, v)
-                                             Next
-                                         End Sub)
+        If WriteItems(w, outcome, True) Then Return
+        w.B(&H79) : w.I32(outcome.ReturnStatus)
+        For i = 2 To params.Count - 1 ' RETURNVALUE for each OUTPUT parameter, as the type it came in
+            Dim p = params(i)
+            If Not p.Output Then Continue For
+            Dim col As New ColumnInfo With {.Kind = p.Kind, .Precision = p.Precision, .Scale = p.Scale, .Max = p.Kind = ColKind.Text OrElse p.Kind = ColKind.Binary}
+            Dim v As Object = Nothing
+            Try
+                v = SqlSession.ConvertTo(p.Kind, vars(p.Key), p.Scale)
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+            End Try
+            w.B(&HAC) : w.U16(i) : w.BVar(p.Name) : w.B(1) : w.I32(0) : w.U16(0)
+            w.TypeInfo(col) : w.Value(col, v)
+        Next
+        w.Done(&HFE, 0, 0, 0)
     End Sub
 
-    ' The tokens of a batch's outcome: result sets, statement ends, transaction changes, then the
-    ' error or (for an RPC) the return status and output parameters, and the closing DONE.
-    Private Sub WriteOutcome(w As TokenWriter, o As Outcome, rpc As Boolean, outputs As Action)
+    ' The tokens of what a batch produced: result sets, statement ends (DONE, in an RPC DONEINPROC) and
+    ' transaction changes; then its error with the closing DONE. True when it ended in an error.
+    Private Function WriteItems(w As TokenWriter, o As Outcome, rpc As Boolean) As Boolean
         For Each item In o.Items
             If TypeOf item Is ResultSet Then
                 Dim rs = CType(item, ResultSet)
@@ -283,21 +276,13 @@ Friend Class TdsConnection
                 If t.Kind = 8 Then w.EnvChange(8, id, New Byte() {0}) Else w.EnvChange(t.Kind, New Byte() {0}, id)
             End If
         Next
-        If o.Error IsNot Nothing Then
-            w.ErrorToken(o.Error.Number, 1, o.Error.Severity, o.Error.Message)
-            w.Done(CByte(If(rpc, &HFE, &HFD)), 2, 0, 0)
-            Return
-        End If
-        If rpc Then
-            w.B(&H79) : w.I32(o.ReturnStatus)
-            outputs()
-            w.Done(&HFE, 0, 0, 0)
-        Else
-            w.Done(&HFD, 0, 0, 0)
-        End If
-    End Sub
+        If o.Error Is Nothing Then Return False
+        w.ErrorToken(o.Error.Number, 1, o.Error.Severity, o.Error.Message)
+        w.Done(CByte(If(rpc, &HFE, &HFD)), 2, 0, 0)
+        Return True
+    End Function
 
-    ' Transaction manager request: begin (5), commit (7), rollback (8), save (9).
+    ' Transaction manager request: begin (5), commit (7), rollback (8); each may begin the next one.
     Private Sub TransactionRequest(w As TokenWriter, r As PayloadReader)
         Dim kind = r.U16()
         Dim o As New Outcome
@@ -307,21 +292,19 @@ Friend Class TdsConnection
                     r.B() ' isolation level: SQLite's is serializable
                     Session.BeginTran(o)
                 Case 7, 8
-                    Dim name = r.BVar()
+                    If r.BVar() <> "" Then Throw New TSqlError(6401, 16, "Save points are not supported by this stand-in.")
                     Dim flags = r.B()
-                    If kind = 7 Then Session.CommitTran(o) Else Session.RollbackTran(o, name)
+                    If kind = 7 Then Session.CommitTran(o) Else Session.RollbackTran(o)
                     If (flags And 1) <> 0 Then r.B() : r.BVar() : Session.BeginTran(o)
-                Case 9
-                    Session.SaveTran(r.BVar())
                 Case Else
-                    Throw New TSqlError(8509, 16, "Distributed transactions are not supported by this stand-in.")
+                    Throw New TSqlError(8509, 16, "Save points and distributed transactions are not supported by this stand-in.")
             End Select
         Catch ex As TSqlError
             o.Error = ex
         Catch ex As SqliteException
             o.Error = New TSqlError(50000, 16, ex.Message)
         End Try
-        WriteOutcome(w, o, False, Nothing)
+        If Not WriteItems(w, o, False) Then w.Done(&HFD, 0, 0, 0)
     End Sub
 
     ' Sends a message as TDS packets of the negotiated size; in a MARS session each packet goes in an SMP DATA.
@@ -401,72 +384,67 @@ Friend Class TdsConnection
         End Function
     End Class
 
-    ''' <summary>One RPC parameter: its name, whether it is OUTPUT, its value and the kind it goes back as.</summary>
+    ''' <summary>
+    ''' One RPC parameter: its name, whether it is OUTPUT, its value and the kind it goes back as. SqlClient
+    ''' sends the nullable types: INTN, BITN, FLTN, DATETIMN, DECIMALN, DATE, DATETIME2, (N)(VAR)CHAR,
+    ''' VARBINARY and, for a statement over 4000 characters, NTEXT.
+    ''' </summary>
     Private Class RpcParam
         Public Name As String
+        Public Key As String  ' the variable's name as SqlSession keeps it: lower case, without @
         Public Output As Boolean
         Public Value As Object
         Public Kind As ColKind
         Public Precision As Byte = 38
         Public Scale As Byte
 
-        ' the fixed-length types, their sizes and the nullable type each is read as
-        Private Shared ReadOnly FixedTypes As Byte() = {&H30, &H34, &H38, &H7F, &H32, &H3B, &H3E, &H3D, &H3A, &H3C, &H7A}
-        Private Shared ReadOnly FixedSizes As Integer() = {1, 2, 4, 8, 1, 4, 8, 8, 4, 8, 4}
-        Private Shared ReadOnly FixedAsNullable As Byte() = {&H26, &H26, &H26, &H26, &H68, &H6D, &H6D, &H6F, &H6F, &H6E, &H6E}
-
         Public Shared Function Read(r As PayloadReader) As RpcParam
             Dim p As New RpcParam With {.Name = r.BVar()}
+            p.Key = p.Name.TrimStart("@"c).ToLowerInvariant()
             p.Output = (r.B() And 1) <> 0
             Dim type = r.B()
-            Dim fixedAt = Array.IndexOf(FixedTypes, type)
-            Dim raw As Byte() = Nothing
-            Dim size = 0
+            Dim raw As Byte()
             Select Case type
-                Case &H1F ' NULL type
-                Case &H30, &H34, &H38, &H7F, &H32, &H3B, &H3E, &H3D, &H3A, &H3C, &H7A ' fixed-length types
-                    size = FixedSizes(fixedAt)
-                    raw = r.Bytes(size)
-                    type = FixedAsNullable(fixedAt)
-                Case &H26, &H68, &H6D, &H6F, &H6E, &H24 ' INTN, BITN, FLTN, DATETIMN, MONEYN, GUID
-                    size = r.B()
+                Case &H26, &H68, &H6D, &H6F ' INTN, BITN, FLTN, DATETIMN
+                    Dim size = r.B()
                     raw = r.Bytes(r.B())
-                Case &H6A, &H6C ' DECIMALN, NUMERICN
+                    p.Kind = If(type = &H68, ColKind.Bit, If(type = &H6D, ColKind.Float, If(type = &H6F, ColKind.DateTime, If(size = 8, ColKind.BigInt, ColKind.Int))))
+                    If raw.Length = 0 Then Return p
+                    Select Case type
+                        Case &H26 : p.Value = If(raw.Length = 1, CLng(raw(0)), If(raw.Length = 2, BitConverter.ToInt16(raw, 0), If(raw.Length = 4, BitConverter.ToInt32(raw, 0), BitConverter.ToInt64(raw, 0))))
+                        Case &H68 : p.Value = raw(0) <> 0
+                        Case &H6D : p.Value = If(raw.Length = 4, CDbl(BitConverter.ToSingle(raw, 0)), BitConverter.ToDouble(raw, 0))
+                        Case Else
+                            If raw.Length = 4 Then ' smalldatetime: days and minutes
+                                p.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(raw, 0)).AddMinutes(BitConverter.ToUInt16(raw, 2))
+                            Else ' datetime: days and 1/300 seconds
+                                p.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(raw, 0)).AddTicks(CLng(Math.Round(BitConverter.ToUInt32(raw, 4) * 10000000.0 / 300)))
+                            End If
+                    End Select
+                Case &H6A, &H6C ' DECIMALN, NUMERICN: sign, then the value times 10^scale
                     r.B() : p.Precision = r.B() : p.Scale = r.B()
                     raw = r.Bytes(r.B())
                     p.Kind = ColKind.DecimalNum
-                    If raw.Length > 0 Then
-                        Dim mag(11) As Byte
-                        Buffer.BlockCopy(raw, 1, mag, 0, Math.Min(12, raw.Length - 1))
-                        p.Value = New Decimal(BitConverter.ToInt32(mag, 0), BitConverter.ToInt32(mag, 4), BitConverter.ToInt32(mag, 8), raw(0) = 0, p.Scale)
-                    End If
-                    Return p
-                Case &H28 ' DATE
+                    If raw.Length = 0 Then Return p
+                    Dim mag(11) As Byte
+                    Buffer.BlockCopy(raw, 1, mag, 0, Math.Min(12, raw.Length - 1))
+                    p.Value = New Decimal(BitConverter.ToInt32(mag, 0), BitConverter.ToInt32(mag, 4), BitConverter.ToInt32(mag, 8), raw(0) = 0, p.Scale)
+                Case &H28, &H2A ' DATE: days since 0001-01-01; DATETIME2: time in 10^-scale s, then the date
+                    Dim scale = If(type = &H2A, r.B(), CByte(0))
                     raw = r.Bytes(r.B())
                     p.Kind = ColKind.DateTime
-                    If raw.Length = 3 Then p.Value = New Date(1, 1, 1).AddDays(raw(0) + raw(1) * 256 + raw(2) * 65536)
-                    Return p
-                Case &H29, &H2A, &H2B ' TIME, DATETIME2, DATETIMEOFFSET
-                    Dim scale = r.B()
-                    raw = r.Bytes(r.B())
-                    p.Kind = If(type = &H29, ColKind.Text, ColKind.DateTime)
                     If raw.Length = 0 Then Return p
-                    Dim timeLength = If(scale <= 2, 3, If(scale <= 4, 4, 5))
+                    Dim timeLength = If(type = &H28, 0, If(scale <= 2, 3, If(scale <= 4, 4, 5)))
                     Dim units As Long = 0
                     For i = timeLength - 1 To 0 Step -1
                         units = units * 256 + raw(i)
                     Next
-                    Dim time = TimeSpan.FromTicks(units * CLng(Math.Pow(10, 7 - scale)))
-                    If type = &H29 Then p.Value = time : Return p
                     Dim days = raw(timeLength) + raw(timeLength + 1) * 256 + raw(timeLength + 2) * 65536
-                    Dim value = New Date(1, 1, 1).AddDays(days).Add(time)
-                    If type = &H2B Then value = value.AddMinutes(BitConverter.ToInt16(raw, timeLength + 3))
-                    p.Value = value
-                    Return p
-                Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD ' n/var/char, var/binary
+                    p.Value = New Date(1, 1, 1).AddDays(days).AddTicks(units * CLng(Math.Pow(10, 7 - scale)))
+                Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD ' n/var/char, var/binary; a max size comes as PLP
                     Dim maxLength = r.U16()
                     Dim isText = type <> &HA5 AndAlso type <> &HAD
-                    If isText Then r.Bytes(5)
+                    If isText Then r.Bytes(5) ' collation
                     If maxLength = &HFFFF Then
                         raw = r.Plp()
                     Else
@@ -475,50 +453,15 @@ Friend Class TdsConnection
                     End If
                     p.Kind = If(isText, ColKind.Text, ColKind.Binary)
                     If raw IsNot Nothing Then p.Value = If(Not isText, raw, If(type = &HE7 OrElse type = &HEF, Encoding.Unicode.GetString(raw), CObj(Ansi.GetString(raw))))
-                    Return p
-                Case &H63, &H23, &H22 ' NTEXT, TEXT, IMAGE
-                    r.I32()
-                    If type <> &H22 Then r.Bytes(5)
+                Case &H63, &H23 ' NTEXT, TEXT
+                    r.I32() : r.Bytes(5)
                     Dim length = r.I32()
-                    raw = If(length = -1, Nothing, r.Bytes(length))
-                    p.Kind = If(type = &H22, ColKind.Binary, ColKind.Text)
-                    If raw IsNot Nothing Then p.Value = If(type = &H22, raw, If(type = &H63, Encoding.Unicode.GetString(raw), CObj(Ansi.GetString(raw))))
-                    Return p
+                    p.Kind = ColKind.Text
+                    If length >= 0 Then p.Value = If(type = &H63, Encoding.Unicode, Ansi).GetString(r.Bytes(length))
                 Case Else
                     Throw New IOException("parameter type " & type & " is not supported by this stand-in")
             End Select
-            If raw Is Nothing OrElse raw.Length = 0 Then Return p.WithKind(type, size)
-            Select Case type
-                Case &H26
-                    p.Value = If(raw.Length = 1, CLng(raw(0)), If(raw.Length = 2, BitConverter.ToInt16(raw, 0), If(raw.Length = 4, BitConverter.ToInt32(raw, 0), BitConverter.ToInt64(raw, 0))))
-                Case &H68
-                    p.Value = raw(0) <> 0
-                Case &H6D
-                    p.Value = If(raw.Length = 4, CDbl(BitConverter.ToSingle(raw, 0)), BitConverter.ToDouble(raw, 0))
-                Case &H6F
-                    If raw.Length = 4 Then
-                        p.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(raw, 0)).AddMinutes(BitConverter.ToUInt16(raw, 2))
-                    Else
-                        p.Value = New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(raw, 0)).AddTicks(CLng(Math.Round(BitConverter.ToUInt32(raw, 4) * 10000000.0 / 300)))
-                    End If
-                Case &H6E
-                    p.Value = If(raw.Length = 4, BitConverter.ToInt32(raw, 0), (CLng(BitConverter.ToInt32(raw, 0)) << 32) Or BitConverter.ToUInt32(raw, 4)) / 10000D
-                Case &H24
-                    p.Value = New Guid(raw)
-            End Select
-            Return p.WithKind(type, size)
-        End Function
-
-        Private Function WithKind(type As Byte, size As Integer) As RpcParam
-            Select Case type
-                Case &H26 : Kind = If(size = 8, ColKind.BigInt, ColKind.Int)
-                Case &H68 : Kind = ColKind.Bit
-                Case &H6D : Kind = ColKind.Float
-                Case &H6F : Kind = ColKind.DateTime
-                Case &H6E : Kind = ColKind.DecimalNum : Precision = 19 : Scale = 4
-                Case &H24 : Kind = ColKind.Text
-            End Select
-            Return Me
+            Return p
         End Function
     End Class
 

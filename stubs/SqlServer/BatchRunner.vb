@@ -313,7 +313,6 @@ Friend Class SqlSession
             If d = Decimal.Truncate(d) AndAlso Math.Abs(d) < Long.MaxValue Then Return CLng(d)
             Return CDbl(d)
         End If
-        If TypeOf v Is Guid OrElse TypeOf v Is TimeSpan Then Return v.ToString().ToUpperInvariant()
         Return v
     End Function
 

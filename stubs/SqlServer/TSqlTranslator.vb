@@ -128,7 +128,7 @@ Friend Module TSqlTranslator
                 o.Add(If(k.Text = "IDENTITY", "last_insert_rowid()", sysVar(k.Text)))
             ElseIf k.Kind = TokKind.Num Then
                 o.Add(k.Text)
-            ElseIf (k.Kind = TokKind.Quoted OrElse k.IsWord("dbo")) AndAlso String.Equals(k.Text, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso nxt IsNot Nothing AndAlso nxt.IsOp(".") Then
+            ElseIf k.Kind <> TokKind.Str AndAlso String.Equals(k.Text, "dbo", StringComparison.OrdinalIgnoreCase) AndAlso nxt IsNot Nothing AndAlso nxt.IsOp(".") Then
                 i += 2
                 Continue While
             ElseIf k.Kind = TokKind.Quoted Then

@@ -119,6 +119,20 @@ Friend Class HostComm
 
     End Function
 
+    ''' <summary>
+    ''' Sends the station status in the form the Core's StationControl reads: root element
+    ''' CoreMessage.TagName &amp; StationStatus.TagName, one element per value at the XPaths
+    ''' CoreMessage.TagStnUpTime, TagStnIsEnabled, TagStnIsRunning and TagReaderIsOnLine.
+    ''' </summary>
+    Public Function Heartbeat(ByVal UpTime As TimeSpan, ByVal IsEnabled As Boolean, ByVal IsRunning As Boolean, ByVal ReaderOnLine As Boolean) As Boolean
+        Dim Status As New XElement(CoreMessage.TagName & StationStatus.TagName,
+                                   New XElement("UpTime", UpTime.ToString()),
+                                   New XElement("IsEnabled", IsEnabled),
+                                   New XElement("IsRunning", IsRunning),
+                                   New XElement("ReaderIsOnLine", ReaderOnLine))
+        Return SendXml(Status.ToString())
+    End Function
+
     Public Function SendObservation(ByVal observation As TagObservation) As Boolean
         Return SendXml(observation.XmlSerialize())
     End Function

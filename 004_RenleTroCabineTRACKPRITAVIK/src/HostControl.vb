@@ -58,6 +58,24 @@ Partial Public Class HostControl
     Public Sub New(Host As String, Port As Integer)
         Me.New(Host, Port, Nothing, Nothing)
     End Sub
+    ''' <summary>
+    ''' Uplink to the Core's NAAP listener at Host:Port. Without HostDbConnectionString (the host SQL
+    ''' Server) there are no record lookups; the local store is kept in WorkingPath, by default the
+    ''' PRITAVIK_Comm folder of GetCommonAppDataPath.
+    ''' </summary>
+    Public Sub New(Host As String, Port As Integer, HostDbConnectionString As String, WorkingPath As String)
+        m_HostComm = New HostComm(Host, Port)
+        m_TagObsQueue = New BlockingQueue(Of TagObservation)(1000)
+        m_RunVerQueue = New BlockingQueue(Of RunVerification)(1000)
+        m_StatusChanged = New ManualResetEvent(False)
+        m_ReconnectInterval = 5000
+        m_WorkingPath = If(WorkingPath, Path.Combine(GetCommonAppDataPath(), "PRITAVIK_Comm"))
+        Directory.CreateDirectory(m_WorkingPath)
+        m_TagObsStore = New TagObservationStore(m_WorkingPath)
+        If HostDbConnectionString IsNot Nothing Then
+            m_RFIDRecordLookup = New CWSRFIDRecordLookup(HostDbConnectionString, m_WorkingPath, Nothing)
+        End If
+    End Sub
     Public Sub Restart(Host As String, Port As Integer, HostDbConnectionString As String)
         m_HostComm.Disconnect()
         m_HostComm = New HostComm(Host, Port)
@@ -66,7 +84,7 @@ Partial Public Class HostControl
 
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            Return (m_HostComm IsNot Nothing) AndAlso (m_HostComm.CheckIsConnected())
+            Return (m_HostComm IsNot Nothing) AndAlso (m_HostComm.IsConnected)
         End Get
     End Property
     Public ReadOnly Property TagObservationCount() As Integer
@@ -162,7 +180,7 @@ Partial Public Class HostControl
 
         Do
             Try
-                IsConnected = m_HostComm.CheckIsConnected
+                IsConnected = m_HostComm.IsConnected
 
                 If Not IsConnected Then
                     If RetryTimer.ElapsedMilliseconds > m_ReconnectInterval Then
@@ -173,7 +191,7 @@ Partial Public Class HostControl
                     ' attempts come only after the interval has passed.
                     If RetryNow Then
                         m_HostComm.Connect()
-                        IsConnected = m_HostComm.CheckIsConnected
+                        IsConnected = m_HostComm.IsConnected
 
                         If Not IsConnected Then
                             RetryTimer.Reset()
@@ -199,7 +217,7 @@ Partial Public Class HostControl
                 End If
 
                 If m_StatusChanged.WaitOne(0, False) Then
-                    If m_HostComm.CheckIsConnected Then
+                    If m_HostComm.IsConnected Then
                         ' Takes the same lock as SetStationStatus, so the heartbeat sees a
                         ' consistent status and no new Set can be lost between the heartbeat and
                         ' the Reset.
@@ -221,13 +239,13 @@ Partial Public Class HostControl
                     ' failed post stays at the head.
                     Do While Not m_RunVerQueue.IsEmpty AndAlso i < 10
                         i += 1
-                        If m_HostComm.PostRunVerification(m_RunVerQueue.Peek) Then
+                        If m_HostComm.SendVerification(m_RunVerQueue.Peek) Then
                             m_RunVerQueue.Dequeue()
                         End If
                     Loop
                 End If
 
-                If m_HostComm.CheckIsConnected Then
+                If m_HostComm.IsConnected Then
                     i = 0
                     ' Sends the stored backlog oldest first. A record is deleted only after its
                     ' post succeeds, so a failed post is retried on a later pass.
@@ -236,7 +254,7 @@ Partial Public Class HostControl
                         Dim TObID As Integer = 0
                         Dim TagObs As TagObservation = Nothing
                         If m_TagObsStore.GetOldest(TObID, TagObs) Then
-                            If m_HostComm.PostTagObservation(TagObs) Then
+                            If m_HostComm.SendObservation(TagObs) Then
                                 m_TagObsStore.DeleteTagObservation(TObID)
                                 RaiseEvent TagObservationSent(Me, m_TagObsStore.TagObservationCount)
                             End If
@@ -247,11 +265,11 @@ Partial Public Class HostControl
                 ' Live observations go straight to the host only while the store is empty.
                 ' Otherwise they are appended behind the stored backlog so the host receives them
                 ' in order.
-                If m_HostComm.CheckIsConnected AndAlso m_TagObsStore.IsEmpty Then
+                If m_HostComm.IsConnected AndAlso m_TagObsStore.IsEmpty Then
                     i = 0
                     Do While Not m_TagObsQueue.IsEmpty AndAlso i < 10
                         i += 1
-                        If m_HostComm.PostTagObservation(m_TagObsQueue.Peek) Then
+                        If m_HostComm.SendObservation(m_TagObsQueue.Peek) Then
                             m_TagObsQueue.Dequeue()
                             RaiseEvent TagObservationSent(Me, m_TagObsStore.TagObservationCount)
                         End If
@@ -277,7 +295,7 @@ Partial Public Class HostControl
                 If MyBase.ShutdownEvent.WaitOne(0, False) Then
                     ShutdownNow = True
                 Else
-                    If m_HostComm.CheckIsConnected Then
+                    If m_HostComm.IsConnected Then
                         ' When idle the loop wakes every 30 s. With a stored backlog it comes back
                         ' after 10 ms to keep draining.
                         If m_TagObsStore.IsEmpty Then
@@ -310,7 +328,7 @@ Partial Public Class HostControl
         Loop While Not ShutdownNow
 
         ' On shutdown, disconnects only if still connected, then closes the local store.
-        If m_HostComm.CheckIsConnected Then
+        If m_HostComm.IsConnected Then
             m_HostComm.Disconnect()
         End If
 

@@ -87,6 +87,22 @@ Public Class CWSRFIDRecordLookup
     ''' </summary>
     Private mSqlCeTimestamp As DateTime
 
+    ''' <summary>
+    ''' HostSqlConnectString is the host SQL Server; the cache and its version file are kept in folder
+    ''' StoragePath (an outdated cache is archived there first). ProviderName is not used.
+    ''' </summary>
+    Public Sub New(ByVal HostSqlConnectString As String, ByVal StoragePath As String, ByVal ProviderName As String)
+        Me.HostSqlConnectString = HostSqlConnectString
+        mHostTableName = TableNameSqlCe
+        mLocalCacheConnectStringSqlCe = IO.Path.Combine(StoragePath, mHostCacheFilename)
+        mHostCacheConnectString = "Data Source=" & mLocalCacheConnectStringSqlCe
+        mDBVersionFilename = IO.Path.Combine(StoragePath, mDBVersionHostCache_NAME)
+        mTableList = New SortedList(Of String, SQLTableInfo)
+        mTableList.Add("RFIDP1L1", New SQLTableInfo("RFIDP1L1", mSqlCreateTableRFIDP1L1, String.Format(mSqlSelectTableRFIDP1L1, mHostTableName)))
+        mTableList.Add("RFIDP4L01", New SQLTableInfo("RFIDP4L01", mSqlCreateTableRFIDP4L01, mSqlSelectTableRFIDP4L01))
+        CopyDatabaseFile()
+    End Sub
+
     Private Sub CopyDatabaseFile()
         Dim bNewFile As Boolean = False
         Dim sDBVer As String = ""
@@ -245,7 +261,7 @@ Public Class CWSRFIDRecordLookup
         Return False
     End Function
 
-    Const cTableName As String = "RFIDP1L1"
+    Const TableNameSqlCe As String = "RFIDP1L1"
     ''' <summary>
     ''' The host is tried first, then the cache. A host hit sets RetrievedFromHost to True and
     ''' LocalCopyTimestamp to now. A cache hit sets RetrievedFromHost to False and

@@ -7,6 +7,44 @@ Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.Logger
 
 
+''' <summary>WCF client of the Core's station service: each operation goes to the channel.</summary>
+Public Class CoreClient
+  Inherits ClientBase(Of ICoreService)
+  Implements ICoreService
+
+  Public Sub New(ByVal EndpointConfigurationName As String)
+    MyBase.New(EndpointConfigurationName)
+  End Sub
+
+  Public Sub New(ByVal EndpointConfigurationName As String, ByVal RemoteAddress As EndpointAddress)
+    MyBase.New(EndpointConfigurationName, RemoteAddress)
+  End Sub
+
+  Public Function GetVersion() As String Implements ICoreService.GetVersion
+    Return Channel.GetVersion()
+  End Function
+
+  Public Function SetStationStatus(ByVal Status As StationStatus) As CoreResponse Implements ICoreService.SetStationStatus
+    Return Channel.SetStationStatus(Status)
+  End Function
+
+  Public Function LogTagObservation(ByVal TagObs As TagObservation) As CoreResponse Implements ICoreService.LogTagObservation
+    Return Channel.LogTagObservation(TagObs)
+  End Function
+
+  Public Function SendRunVerification(ByVal RunVer As RunVerification) As CoreResponse Implements ICoreService.SendRunVerification
+    Return Channel.SendRunVerification(RunVer)
+  End Function
+
+  Public Function StationLogOn() As CoreAuthResponse Implements ICoreService.StationLogOn
+    Return Channel.StationLogOn()
+  End Function
+
+  Public Function StationLogOff() As CoreResponse Implements ICoreService.StationLogOff
+    Return Channel.StationLogOff()
+  End Function
+End Class
+
 ''' <summary>
 ''' Worker thread that buffers tag reads and run verifications, saves them to local stores while the
 ''' Core is unreachable, and forwards them once logged on. It also pushes station status and
@@ -86,6 +124,19 @@ Public Class CoreClientControl
 
   Private manual_RestartTracker As System.Threading.ManualResetEvent
   Private manual_WakeThreadEvent As System.Threading.ManualResetEvent
+
+  ''' <summary>
+  ''' EndPointName names the client endpoint in the program's configuration; without OrmDBConnectString
+  ''' (the host SQL Server) there are no record lookups. The worker builds the client on its first pass.
+  ''' </summary>
+  Public Sub New(Optional ByVal EndPointName As String = DEFAULT_ENDPOINT_NAME, Optional ByVal OrmDBConnectString As String = Nothing, Optional ByVal OrmProviderName As String = Nothing)
+    RegisteredEndPointName = EndPointName
+    mStationStatus = New StationStatus
+    AuthResponse = New CoreAuthResponse(ErrorCode.NoResponse, "Not logged on")
+    manual_RestartTracker = New System.Threading.ManualResetEvent(True)
+    manual_WakeThreadEvent = New System.Threading.ManualResetEvent(False)
+    InitComponents(OrmDBConnectString, OrmProviderName)
+  End Sub
 
   Private Sub InitComponents(ByVal OrmDBConnectString As String,
                              ByVal OrmProviderName As String)

@@ -30,6 +30,14 @@ Public Enum ErrorCode
     ServerFault
     NoResponse
     BaseNotAuthorized
+    StationNotRegistered
+    StationAlreadyConnected
+    ''' <summary>First of the codes for a transaction the Core could not carry out (IsTxError).</summary>
+    TxError
+    ServiceNotFunctional
+    WebServiceError
+    StorageError
+    InvalidSqlOperation
     ''' <summary>
     ''' Pinned at 255; codes above count up from 0, so inserting one renumbers everything after
     ''' it.

@@ -106,6 +106,14 @@ Public Class TagObservation : Inherits HostMessage
     <DataMember(Order:=8)> Public RsnCode As Char
     <DataMember(Order:=9)> Public UserId As String
 
+    ''' <summary>What the Core's store keeps with an observation besides the contract (not sent).</summary>
+    <Xml.Serialization.XmlIgnore()> Public TagFormat As String
+    <Xml.Serialization.XmlIgnore()> Public TagDescription As String
+
+    ''' <summary>Root element names of an observation sent as XML (what XmlSerialize writes) and of a disarm message.</summary>
+    Public Const TagName As String = "TagObservation"
+    Public Const TagDisarmName As String = "TagDisarm"
+
     Protected mEPCData As String
     Protected mTagId As RFID.EPCglobal.TDS.EPCEncoding
 
@@ -123,6 +131,8 @@ Public Class TagObservation : Inherits HostMessage
         Repair = 6
         LongTermRepair = 7
         PalletItemAdd = 8
+        ''' <summary>A tag seen by a station's arm/disarm reader (letter W).</summary>
+        ArmDisarm = Integer.MaxValue
     End Enum
 
     ''' <summary>Generic Ctor.</summary>
@@ -295,5 +305,13 @@ Public Class TagObservation : Inherits HostMessage
         ' Warehouse and UserId are passed but not printed.
         Return String.Format("{0} {1} Stn={2}:{5}:{4} {3} RSN={6}",
                              Me.Timestamp, Me.TagAsString, Me.StationName, Me.ReaderId, Me.Antenna, Me.ObsType, Me.RunNumber, Me.Warehouse, Me.UserId)
+    End Function
+End Class
+
+''' <summary>A station status answer from the host (one of the types HostMessage.XmlDeserialize tries).</summary>
+<Serializable(), DataContract()> _
+Public Class StationStatusResponse : Inherits HostMessage
+    Public Overrides Function XmlSerialize() As String
+        Return Utility.XmlHelper.XmlSerialize(Of StationStatusResponse)(Me)
     End Function
 End Class

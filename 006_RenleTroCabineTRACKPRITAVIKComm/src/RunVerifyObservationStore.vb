@@ -78,6 +78,18 @@ Public Class RunVerifyObservationStore
 
     Private mNumberOfObservations As Integer
 
+    ''' <summary>The store keeps its database and version file in folder StoragePath.</summary>
+    Public Sub New(ByVal StoragePath As String)
+        mFacilityId = My.Resources.FACILITY_ID_DEFAULT
+        mDbPath = Path.Combine(StoragePath, OBSV_STORE_DB_NAME_PRITAVIK)
+        mDbVersionFilePath = Path.Combine(StoragePath, DB_NAME)
+        mConnectionString = "Data Source=" & mDbPath
+        mDBManager = New DBManager
+        mObservationsAvailable = New ManualResetEvent(False)
+        TABLE_LIST = New SortedList(Of String, TABLE_SCHEMA)
+        TABLE_LIST.Add("ObservationLog", New TABLE_SCHEMA("ObservationLog", CREATE_OBSERVATION_TABLE_SQL))
+    End Sub
+
     ''' <summary>
     ''' Returns the number of runverification observations currently stored.
     ''' </summary>

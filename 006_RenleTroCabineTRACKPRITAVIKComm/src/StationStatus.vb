@@ -11,6 +11,10 @@ Public Class StationStatus
     <DataMember(order:=5)> Public SoftwareVersion As String
     <DataMember(order:=6)> Public FirmwareVersion As String
 
+    ''' <summary>Root element names of a station's status message and of its going-offline message.</summary>
+    Public Const TagName As String = "StationStatus"
+    Public Const TagOffline As String = "StationOffline"
+
     Public Sub New()
         MyBase.New()
     End Sub

@@ -55,6 +55,9 @@ Public Class RunVerification
     <DataMember()> _
     Public CreateUser As Integer
 
+    ''' <summary>Root element name of a run verification sent as XML (what XmlSerialize writes).</summary>
+    Public Const TagName As String = "RunVerification"
+
     ''' <summary>
     ''' XmlSerializer needs this public parameterless constructor to rebuild the object in
     ''' Deserialize.
@@ -109,6 +112,23 @@ Public MustInherit Class CoreMessage
 
     <DataMember(IsRequired:=True, Order:=2)> _
     Public ErrMsg As String
+
+    ''' <summary>
+    ''' Prefix of the root element names of the XML messages a station sends over its link (empty, so
+    ''' the TagObservation and RunVerification roots stay those their XmlSerialize writes), and the
+    ''' XPaths of the values in the status message (root StationStatus.TagName) and the disarm message
+    ''' (root TagObservation.TagDisarmName).
+    ''' </summary>
+    Public Const TagName As String = ""
+    Public Const TagStnUpTime As String = "//UpTime"
+    Public Const TagStnIsEnabled As String = "//IsEnabled"
+    Public Const TagStnIsRunning As String = "//IsRunning"
+    Public Const TagReaderIsOnLine As String = "//ReaderIsOnLine"
+    Public Const TagObsTimeDelta As String = "//TimeDelta"
+    Public Const TagObsEpc As String = "//EPCData"
+    Public Const TagStnName As String = "//StationName"
+    Public Const TagReaderId As String = "//ReaderId"
+    Public Const TagReaderAntenna As String = "//Antenna"
 
 
     ''' <summary>

@@ -60,6 +60,24 @@ Public Class TagObservationStore
 
     Private Const _TS_TYPE As String = "datetime"
 
+    Private Const _LogTableName As String = "TagObservationLog"
+    ' The SQL CE connection string is the database file between these two.
+    Private Const _ceProviderPrefix As String = "Data Source="
+    Private Const _ceProviderSuffix As String = ";"
+    ' Version recorded for a database found without a version file, and the backup file of an
+    ' outdated database ({0} = its version), beside the version file.
+    Private Const DbVersMin As String = "1.0"
+    Private Const _CurrentRunStoreDir As String = "CurrentRunStore.{0}.sdf"
+    ' Name column of the sqlite_master listing; column list of one table ({0} = its name as a literal).
+    Private Const _NameCol As String = "name"
+    Private Const _SQL_ColName_Fmt As String = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = {0}"
+    Private Const _ColumnCol As String = "COLUMN_NAME"
+    ' {0}..{8}: the values of the columns listed, as SQL literals.
+    Private Const _logInsert_fmt As String = "INSERT INTO TagObservationLog (Timestamp, TagId, StationName, ReaderId, Antenna, ObsType, RunNumber, Warehouse, UserId) VALUES ({0}, {1}, {2}, {3}, {4}, {5}, {6}, {7}, {8})"
+    ' The oldest row is the first one stored.
+    Private Const _selectOldest As String = "SELECT TOP 1 * FROM TagObservationLog ORDER BY IdentKey"
+    Private Const _logDeleteKeyParmFMT As String = "DELETE FROM TagObservationLog WHERE IdentKey = {0}"
+
     ''' <summary>
     ''' The column names are listed in the same order as the columns in TagObsLog.
     ''' </summary>

@@ -230,7 +230,7 @@ Namespace RenleTro.Data
                 Return True
             Catch ex As Exception
                 If Transaction IsNot Nothing Then Transaction.Rollback()
-                AppLogger.LogMsg(LogLevel.Error, "Copy into table {0} failed: {1}", DestinationTable, ex)
+                AppLogger.LogMsg(LogLevel.Error, "Copy into table {0} failed: {1}", DestinationTable, ex.Message)
                 Return False
             Finally
                 If OpenedSource Then Source.Close()

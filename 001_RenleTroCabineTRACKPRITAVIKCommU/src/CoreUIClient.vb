@@ -7,6 +7,61 @@ Imports RenleTro.Logger
 Imports RenleTro.Threading
 
 ''' <summary>
+''' The UI contract of the Core service. It is duplex: the service calls back through
+''' ICoreUIServiceEvents, so its endpoints need a session-capable binding (netTcp).
+''' </summary>
+<ServiceContract(CallbackContract:=GetType(ICoreUIServiceEvents))>
+Public Interface ICoreUIService
+    <OperationContract()>
+    Sub Subscribe()
+    <OperationContract()>
+    Sub Unsubscribe()
+    <OperationContract()>
+    Function GetVersion() As String
+    <OperationContract()>
+    Function GetAllStations() As List(Of StationInfo)
+    <OperationContract()>
+    Function InsertStation(ByVal StnMaster As StationMaster) As Boolean
+    <OperationContract()>
+    Function UpdateStation(ByVal StnMaster As StationMaster) As Boolean
+    <OperationContract()>
+    Function DeleteStation(ByVal LineNumber As String) As Boolean
+    <OperationContract()>
+    Function UpdateStationList() As Boolean
+    <OperationContract()>
+    Function GetServiceStatuses() As List(Of ServiceStatus)
+    <OperationContract()>
+    Function GetStationList() As List(Of StationMaster)
+End Interface
+
+''' <summary>
+''' The callbacks the Core sends to every subscribed UI. One-way, so the service does not wait on
+''' a UI while it notifies the others.
+''' </summary>
+Public Interface ICoreUIServiceEvents
+    <OperationContract(IsOneWay:=True)>
+    Sub ServiceStateChanged(ByVal DBStatus As ServiceStatus)
+    <OperationContract(IsOneWay:=True)>
+    Sub StationChanged(ByVal EventType As StationEventType, ByVal StnInfo As StationInfo)
+End Interface
+
+Public Delegate Sub ServiceStateChangedDelegate(ByVal sst As ServiceStatus)
+Public Delegate Sub StationChangedDelegate(ByVal EventType As StationEventType, ByVal StnInfo As StationInfo)
+
+''' <summary>
+''' What changed about a station. Enum members cross WCF by name, so the Core and the UI share
+''' this one set.
+''' </summary>
+Public Enum StationEventType
+    ADD_STATION
+    UPDATE_STATION
+    REMOVE_STATION
+    UPDATE_STATION_STATUS
+    UPDATE_CONNECTION_STATUS
+    UPDATE_TAG_OBSERVATION
+End Enum
+
+''' <summary>
 ''' Each member forwards to Channel; WCF opens the channel on the first call, and after a fault
 ''' this client cannot be used again.
 ''' </summary>
@@ -131,7 +186,7 @@ Public Class CoreUIClientControl
 
     Private m_Station As StationMaster
 
-    Private m_ErrCode As ErrorCode = ErrorCode.Ok
+    Private m_ErrCode As ErrorCode = ErrorCode.Success
     Private m_ErrMsg As String = ""
 
     Private m_LastAlive As DateTime

@@ -28,6 +28,27 @@ Public Class StationControl
     Protected mDataQueue As BlockingQueue(Of Object)    ' queue for outgoing data to main application
 
     ''' <summary>
+    ''' Creates the control for one station link. The comm's events are hooked here; ThreadMain
+    ''' starts the comm. Messages found in the station's data go to DataQueue.
+    ''' </summary>
+    Public Sub New(StnComm As StationComm, StnMaster As StationMaster, DataQueue As BlockingQueue(Of Object))
+        MyBase.New()
+        mStnMaster = StnMaster
+        mName = StnMaster.Name
+        mStnStatus = New StationStatus
+        mRxDataQueue = New BlockingQueue(Of String)(RX_QUEUE_SIZE)
+        mDataQueue = DataQueue
+        mStnComm = StnComm
+        If mStnComm IsNot Nothing Then
+            AddHandler mStnComm.ConnectionClosed, AddressOf mStnComm_ConnectionClosed
+            AddHandler mStnComm.DataReceived, AddressOf mStnComm_DataReceived
+        End If
+    End Sub
+
+    ''' <summary>Capacity of the queue of messages received from the station.</summary>
+    Protected Const RX_QUEUE_SIZE As Integer = 1000
+
+    ''' <summary>
     ''' This property retrieves the station name from the station configuration.
     ''' </summary>
     Public ReadOnly Property StationName As String

@@ -58,7 +58,7 @@ Public Class StationMaster
     ''' <summary>
     ''' This constructor creates a station master carrying an error code and message.
     ''' </summary>
-    Public Sub New(ErrCode As CoreMessage.ErrorCode, ErrMsg As String)
+    Public Sub New(ErrCode As ErrorCode, ErrMsg As String)
         Name = Nothing
         Description = Nothing
         StationAlias = Nothing
@@ -185,6 +185,20 @@ Public Class StationStatusEvent
     Public Sub New(StnMaster As StationMaster)
         Me.Timestamp = DateTime.Now
         Me.StnMaster = StnMaster
+    End Sub
+
+    ''' <summary>
+    ''' Compares the old status with the new one now, so the caller may overwrite the old status
+    ''' right after. NewStatus is a copy of the new status.
+    ''' </summary>
+    Public Sub New(StnMaster As StationMaster, OldStatus As StationStatus, NewStatus As StationStatus)
+        Me.New(StnMaster)
+        Me.NewStatus = New StationStatus
+        Me.NewStatus.Copy(NewStatus)
+        Me.IsOnLineChanged = OldStatus.IsOnLine <> NewStatus.IsOnLine
+        Me.IsEnabledChanged = OldStatus.IsEnabled <> NewStatus.IsEnabled
+        Me.IsRunningChanged = OldStatus.IsRunning <> NewStatus.IsRunning
+        Me.ReaderOnLineChanged = OldStatus.ReaderIsOnLine <> NewStatus.ReaderIsOnLine
     End Sub
 
     Public Function AnyStateChanges() As Boolean

@@ -182,11 +182,11 @@ Public Class App
             Dim ProviderFilename As String = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
             Dim FileName As String = cPath.GetFileNameWithoutExtension(ProviderFilename)
             ' The suffix is the UTC time down to milliseconds, so repeated failures produce
-            ' distinct names. The result has no folder and no .json extension.
+            ' distinct names. The file stays in its folder, without the .json extension.
             Dim RenamedFileName As String = $"{FileName}{DateTime.UtcNow:-yyyyMMdd-HHmmss.fff}"
             ' The file is moved aside so that the fresh instance below cannot read the same
             ' content again and fail the same way.
-            Rename(ProviderFilename, RenamedFileName)
+            Rename(ProviderFilename, IO.Path.Combine(IO.Path.GetDirectoryName(ProviderFilename), RenamedFileName))
             ' A new instance is used because its constructor applies the defaults again,
             ' discarding whatever the failed load left behind.
             Configuration = New AppConfig

@@ -23,10 +23,10 @@ Public Class CabineTRACKCoreService
 
 
     ''' <summary>
-    ''' Shared by every service instance. It starts Stopped, so the first successful open against
-    ''' the configured connection string raises DBConnectionStateChange with Running.
+    ''' Shared by every service instance. It starts Closed, so the first successful open against
+    ''' the configured connection string raises DBConnectionStateChange with Open.
     ''' </summary>
-    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(ServiceStatus.ServiceState.Stopped)
+    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(Nothing, ServiceStatus.ServiceState.Closed, Nothing)
 
 
     ''' <summary>
@@ -60,6 +60,12 @@ Public Class CabineTRACKCoreService
     Public Shared Event DBConnectionStateChange As ServiceStateChangedDelegate
 
     ''' <summary>
+    ''' Calling it runs the shared initialisers, so the shared status exists before any call.
+    ''' </summary>
+    Public Shared Sub Initialize()
+    End Sub
+
+    ''' <summary>
     ''' Returns the version of the service
     ''' </summary>
     ''' <returns></returns>
@@ -82,7 +88,7 @@ Public Class CabineTRACKCoreService
         Dim StationName As String = GetRemoteEndpoint()
         ' Starts as ServiceNotFunctional, so any Exit Select path that sets no error of its own
         ' returns that code.
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster
 
@@ -108,7 +114,7 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
 
-                    Response.SetSuccess()
+                    Response.ClearError()
                     ' Station status is not stored anywhere; it reaches listeners only through
                     ' this event. Shared event handlers run synchronously on this request thread
                     ' while Conn is still open, and an exception from a handler fails the call.
@@ -116,8 +122,8 @@ Public Class CabineTRACKCoreService
 
                 Case Else
                     ' Reached only when the connection could not be opened. For the configured
-                    ' connection string, that has also set the shared database status to Stopped.
-                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    ' connection string, that has also set the shared database status to Closed.
+                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -143,7 +149,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -161,7 +167,7 @@ Public Class CabineTRACKCoreService
                     If Station.IsError Then
                         ' Every lookup failure, including an SQL exception inside
                         ' GetStationMaster, reaches the client as StationNotRegistered.
-                        Response.ErrCode = ErrorCode.StationNotRegistered
+                        Response.ErrCode = ErrorCode.NotAuthorized
                         Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
                         Exit Select
                     End If
@@ -170,7 +176,7 @@ Public Class CabineTRACKCoreService
                     ' saving. This changes the caller's object, which is also what listeners
                     ' receive.
                     If String.IsNullOrWhiteSpace(TagObs.Warehouse) Then
-                        TagObs.Warehouse = App.Configuration.Warehouse
+                        TagObs.Warehouse = App.Configuration.DefaultWareHouse
                     End If
 
                     ' A non-blank alias replaces the registered name as the stored station name.
@@ -183,10 +189,10 @@ Public Class CabineTRACKCoreService
                     ' during the save. It returns False both for a procedure error and for an
                     ' unreachable database.
                     If SaveTagObservation(TagObs) Then
-                        Response.ErrCode = ErrorCode.NoError
+                        Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
-                        Response.ErrCode = ErrorCode.StorageError
+                        Response.ErrCode = ErrorCode.DatabaseError
                         Response.ErrMsg = My.Resources.CoreMessages.TAG_STORE_ERROR
                     End If
 
@@ -196,7 +202,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientTagObsReceived(Station, TagObs)
 
                 Case Else
-                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -221,7 +227,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -238,7 +244,7 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
                     If Station.IsError Then
-                        Response.ErrCode = ErrorCode.StationNotRegistered
+                        Response.ErrCode = ErrorCode.NotAuthorized
                         Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
                         Exit Select
                     End If
@@ -246,10 +252,10 @@ Public Class CabineTRACKCoreService
                     ' Stored as received: unlike tag observations, no warehouse default or station
                     ' name is applied.
                     If SaveRunVerification(RunVer) Then
-                        Response.ErrCode = ErrorCode.NoError
+                        Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
-                        Response.ErrCode = ErrorCode.StorageError
+                        Response.ErrCode = ErrorCode.DatabaseError
                         Response.ErrMsg = My.Resources.CoreMessages.TAG_STORE_ERROR
                     End If
 
@@ -258,7 +264,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientTagObsReceived(Station, Nothing)
 
                 Case Else
-                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -282,7 +288,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreAuthResponse = New CoreAuthResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreAuthResponse = New CoreAuthResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster
 
@@ -306,7 +312,7 @@ Public Class CabineTRACKCoreService
 
                         ' The token set below is a new GUID on each logon; nothing in this class
                         ' stores or checks it.
-                        Response.SetSuccess()
+                        Response.ClearError()
 
                         ' Auth Token is basically just a GUID. In the future, we may need to
                         ' do something with license codes, and we may want a way for the client
@@ -324,7 +330,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientConnectionChanged(Station, Station.IsError = False)
 
                 Case Else
-                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -347,7 +353,7 @@ Public Class CabineTRACKCoreService
     Public Function StationLogOff() As CoreResponse Implements ICoreService.StationLogOff
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -370,7 +376,7 @@ Public Class CabineTRACKCoreService
 
                     ' Logoff changes nothing in the database; success only means the station is
                     ' registered.
-                    Response.SetSuccess()
+                    Response.ClearError()
 
             End Select
         End Using
@@ -391,7 +397,7 @@ Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function GetStationMaster(ByVal Con As SqlConnection, ByVal StationName As String) As StationMaster
 
-        Dim Result As StationMaster = New StationMaster(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Result As StationMaster = New StationMaster(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
         Try
             Using Cmd As SqlCommand = Con.CreateCommand
                 Cmd.CommandText = My.Resources.SQL.UI_PKG_GETSTATIONINFO
@@ -399,7 +405,7 @@ Public Class CabineTRACKCoreService
                 Using Reader As SqlDataReader = Cmd.ExecuteReader
                     ' Only the first matching row is used; any further rows are ignored.
                     If Reader.Read Then
-                        Result.SetSuccess()
+                        Result.ClearError()
                         Result.Name = Reader.GetAsString(My.Resources.SQL.COL_STNUI_NAME)
                         Result.Description = Reader.GetAsString(My.Resources.SQL.COL_STNUI_DESCRIPTION)
                         Result.IPAddress = Reader.GetAsString(My.Resources.SQL.COL_STNUI_IPADDRESS)
@@ -408,13 +414,13 @@ Public Class CabineTRACKCoreService
                     Else
                         ' The station name and system name are passed as format arguments for the
                         ' message.
-                        Result.SetError(ErrorCode.StationNotRegistered, My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
+                        Result.SetError(ErrorCode.NotAuthorized, String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME))
                     End If
                 End Using
             End Using
         Catch ex As Exception
             Log(LogLevel.Error, My.Resources.CoreMessages.ERR_GET_STATION_MASTER, ex)
-            Result.SetError(ErrorCode.InvalidSqlOperation, ex.Message)
+            Result.SetError(ErrorCode.DatabaseError, ex.Message)
         End Try
         Return Result
     End Function
@@ -436,12 +442,12 @@ Public Class CabineTRACKCoreService
                     Using Cmd As New SqlCommand(My.Resources.SQL.CORE_PKG_INSERTTAG, Conn)
 
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RECORD_TIME, SqlDbType.DateTime).Value = TagObs.Timestamp
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.TagCategory)
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = TagObs.TagData
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.ObsType)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = TagObs.EPCData
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_STATION_NAME, SqlDbType.VarChar).Value = TagObs.StationName
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_READER_ID, SqlDbType.Int).Value = TagObs.ReaderId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_ANTENNA, SqlDbType.Int).Value = TagObs.Antenna
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.TagFormat)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = Val(TagObs.RsnCode)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RUN_NUMBER, SqlDbType.VarChar).Value = TagObs.RunNumber
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_WAREHOUSE, SqlDbType.VarChar).Value = TagObs.Warehouse
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_USER_ID, SqlDbType.VarChar).Value = TagObs.UserId
@@ -513,7 +519,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Timestamp = Reader.GetAsDate(My.Resources.SQL.COL_TS_TAG_RECORD_TIME)
 
                                         Case My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC
-                                            TagObs.TagDescription = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC)
+                                            TagObs.SetObsType(Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC))
 
                                         Case My.Resources.SQL.COL_TS_TAG_STATION_NAME
                                             TagObs.StationName = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_STATION_NAME)
@@ -525,7 +531,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Antenna = Reader.GetAsInteger(My.Resources.SQL.COL_TS_TAG_ANTENNA)
 
                                         Case My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC
-                                            TagObs.TagFormat = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC)
+                                            TagObs.RsnCode = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC)
 
                                         Case My.Resources.SQL.COL_TS_TAG_RUN_NUMBER
                                             TagObs.RunNumber = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_RUN_NUMBER)
@@ -595,7 +601,7 @@ Public Class CabineTRACKCoreService
 
     ''' <summary>
     ''' Marks a tag record processed, taking the processed time from this server's clock, not the
-    ''' database's. Success means the procedure returned ErrorCode.NoError.
+    ''' database's. Success means the procedure returned ErrorCode.Success.
     ''' </summary>
     Friend Shared Function UpdateRecordFlag(ByVal RecordId As Long, ByVal PostCode As Integer) As Boolean
 
@@ -613,7 +619,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -649,7 +655,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -836,7 +842,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -1056,15 +1062,15 @@ Public Class CabineTRACKCoreService
     ''' state changes.
     ''' </summary>
     Private Shared Sub SetServiceStatus(ByVal S As ServiceStatus, ByVal Connected As Boolean, ByVal Message As String)
-        Dim ss As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Stopped
+        Dim ss As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Closed
         S.ErrMsg = Message
         If Connected Then
-            ss = ServiceStatus.ServiceState.Running
+            ss = ServiceStatus.ServiceState.Open
         Else
-            ss = ServiceStatus.ServiceState.Stopped
+            ss = ServiceStatus.ServiceState.Closed
         End If
 
-        ' The event fires only when the state flips between Running and Stopped, so repeated
+        ' The event fires only when the state flips between Open and Closed, so repeated
         ' failures raise it once. ErrMsg is still overwritten on every call, and with the shown
         ' callers it becomes empty after a success.
         If S.State <> ss Then
@@ -1094,10 +1100,10 @@ Public Class CabineTRACKCoreService
 
         End Try
 
-        ' Only a connection opened with exactly App.Configuration.ConnectionString updates the
+        ' Only a connection opened with exactly the configured connection string updates the
         ' shared database status. A test against any other string leaves the status alone and
         ' raises no DBConnectionStateChange.
-        If Conn.ConnectionString = App.Configuration.ConnectionString Then
+        If Conn.ConnectionString = StoragePaths.GetSqlConnectionString() Then
             SetServiceStatus(CoreServiceStatus, Result, ErrMsg)
         End If
 

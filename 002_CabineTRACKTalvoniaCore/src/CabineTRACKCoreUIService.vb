@@ -22,12 +22,18 @@ Public Class CabineTRACKCoreUIService
     End Function
 
     ''' <summary>
+    ''' Calling it runs the shared constructor below, so the events are hooked before any call.
+    ''' </summary>
+    Public Shared Sub Initialize()
+    End Sub
+
+    ''' <summary>
     ''' Runs once per AppDomain, so each Core event is hooked only once however many service
     ''' instances are created.
     ''' </summary>
     Shared Sub New()
-        AddHandler Core.StationChanged, AddressOf OnStationChanged
-        AddHandler Core.ServiceStateChanged, AddressOf OnServiceStateChanged
+        AddHandler SystemManager.StationChanged, AddressOf OnStationChanged
+        AddHandler SystemManager.DatabaseConnectionStateChanged, AddressOf OnServiceStateChanged
     End Sub
 
     Private Shared Sub OnStationChanged(StationEvent As StationEventType, Station As StationInfo)
@@ -39,7 +45,7 @@ Public Class CabineTRACKCoreUIService
                 ' Any failure drops the client; communication faults are logged as Error,
                 ' everything else as Warn.
                 Try
-                    client.OnStationChanged(StationEvent, Station)
+                    client.StationChanged(StationEvent, Station)
                 Catch ce As CommunicationException
                     cpy.Add(client)
                     Logger.Log(ce, LogLevel.Error)
@@ -56,7 +62,7 @@ Public Class CabineTRACKCoreUIService
         SyncLock _clients
             For Each client In _clients
                 Try
-                    client.OnServiceStateChanged(ServiceStatus)
+                    client.ServiceStateChanged(ServiceStatus)
                 Catch ce As CommunicationException
                     cpy.Add(client)
                     Logger.Log(ce, LogLevel.Error)
@@ -103,16 +109,16 @@ Public Class CabineTRACKCoreUIService
 
 
     Public Function GetAllStations() As List(Of StationInfo) Implements ICoreUIService.GetAllStations
-        Return Core.GetAllStations()
+        Return SystemManager.GetAllStations()
     End Function
 
 
     Public Function UpdateStationList() As Boolean Implements ICoreUIService.UpdateStationList
-        Return Core.UpdateStationList()
+        Return SystemManager.UpdateStationList()
     End Function
 
     Public Function GetServiceStatuses() As List(Of ServiceStatus) Implements ICoreUIService.GetServiceStatuses
-        Return Core.GetServiceStatuses()
+        Return SystemManager.GetDatabaseStatus()
     End Function
 
     Public Function GetStationList() As List(Of StationMaster) Implements ICoreUIService.GetStationList

@@ -46,6 +46,11 @@ Namespace CabineTRACK.Talvonia.Core
         ''' </summary>
         Private Const NumTablesToCopy As Integer = 4
 
+        ''' <summary>The snapshot schedule: every hour; after a failure again in 5 minutes, up to 4 times.</summary>
+        Private Const IniCopyTableOnHostDatabaseInterval As Integer = 3600
+        Private Const IniRetryInterval As Integer = 5
+        Private Const IniRetryFailures As Integer = 4
+
         Public Overrides ReadOnly Property Name As String
             Get
                 Return "Data snapshot manager"
@@ -135,17 +140,17 @@ Namespace CabineTRACK.Talvonia.Core
             Dim ThreadHasStopped As Boolean = False
 
             ' Set up the next update time for each interval
-            mNextCopyHostTableTime = Now.AddSeconds(-CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value))
+            mNextCopyHostTableTime = Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval))
             ' Both schedule times start one interval in the past, so the first pass takes a
             ' snapshot immediately and the expiry removal is due as soon as no snapshot is
             ' pending. For example, an interval of 3600 sets both to an hour ago.
-            mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(-CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value))
+            mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval))
 
             ' Remove the expired records from each table
             For Each TableName As String In mTableNames
                 ' Startup removal uses a cutoff of one copy interval before now; its results are
                 ' not checked.
-                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddSeconds(-CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value)), TableName)
+                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval)), TableName)
             Next
 
             mConsecutiveFailedAttempts = 0
@@ -171,7 +176,7 @@ Namespace CabineTRACK.Talvonia.Core
                         ' tables are being copied stays signalled and causes another snapshot on
                         ' the next pass instead of being lost.
                         If GetTableSnapshots() Then
-                            mNextCopyHostTableTime = Now.AddSeconds(CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value))
+                            mNextCopyHostTableTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
                             mConsecutiveFailedAttempts = 0
                         Else
                             ' Only reset the copy host table time if the configured number of attempts fails in a row.
@@ -182,12 +187,12 @@ Namespace CabineTRACK.Talvonia.Core
                             ' failures 1 to 3 retry five minutes later. Failure 4 schedules the
                             ' next attempt one full interval ahead and clears the counter. The
                             ' retry interval is in minutes, while the copy interval is in seconds.
-                            If mConsecutiveFailedAttempts > CInt(App.Configuration!DataSnapshot!IniRetryFailures.Value) Then
-                                mNextCopyHostTableTime = Now.AddSeconds(CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value))
+                            If mConsecutiveFailedAttempts > CInt(IniRetryFailures) Then
+                                mNextCopyHostTableTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
                                 Logger(LogLevel.Warning, "Ignoring the last {0} failed attempts to copy tables; resetting next copy host table time to {1:dd-MMM-yyyy HH:mm:ss}...", mConsecutiveFailedAttempts, mNextCopyHostTableTime)
                                 mConsecutiveFailedAttempts = 0
                             Else
-                                mNextCopyHostTableTime = Now.AddMinutes(CInt(App.Configuration!DataSnapshot!IniRetryInterval.Value))
+                                mNextCopyHostTableTime = Now.AddMinutes(CInt(IniRetryInterval))
                             End If
                         End If
                         Logger(LogLevel.Information, "Next copy host table time is {0:dd-MMM-yyyy HH:mm:ss}", mNextCopyHostTableTime)
@@ -201,8 +206,8 @@ Namespace CabineTRACK.Talvonia.Core
                                 ' succeeds. If every delete fails, it stays in the past and
                                 ' removal is attempted again on the next pass that has no snapshot
                                 ' due.
-                                If RemoveExpiredRecords(Now.AddSeconds(-CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value)), TableName) Then
-                                    mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(CInt(App.Configuration!DataSnapshot!IniCopyTableOnHostDatabaseInterval.Value))
+                                If RemoveExpiredRecords(Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval)), TableName) Then
+                                    mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
                                 End If
 
                             Next

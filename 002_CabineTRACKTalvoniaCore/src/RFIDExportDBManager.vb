@@ -52,7 +52,7 @@ Public Class RFIDExportDBManager
                 ' While the connection is closed, a pass only tries to reopen it and then waits
                 ' with the previous pass's delay, initially 60 s. No rows are loaded.
                 If (Not DBManager2.IsOpen) Then
-                    DBManager2.Open(ConfigurationManager.Instance.Config.RFIDExportArchiveDBConnStr)
+                    DBManager2.Open(Singletons.StoragePaths.GetOdbcConnectionString())
                 Else
                     '--------------------
                     ' 1. call  code that populates the two record queues
@@ -74,9 +74,9 @@ Public Class RFIDExportDBManager
                     For Each tagObs As TagObservation In mUnpostedTagObservations
                         ' Pallet ID scans go to RFIDPT_PALLETITEM; all other observation types go
                         ' to RFIDEXPORT.
-                        If tagObs.ObsType = TagObservation.ObservationType.PalletIdScan Then
+                        If tagObs.ObsType = TagObservation.ObservationType.PalletItemAdd Then
                             ' need to add a palletidscan record
-                            Dim tmpPltItmRec As RFIDPalletItemRecord = New RFIDPalletItemRecord(tagObs.Timestamp, tagObs.GetItemNumber(), tagObs.RunNumber, tagObs.Warehouse, tagObs.UserId, 0, 0, "")
+                            Dim tmpPltItmRec As RFIDPalletItemRecord = New RFIDPalletItemRecord(tagObs.Timestamp, tagObs.TagId, tagObs.RunNumber, tagObs.Warehouse, tagObs.UserId, 0, 0, "")
                             If LogRFIDPalletItem(tmpPltItmRec) Then
                                 CabineTRACKCoreService.UpdateRecordFlag(tagObs.RecordId, -1)
                             Else
@@ -161,7 +161,7 @@ Public Class RFIDExportDBManager
     Protected Sub InitManager()
         ' Opens once at start-up; ThreadMain reopens on any later pass that finds the connection
         ' closed.
-        DBManager2.Open(ConfigurationManager.Instance.Config.RFIDExportArchiveDBConnStr)
+        DBManager2.Open(Singletons.StoragePaths.GetOdbcConnectionString())
         Log(LogLevel.Information, "RFDIExportDBManager thread manager has initialized")
     End Sub
 
@@ -200,7 +200,7 @@ Public Class RFIDExportDBManager
         Else
             Try
                 ' Any exception while reading the observation is logged and turns into Nothing.
-                Dim tmpRec As New RFIDExportRecord(TagObs.Timestamp, TagObs.GetItemNumber(), TagObs.RunNumber, GetTagSnFrmTrackingSegs(TagObs.GetTrackingSegments()), TagObs.Warehouse)
+                Dim tmpRec As New RFIDExportRecord(TagObs.Timestamp, TagObs.TagId, TagObs.RunNumber, TagObs.ObsTypeAsString, TagObs.Warehouse)
                 tmpRec.R2RSN = TagObs.RsnCode
                 Return tmpRec
             Catch ex As Exception
@@ -325,7 +325,7 @@ Public Class RFIDExportDBManager
 
         Private Shared mLocalDBConn As Odbc.OdbcConnection
 
-        Private Shared ReadOnly mWorkingDirectory As String = IO.Path.Combine(Configuration.ConfigurationManager.Instance.Config.WorkDirectory, "RFIDExportArchiveDBStkTrace")
+        Private Shared ReadOnly mWorkingDirectory As String = IO.Path.Combine(Singletons.StoragePaths.GetStoragePath(), "RFIDExportArchiveDBStkTrace")
 
         Public Shared ReadOnly Property IsOpen() As Boolean
             Get
@@ -355,11 +355,10 @@ Public Class RFIDExportDBManager
             If RFIDExport Is Nothing Then
                 Return False
             Else
-                ' Records are copied to the other-events file only while the days elapsed since a
-                ' fixed start date stay below PreserveOtherEventRecsDays. For example, with a
-                ' setting of 30, copying stops for good 30 days after that date. The copy is
-                ' written before the insert, whether or not the insert succeeds.
-                If (Date.Now() - CDate("2018-08-06 00:00")).TotalDays < ConfigurationManager.Instance.Config.PreserveOtherEventRecsDays Then
+                ' Records are copied to the other-events file only until RFIDExportBackupLogStopTime;
+                ' with the default (MinValue) nothing is copied. The copy is written before the
+                ' insert, whether or not the insert succeeds.
+                If Date.Now() < App.Configuration.RFIDExportBackupLogStopTime Then
                     LogOtherEvent(RFIDExport)
                 End If
 
@@ -619,12 +618,12 @@ Public Class RFIDExportDBManager
         End Function
 
         Private Shared Sub SetConnectionState(Status As ServiceStatus, ConnectionIsOpen As Boolean, ErrMsg As String)
-            Dim NewState As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Error
+            Dim NewState As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Closed
             Status.ErrMsg = ErrMsg
             If ConnectionIsOpen Then
-                NewState = ServiceStatus.ServiceState.Running
+                NewState = ServiceStatus.ServiceState.Open
             Else
-                NewState = ServiceStatus.ServiceState.Error
+                NewState = ServiceStatus.ServiceState.Closed
             End If
             ' The event fires only on a change of state. ErrMsg is replaced on every call, even
             ' when no event fires.

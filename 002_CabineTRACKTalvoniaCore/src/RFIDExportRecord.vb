@@ -27,9 +27,9 @@ Public Class RFIDExportRecord
             ' A tag that is not an IAWCTag leaves ItemNumber as Nothing, not "".
             Dim calvenexTag = TryCast(TagId, IAWCTag)
             If calvenexTag IsNot Nothing Then
-                Me.ItemNumber = calvenexTag.ItemNumberFull
+                Me.ItemNumber = calvenexTag.ItemNumber
             End If
-            Me.TagId = TagId.TagId
+            Me.TagId = TagId.GetHexStringFull()
         Else
             Me.ItemNumber = ""
             Me.TagId = ""
@@ -46,6 +46,12 @@ Public Class RFIDExportRecord
         Return String.Format("Whse: {0}, Run: {1}, Item: {2}, Tag: {3}, Time: {4}, Status: {5} {6}", Warehouse, RunNumber, ItemNumber, TagId, TimeStamp, StatusType, R2RSN)
     End Function
 
+End Class
+
+''' <summary>Status types of an export record.</summary>
+Public Class ConfirmScanStatusType
+    ''' <summary>No particular status (the character 0).</summary>
+    Public Const General As Char = ChrW(0)
 End Class
 
 End Namespace

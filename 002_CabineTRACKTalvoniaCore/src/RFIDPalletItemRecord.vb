@@ -23,9 +23,9 @@ Partial Public Class RFIDPalletItemRecord
             ' Nothing rather than "".
             Dim calvenexTag = TryCast(TagId, IAWCTag)
             If calvenexTag IsNot Nothing Then
-                Me.ItemNumber = calvenexTag.ItemNumberFull
+                Me.ItemNumber = calvenexTag.ItemNumber
             End If
-            Me.TagId = TagId.TagId
+            Me.TagId = TagId.GetHexStringFull()
         Else
             Me.ItemNumber = ""
             Me.TagId = ""
@@ -57,5 +57,52 @@ Partial Public Class RFIDPalletItemRecord
                              Me.Warehouse, Me.StationNumber, Me.ItemNumber, Me.TagId, Me.UserId, Me.CreateTime, Me.SkidNumber, Me.OrderNumber, Me.ShipTo)
     End Function
 
+End Class
+
+''' <summary>
+''' The part of the record that the RFIDPT_PALLETITEM insert reads: its columns under the
+''' record's fields.
+''' </summary>
+Partial Public Class RFIDPalletItemRecord
+    ''' <summary>No skid and no order: 0, as the record's numbers default.</summary>
+    Public Const NO_SKID As Double = 0
+    Public Const NO_ORDER As Double = 0
+
+    Public ReadOnly Property CurWarehouse As String
+        Get
+            Return Warehouse
+        End Get
+    End Property
+    Public ReadOnly Property CurrentLocation As String
+        Get
+            Return ItemNumber
+        End Get
+    End Property
+    Public ReadOnly Property PalletId As String
+        Get
+            Return TagId
+        End Get
+    End Property
+    Public ReadOnly Property TimeStamp As DateTime
+        Get
+            Return CreateTime
+        End Get
+    End Property
+    Public ReadOnly Property SourceType As String
+        Get
+            Return StationNumber
+        End Get
+    End Property
+    Public ReadOnly Property SourceId As String
+        Get
+            Return UserId
+        End Get
+    End Property
+    ''' <summary>The observation letter of a pallet item.</summary>
+    Public ReadOnly Property LocReadType As Char
+        Get
+            Return TagObservation.ObservationTypeToChar(TagObservation.ObservationType.PalletItemAdd)
+        End Get
+    End Property
 End Class
 End Namespace

@@ -122,12 +122,14 @@ Public Class StationManager
         ' Retries every CoreService.RestartWaitPeriodMs until at least one station loads or
         ' shutdown is requested.
         While (AllStationsInitialized = False) And (Shutdown = False)
-            AllStationsInitialized = InitializeAllStations()
+            AllStationsInitialized = InitManager()
 
             If AllStationsInitialized = False Then
                 Shutdown = ManagerShutdownWaitMs(WaitHandle, CoreService.RestartWaitPeriodMs)
             End If
         End While
+        ' Nothing was started when the stop came before the manager was up.
+        If Shutdown Then Exit Sub
 
         ' VB array bounds are inclusive, so (3) gives four slots, 0 to 3.
         Dim WaitObjects(3) As WaitHandle
@@ -147,7 +149,7 @@ Public Class StationManager
                 ' before the work, so a Set that arrives during the work is kept for the next
                 ' pass.
                 mUpdateStationList.Reset()
-                UpdateAllStationInfoUI()
+                ResetAllStations()
             ElseIf mCheckForIdleStationsEvent.WaitOne(0) = True Then
                 mCheckForIdleStationsEvent.Reset()
                 CheckForIdleStations()
@@ -162,6 +164,7 @@ Public Class StationManager
         End While
 
         CloseAllStations()
+        ShutdownManager()
     End Sub
 
     Protected Function InitManager() As Boolean
@@ -174,7 +177,7 @@ Public Class StationManager
 
         ' The queue is dropped and no listeners or subscriptions are started when this check
         ' fails.
-        If CheckInvArchInDB() = False Then
+        If InitializeAllStations() = False Then
             mDataQueue = Nothing
             Result = False
             Exit Function
@@ -182,24 +185,24 @@ Public Class StationManager
 
 
         'Export DB Manager
-        mRFIDExportDBMgr = RFIDExportDBManager.GetInstance
+        mRFIDExportDBMgr = New RFIDExportDBManager()
         gApp.AddExportDBManager(mRFIDExportDBMgr)
 
-        mNAAPListener = NAAP.Listener.GetListener(IPAddress.Any, App.Configuration.RFIDRdrIPPort)
+        mNAAPListener = NAAP.Listener.GetListener(IPAddress.Any, App.Configuration.ListenPort)
         gApp.AddListener(mNAAPListener)
 
         Dim iasync As IAsyncResult = mNAAPListener.BeginAccept(AddressOf mNAAPListener_AsyncCallback, mNAAPListener)
 
         ' Raw TCP readers use the port one above the NAAP port, e.g. 5000 for NAAP and 5001 for
         ' TCP.
-        mTcpListener = New TcpListener(IPAddress.Any, App.Configuration.RFIDRdrIPPort + 1)
+        mTcpListener = New TcpListener(IPAddress.Any, App.Configuration.ListenPort + 1)
         gApp.AddListener(mTcpListener)
 
         Dim inxt As IAsyncResult = mTcpListener.BeginAcceptSocket(AddressOf mTcpListener_AsyncCallback, mTcpListener)
 
-        Network.AddClientStatusUpdatedSub(AddressOf OnClientStatusUpdate)
-        Network.AddClientTagObsReceivedSub(AddressOf OnClientTagObsReceived)
-        Network.AddClientConnectionChangeSub(AddressOf OnClientConnectionChange)
+        AddHandler CabineTRACKCoreService.ClientStatusUpdate, AddressOf OnClientStatusUpdate
+        AddHandler CabineTRACKCoreService.ClientTagObsReceived, AddressOf OnClientTagObsReceived
+        AddHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf OnClientConnectionChange
         ' 1000 * 60 * 3 = 180000 ms, three minutes, repeating because AutoReset is True. The
         ' handler only sets an event; the check itself runs on the manager thread.
         mCheckForIdleStationsTimer = New Timer(1000 * 60 * 3)
@@ -221,9 +224,9 @@ Public Class StationManager
 
         '
         'Remove all Request/Event Subscriptions
-        Network.RemoveClientStatusUpdatedSub(AddressOf OnClientStatusUpdate)
-        Network.RemoveClientTagObsReceivedSub(AddressOf OnClientTagObsReceived)
-        Network.RemoveClientConnectionChangeSub(AddressOf OnClientConnectionChange)
+        RemoveHandler CabineTRACKCoreService.ClientStatusUpdate, AddressOf OnClientStatusUpdate
+        RemoveHandler CabineTRACKCoreService.ClientTagObsReceived, AddressOf OnClientTagObsReceived
+        RemoveHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf OnClientConnectionChange
 
         gApp.RemoveListener(mNAAPListener)
         gApp.RemoveListener(mTcpListener)
@@ -248,7 +251,7 @@ Public Class StationManager
             If listener.Server.IsBound Then
                 Try
                     Dim socket As Socket = listener.EndAcceptSocket(ar)
-                    NewStationControl(New StationComm(socket))
+                    NewStationControl(New StationCommXml(socket))
                 Catch ex As Exception
                     gApp.Log.Log(LogLevel.ALARM, gApp.Log.GetDefaultExceptionAlarm, ex)
                 End Try
@@ -277,7 +280,7 @@ Public Class StationManager
             If listener.Server.IsBound Then
                 Try
                     Dim session As NAAP.Session = listener.EndAccept(ar)
-                    NewStationControl(New StationComm(session))
+                    NewStationControl(New StationCommNAAPv2(session))
                 Catch ex As Exception
                     gApp.Log.Log(LogLevel.ALARM, gApp.Log.GetDefaultExceptionAlarm, ex)
                 End Try
@@ -297,8 +300,8 @@ Public Class StationManager
     ''' </summary>
     Protected Sub NewStationControl(ByVal StnComm As StationComm)
         Try
-            Dim connectionName As String = StnComm.ConnectionName
-            Dim StnInfo As StationInfo = GetStationMaster(Me, connectionName)
+            Dim connectionName As String = StnComm.RemoteIPAddress
+            Dim StnInfo As StationInfo = LookupStationByIPAddress(connectionName)
 
             If StnInfo IsNot Nothing Then
 
@@ -307,7 +310,7 @@ Public Class StationManager
                 If StnInfo.StnCtrl IsNot Nothing Then
                     Select Case True
                         Case StnInfo.StnCtrl IsNot Nothing
-                            StnInfo.StnCtrl.NewStationConnection(StnComm)
+                            StnInfo.StnCtrl.SetStationComm(StnComm)
                             Exit Sub
                     End Select
                 Else
@@ -341,7 +344,7 @@ Public Class StationManager
             mStnInfoList = New List(Of StationInfo)
 
             For Each StnMaster As StationMaster In StnList
-                Dim StnInfo As StationInfo = GetStationInfo(StnMaster)
+                Dim StnInfo As StationInfo = New StationInfo(StnMaster, New StationStatus, Nothing)
                 mStnInfoList.Add(StnInfo)
                 RaiseEvent StationChanged(StationEventType.ADD_STATION, StnInfo)
             Next
@@ -373,22 +376,22 @@ Public Class StationManager
 
                     For Each StnMaster As StationMaster In StnList
 
-                        If StnMaster.ConnectionName = StnInfo.StnMaster.ConnectionName Then
+                        If StnMaster.IPAddress = StnInfo.StnMaster.IPAddress Then
                             Select Case True
                                 ' The first matching Case wins. Identical masters need no action.
-                                Case StnMaster.IsEqual(StnInfo.StnMaster)
+                                Case StnMaster = StnInfo.StnMaster
                                     'nothing has changed except last edited
                                 Case Else
                                     ' Only name, description and alias are copied into the
                                     ' existing master, so references other code holds to it stay
                                     ' valid.
-                                    If StnInfo.StnMaster.IsDataEqual(StnMaster) Then
+                                    If StnInfo.StnMaster <> StnMaster Then
                                         StnInfo.StnMaster.Name = StnMaster.Name
                                         StnInfo.StnMaster.Description = StnMaster.Description
                                         StnInfo.StnMaster.StationAlias = StnMaster.StationAlias
 
                                         If StnInfo.StnCtrl IsNot Nothing Then
-                                            StnInfo.StnCtrl.CurrentStatus = StnInfo.StnMaster
+                                            StnInfo.StnCtrl.UpdateStationMaster(StnInfo.StnMaster)
                                         End If
 
                                         RaiseEvent StationChanged(StationEventType.UPDATE_STATION, StnInfo)
@@ -421,14 +424,14 @@ Public Class StationManager
                 For Each StnMaster As StationMaster In StnList
                     Found = False
                     For Each StnInfo As StationInfo In mStnInfoList
-                        If StnMaster.ConnectionName = StnInfo.StnMaster.ConnectionName Then
+                        If StnMaster.IPAddress = StnInfo.StnMaster.IPAddress Then
                             Found = True
                             Exit For
                         End If
                     Next
 
                     If Found = False Then
-                        Dim NewStnInfo As StationInfo = GetStationInfo(StnMaster)
+                        Dim NewStnInfo As StationInfo = New StationInfo(StnMaster, New StationStatus, Nothing)
                         mStnInfoList.Add(NewStnInfo)
                         RaiseEvent StationChanged(StationEventType.ADD_STATION, NewStnInfo)
                     End If
@@ -485,7 +488,7 @@ Public Class StationManager
                 For Each StnInfo As StationInfo In mStnInfoList
 
                     Select Case True
-                        Case StnInfo.StnMaster.ConnectionName = IPAdrs
+                        Case StnInfo.StnMaster.IPAddress = IPAdrs
                             Return StnInfo
                     End Select
                 Next
@@ -525,7 +528,7 @@ Public Class StationManager
         Try
             LogTagObservation(TagObs)
             ' Every saved observation triggers an export pass.
-            mRFIDExportDBMgr.Export()
+            mRFIDExportDBMgr.SetNewObservationsAvailable()
         Catch ex As Exception
             gApp.Log.Log(LogLevel.ALARM, gApp.Log.GetDefaultExceptionAlarm, ex)
         End Try
@@ -536,7 +539,7 @@ Public Class StationManager
 
         Try
             LogRunVerification(RunVer)
-            mRFIDExportDBMgr.Export()
+            mRFIDExportDBMgr.SetNewObservationsAvailable()
         Catch ex As Exception
             gApp.Log.Log(LogLevel.ALARM, gApp.Log.GetDefaultExceptionAlarm, ex)
         End Try
@@ -547,7 +550,7 @@ Public Class StationManager
 
         Dim StnInfo As StationInfo
         Try
-            StnInfo = GetStationMaster(Me, StnStatusEvent.StnMaster.ConnectionName)
+            StnInfo = LookupStationByIPAddress(StnStatusEvent.StnMaster.IPAddress)
 
             If StnInfo IsNot Nothing Then
 
@@ -631,7 +634,7 @@ Public Class StationManager
         Try
             ' A blank warehouse is filled from configuration before saving.
             If String.IsNullOrEmpty(TagObs.Warehouse) Then
-                TagObs.Warehouse = App.Configuration.Warehouse
+                TagObs.Warehouse = App.Configuration.DefaultWareHouse
             End If
             Dim log As Boolean = CabineTRACKCoreService.SaveTagObservation(TagObs)
         Catch ex As Exception
@@ -646,11 +649,7 @@ Public Class StationManager
         Try
             'We only log in one place..TagObsHist 
 
-            If SIV.CheckForSivPassThroughTag(RunVer) Then
-                SIV.ProcessMatchEPSConfirmation(RunVer)
-            Else
-                Dim log As Boolean = CoreService.ExportRunVerification(RunVer)
-            End If
+            Dim log As Boolean = CoreService.ExportRunVerification(RunVer)
 
         Catch ex As Exception
             gApp.Log.Log(LogLevel.ALARM, gApp.Log.GetDefaultExceptionAlarm, ex)
@@ -707,28 +706,24 @@ Public Class StationManager
 
         ' The event must be built from the old status before the Assign below overwrites it; after
         ' the Assign there is nothing left to compare against and no change would be reported.
-        Dim StnStatusEvent As StationStatusEvent = GetStationStatusEvent(StnInfo.StnMaster, StnInfo.StnStatus, NewStnStatus)
+        Dim StnStatusEvent As StationStatusEvent = New StationStatusEvent(StnInfo.StnMaster, StnInfo.StnStatus, NewStnStatus)
 
 
         'HERE IS THE DANGER!!!!!!!
-        StnInfo.StnStatus.Assign(NewStnStatus)
+        StnInfo.StnStatus.Copy(NewStnStatus)
 
-        If StnStatusEvent.HasEventOcurred Then
+        If StnStatusEvent.AnyStateChanges Then
             OnStationStatusEvent(StnStatusEvent)
         End If
     End Sub
 
     Private Sub OnClientStatusUpdate(ByVal StnMaster As StationMaster, ByVal NewStatus As StationStatus)
-        Dim StnInfo As StationInfo = GetStationMaster(Me, StnMaster.ConnectionName)
+        Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
         If StnInfo IsNot Nothing Then
-            ' When the master is unchanged, only the status flags carried on it are copied. When
-            ' it differs, the whole master is replaced and UPDATE_STATION is raised.
-            If StnInfo.StnMaster.IsEqual(StnMaster) Then
-                StnInfo.StnStatus.IsEnabled = StnMaster.Enabled
-                StnInfo.StnStatus.IsRunning = StnMaster.Running
-                StnInfo.StnStatus.ReaderIsOnLine = StnMaster.ReaderOnLine
-            Else
+            ' When the master differs, the whole master is replaced and UPDATE_STATION is raised.
+            ' The status flags come with NewStatus below.
+            If StnInfo.StnMaster <> StnMaster Then
                 StnInfo.StnMaster = StnMaster
 
 
@@ -746,8 +741,8 @@ Public Class StationManager
     End Sub
 
     Private Sub OnClientTagObsReceived(ByVal StnMaster As StationMaster, ByVal TagObs As TagObservation)
-        mRFIDExportDBMgr.Export()
-        Dim StnInfo As StationInfo = GetStationMaster(Me, StnMaster.ConnectionName)
+        mRFIDExportDBMgr.SetNewObservationsAvailable()
+        Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
         If StnInfo IsNot Nothing Then
             RaiseEvent StationChanged(StationEventType.UPDATE_TAG_OBSERVATION, StnInfo)
@@ -757,7 +752,7 @@ Public Class StationManager
     End Sub
 
     Private Sub OnClientConnectionChange(ByVal CabineTRACKClient As StationMaster, ByVal Connected As Boolean)
-        Dim StnInfo As StationInfo = GetStationMaster(Me, CabineTRACKClient.ConnectionName)
+        Dim StnInfo As StationInfo = LookupStationByIPAddress(CabineTRACKClient.IPAddress)
 
         If StnInfo IsNot Nothing Then
             If Connected Then

@@ -32,10 +32,13 @@ Public Class SvcMain
         End If
 
         ' The cap is 10240 KB; it is only assigned when it differs, so an unchanged setting is
-        ' left alone.
-        If EventLog.MaximumKilobytes <> 10240 Then
-            EventLog.MaximumKilobytes = 10240
-        End If
+        ' left alone. Mono keeps no size policy and refuses it, which leaves the log as it is.
+        Try
+            If EventLog.MaximumKilobytes <> 10240 Then
+                EventLog.MaximumKilobytes = 10240
+            End If
+        Catch ex As NotSupportedException
+        End Try
 
     End Sub
 
@@ -45,7 +48,7 @@ Public Class SvcMain
 
         ' DebugLogging decides whether Debug entries reach the event log; otherwise Info is the
         ' lowest level written.
-        If App.Configuration.DebugLogging Then
+        If App.Configuration.VerboseLogging Then
             NA.Logger.AddLogger(New NA.EventLogLogger(NA.Logger.LogLevel.Debug, EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME))
         Else
             NA.Logger.AddLogger(New NA.EventLogLogger(NA.Logger.LogLevel.Info, EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME))
@@ -56,6 +59,13 @@ Public Class SvcMain
         ' before the hosts accept calls.
         CabineTRACKCoreService.Initialize()
         CabineTRACKCoreUIService.Initialize()
+
+        ' Station EPC strings parse to CALVENEX tags only once their factories are registered.
+        CT.CALVENEX.CALVENEX96Factory.Register()
+        CT.CALVENEX.CALVENEX128Factory.Register()
+        CT.CALVENEX.CALVENEXBayTagFactory.Register()
+        CT.CALVENEX.CALVENEXEmployeeFactory.Register()
+        CT.CALVENEX.CALVENEXPlacardFactory.Register()
 
         mSysMgr = New SystemManager()
         mSysMgr.StartThread()
@@ -74,8 +84,9 @@ Public Class SvcMain
 
         ' Hosts close before the threads stop, so no new calls arrive while the managers shut
         ' down.
-        mCoreHost.Close()
-        mCoreUIHost.Close()
+        ' A start that failed part way leaves a host Nothing.
+        If mCoreHost IsNot Nothing Then mCoreHost.Close()
+        If mCoreUIHost IsNot Nothing Then mCoreUIHost.Close()
 
         NA.Threading.ThreadManager.StopThreads(20, mSysMgr)
 

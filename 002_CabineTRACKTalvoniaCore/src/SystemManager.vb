@@ -42,8 +42,8 @@ Public Class SystemManager
     ''' <summary>
     ''' These names must match the ServiceName the services report, or their updates are ignored.
     ''' </summary>
-    Private Shared mDbStat As New NAS.ServiceStatus("Communicating", NAS.ServiceStatus.ServiceState.SS_UNKNOWN, "")
-    Private Shared mSnapshotStat As New NAS.ServiceStatus("Snapshot Engine", NAS.ServiceStatus.ServiceState.SS_UNKNOWN, "")
+    Private Shared mDbStat As New NAS.ServiceStatus("Communicating", NAS.ServiceStatus.ServiceState.Unknown, "")
+    Private Shared mSnapshotStat As New NAS.ServiceStatus("Snapshot Engine", NAS.ServiceStatus.ServiceState.Unknown, "")
 
 #End Region ' SHARED
 
@@ -92,9 +92,9 @@ Public Class SystemManager
         NA.Logger.Log(NA.Logger.LogLevel.Debug, "Initializing System Manager")
 
         ' hook-in to the events from her sister service
-        AddHandler CabineTRACKCoreService.ServiceStateChanged, New NAS.ServiceStateChangedDelegate(AddressOf CoreService_ServiceStateChanged)
-        ' Both services share one handler, and each status is matched by name.
-        AddHandler CabineTRACKCoreUIService.ServiceStateChanged, New NAS.ServiceStateChangedDelegate(AddressOf CoreService_ServiceStateChanged)
+        AddHandler CabineTRACKCoreService.DBConnectionStateChange, New NAS.ServiceStateChangedDelegate(AddressOf CoreService_ServiceStateChanged)
+        ' Both database status sources share one handler, and each status is matched by name.
+        AddHandler RFIDExportDBManager.DBManager2.DBConnectionStateChange, New NAS.ServiceStateChangedDelegate(AddressOf CoreService_ServiceStateChanged)
 
         Dim oTestResult As Object = CabineTRACKCoreService.TestConnection(StoragePaths.GetSqlConnectionString())
 
@@ -104,11 +104,11 @@ Public Class SystemManager
         ' that first reset are relayed.
         AddHandler mStnMgr.StationChanged, AddressOf Me.StnMgr_StationChanged
         mStnMgr.StartThread()
-        mStnMgr.ResetStations()
+        mStnMgr.UpdateStationList()
 
         Dim odbcConnStr As String = StoragePaths.GetAlternateOdbcConnectionString()
         Dim sqlConnStr As String = StoragePaths.GetAlternateSqlConnectionString()
-        mDataSnapshotMgr = DataSnapshotManager.GetInstance(odbcConnStr, sqlConnStr, New List(Of String)({App.Configuration.SnapshotFolder}))
+        mDataSnapshotMgr = New DataSnapshotManager(odbcConnStr, sqlConnStr, New List(Of String)({App.Configuration.SnapshotTableName}))
 
         mDataSnapshotMgr.StartThread()
     End Sub
@@ -121,9 +121,9 @@ Public Class SystemManager
         ' first, hook into the to services
         ' to see if their status ls is relevant..
         If stat.ServiceName = mDbStat.ServiceName Then
-            mDbStat.UpdateStatus(stat.State, stat.ErrMsg)
+            mDbStat.SetState(stat.State, stat.ErrMsg)
         ElseIf stat.ServiceName = mSnapshotStat.ServiceName Then
-            mSnapshotStat.UpdateStatus(stat.State, stat.ErrMsg)
+            mSnapshotStat.SetState(stat.State, stat.ErrMsg)
         End If
 
 
@@ -141,7 +141,7 @@ Public Class SystemManager
     Public Shared Function GetAllStations() As List(Of StationInfo)
 
         If mStnMgr IsNot Nothing Then
-            Return mStnMgr.GetAllStations
+            Return mStnMgr.GetStationList
         End If
 
         ' Before initialization, callers get an empty list, not Nothing.
@@ -151,7 +151,7 @@ Public Class SystemManager
 
     Public Shared Sub ForceSnapshot()
         If mDataSnapshotMgr IsNot Nothing Then
-            mDataSnapshotMgr.ForceSnapshot()
+            mDataSnapshotMgr.PerformDataSnapshotNow()
         End If
     End Sub
 
@@ -163,7 +163,7 @@ Public Class SystemManager
 
         If mStnMgr IsNot Nothing Then
 
-            mStnMgr.ResetStations()
+            mStnMgr.UpdateStationList()
             Return True
 
         End If

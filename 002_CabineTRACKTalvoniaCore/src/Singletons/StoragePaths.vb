@@ -25,19 +25,19 @@ Namespace Singletons
         End Function
 
         Friend Function GetSqlConnectionString() As String
-            Return SQLServerConnectionString(App.Configuration.SQLServer, App.Configuration.SQLDatabase, App.Configuration.SQLIntegratedSecurity, App.Configuration.SQLUser, App.Configuration.SQLPassword)
+            Return SQLServerConnectionString(App.Configuration.SQLCabineTRACKDataSource, App.Configuration.SQLCabineTRACKInitialCatalog, App.Configuration.SQLCabineTRACKIntegratedSecurity, App.Configuration.SQLCabineTRACKUser, App.Configuration.SQLCabineTRACKPassword)
         End Function
 
         Friend Function GetOdbcConnectionString() As String
-            Return ODBCConnectionString(App.Configuration.ODBCDSN, App.Configuration.ODBCUser, App.Configuration.ODBCPassword)
+            Return ODBCConnectionString(App.Configuration.ODBCRFIDExportDSN, App.Configuration.ODBCRFIDExportUser, App.Configuration.ODBCRFIDExportPassword)
         End Function
 
         Friend Function GetAlternateSqlConnectionString() As String
-            Return SQLServerConnectionString(App.Configuration.AlternateSQLServer, App.Configuration.AlternateSQLDatabase, App.Configuration.AlternateSQLIntegratedSecurity, App.Configuration.AlternateSQLUser, App.Configuration.AlternateSQLPassword)
+            Return SQLServerConnectionString(App.Configuration.SQLSnapshotDstDataSource, App.Configuration.SQLSnapshotDstInitialCatalog, App.Configuration.SQLSnapshotDstIntegratedSecurity, App.Configuration.SQLSnapshotDstUser, App.Configuration.SQLSnapshotDstPassword)
         End Function
 
         Friend Function GetAlternateOdbcConnectionString() As String
-            Return ODBCConnectionString(App.Configuration.AlternateODBCDSN, App.Configuration.AlternateODBCUser, App.Configuration.AlternateODBCPassword)
+            Return ODBCConnectionString(App.Configuration.ODBCSnapshotSrcDSN, App.Configuration.ODBCSnapshotSrcUser, App.Configuration.ODBCSnapshotSrcPassword)
         End Function
 
         Private Function SQLServerConnectionString(server As String, db As String, integratedSecurity As Boolean, user As String, pwd As String) As String

@@ -151,7 +151,7 @@ Public Class AppConfig
 
         ' Settings live under the current user's local data folder, so each Windows account keeps
         ' its own file. CreateDirectory also builds any missing parent folders.
-        Dim folder As String = cAppFolderPath.FromSpecialFolder(cSpecialFolderType.CurrentUserLocalData)
+        Dim folder As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         If Not IO.Directory.Exists(folder) Then
             Dim dir As IO.DirectoryInfo = IO.Directory.CreateDirectory(folder)
         End If
@@ -180,7 +180,7 @@ Public Class App
             ' throws here, the exception leaves the shared constructor and App cannot be used for
             ' the rest of the process.
             Dim ProviderFilename As String = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
-            Dim FileName As String = cPath.GetFileNameWithoutExtension(ProviderFilename)
+            Dim FileName As String = Path.GetFileNameWithoutExtension(ProviderFilename)
             ' The suffix is the UTC time down to milliseconds, so repeated failures produce
             ' distinct names. The file stays in its folder, without the .json extension.
             Dim RenamedFileName As String = $"{FileName}{DateTime.UtcNow:-yyyyMMdd-HHmmss.fff}"
@@ -191,7 +191,7 @@ Public Class App
             ' discarding whatever the failed load left behind.
             Configuration = New AppConfig
             Configuration.Initialize()
-            cLog(LogLevel.WARNING, "Unable to load configuration file - corrupt? Re-initializing configuration.", ex)
+            AppLogger.LogMsg(LogLevel.WARNING, "Unable to load configuration file - corrupt? Re-initializing configuration.", ex)
         End Try
     End Sub
 End Class

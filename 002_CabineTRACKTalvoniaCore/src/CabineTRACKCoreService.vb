@@ -1151,3 +1151,34 @@ Public Class CabineTRACKCoreService
 
 End Class
 End Namespace
+
+Namespace CabineTRACK.Talvonia.Core
+''' <summary>
+''' Reads a column by name; a NULL gives the type's default (Nothing for a String).
+''' </summary>
+Public Module DataReaderColumns
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsString(ByVal Reader As IDataRecord, ByVal Name As String) As String
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), Nothing, CStr(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsInteger(ByVal Reader As IDataRecord, ByVal Name As String) As Integer
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), 0, CInt(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsLong(ByVal Reader As IDataRecord, ByVal Name As String) As Long
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), 0L, CLng(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsDate(ByVal Reader As IDataRecord, ByVal Name As String) As Date
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), Date.MinValue, CDate(Value))
+    End Function
+End Module
+End Namespace

@@ -1,3 +1,6 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Xml
 Imports RenleTro.CabineTRACK.PRITAVIK.Comm.UI
 
 Namespace CabineTRACK.Talvonia.Core
@@ -138,6 +141,84 @@ Public Class StationCommXml
     Protected Sub mXmlComm_DataReceived(ByVal XmlConn As XmlConnection, ByVal RxPkt As XmlConnection.RxPacket)
         mXmlComm.SendAck(RxPkt.SeqNum)
         If RxPkt.Type = "MSG" Then OnDataReceived(RxPkt.Payload)
+    End Sub
+End Class
+
+''' <summary>
+''' The legacy XML station link over a TCP socket. Each packet is one element
+''' &lt;pkt seq="n" type="MSG"&gt;text&lt;/pkt&gt; whose text is the message; an acknowledgement is
+''' &lt;pkt seq="n" type="ACK"/&gt;. A reader thread raises DataReceived per packet and SocketClosed
+''' when the link ends.
+''' </summary>
+Public Class XmlConnection
+    Public Class RxPacket
+        Public SeqNum As Integer
+        Public Type As String
+        Public Payload As String
+    End Class
+
+    Public Delegate Sub SocketClosedEventHandler(ByVal XmlConn As XmlConnection)
+    Public Delegate Sub DataReceivedEventHandler(ByVal XmlConn As XmlConnection, ByVal RxPkt As RxPacket)
+    Public Event SocketClosed As SocketClosedEventHandler
+    Public Event DataReceived As DataReceivedEventHandler
+
+    Protected mSocket As Socket
+    Protected mStream As NetworkStream
+    Protected mRemoteEndPoint As IPEndPoint
+
+    Public Sub New(ByVal Socket As Socket)
+        mSocket = Socket
+        mRemoteEndPoint = TryCast(Socket.RemoteEndPoint, IPEndPoint)
+        mStream = New NetworkStream(Socket, True)
+    End Sub
+
+    Public ReadOnly Property IsConnected As Boolean
+        Get
+            Return mSocket.Connected
+        End Get
+    End Property
+
+    Public ReadOnly Property RemoteEndPoint As IPEndPoint
+        Get
+            Return mRemoteEndPoint
+        End Get
+    End Property
+
+    Public Sub Start()
+        Dim Reader As New Threading.Thread(AddressOf ReadPackets) With {.IsBackground = True}
+        Reader.Start()
+    End Sub
+
+    Public Sub Shutdown()
+        mStream.Close()
+    End Sub
+
+    Public Sub SendAck(ByVal SeqNum As Integer)
+        Dim Ack() As Byte = Text.Encoding.UTF8.GetBytes(String.Format("<pkt seq=""{0}"" type=""ACK""/>", SeqNum))
+        SyncLock mStream
+            mStream.Write(Ack, 0, Ack.Length)
+        End SyncLock
+    End Sub
+
+    Private Sub ReadPackets()
+        Dim Pkt As RxPacket = Nothing
+        Try
+            Using Reader As XmlReader = XmlReader.Create(mStream, New XmlReaderSettings With {.ConformanceLevel = ConformanceLevel.Fragment})
+                While Reader.Read()
+                    If Reader.Depth = 0 AndAlso Reader.NodeType = XmlNodeType.Element Then
+                        Pkt = New RxPacket With {.SeqNum = CInt(Reader.GetAttribute("seq")), .Type = Reader.GetAttribute("type"), .Payload = ""}
+                        If Reader.IsEmptyElement Then RaiseEvent DataReceived(Me, Pkt)
+                    ElseIf Reader.Depth = 1 AndAlso (Reader.NodeType = XmlNodeType.Text OrElse Reader.NodeType = XmlNodeType.CDATA) Then
+                        Pkt.Payload &= Reader.Value
+                    ElseIf Reader.Depth = 0 AndAlso Reader.NodeType = XmlNodeType.EndElement Then
+                        RaiseEvent DataReceived(Me, Pkt)
+                    End If
+                End While
+            End Using
+        Catch ex As Exception
+            ' A closed socket or a malformed packet ends the link.
+        End Try
+        RaiseEvent SocketClosed(Me)
     End Sub
 End Class
 

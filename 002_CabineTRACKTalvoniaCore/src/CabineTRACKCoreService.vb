@@ -88,7 +88,7 @@ Public Class CabineTRACKCoreService
         Dim StationName As String = GetRemoteEndpoint()
         ' Starts as ServiceNotFunctional, so any Exit Select path that sets no error of its own
         ' returns that code.
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster
 
@@ -123,7 +123,7 @@ Public Class CabineTRACKCoreService
                 Case Else
                     ' Reached only when the connection could not be opened. For the configured
                     ' connection string, that has also set the shared database status to Closed.
-                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -149,7 +149,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -167,7 +167,7 @@ Public Class CabineTRACKCoreService
                     If Station.IsError Then
                         ' Every lookup failure, including an SQL exception inside
                         ' GetStationMaster, reaches the client as StationNotRegistered.
-                        Response.ErrCode = ErrorCode.NotAuthorized
+                        Response.ErrCode = ErrorCode.StationNotRegistered
                         Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
                         Exit Select
                     End If
@@ -192,7 +192,7 @@ Public Class CabineTRACKCoreService
                         Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
-                        Response.ErrCode = ErrorCode.DatabaseError
+                        Response.ErrCode = ErrorCode.StorageError
                         Response.ErrMsg = My.Resources.CoreMessages.TAG_STORE_ERROR
                     End If
 
@@ -202,7 +202,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientTagObsReceived(Station, TagObs)
 
                 Case Else
-                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -227,7 +227,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -244,7 +244,7 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
                     If Station.IsError Then
-                        Response.ErrCode = ErrorCode.NotAuthorized
+                        Response.ErrCode = ErrorCode.StationNotRegistered
                         Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
                         Exit Select
                     End If
@@ -255,7 +255,7 @@ Public Class CabineTRACKCoreService
                         Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
-                        Response.ErrCode = ErrorCode.DatabaseError
+                        Response.ErrCode = ErrorCode.StorageError
                         Response.ErrMsg = My.Resources.CoreMessages.TAG_STORE_ERROR
                     End If
 
@@ -264,7 +264,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientTagObsReceived(Station, Nothing)
 
                 Case Else
-                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -288,7 +288,7 @@ Public Class CabineTRACKCoreService
         Dim Timer As Stopwatch = Stopwatch.StartNew()
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreAuthResponse = New CoreAuthResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreAuthResponse = New CoreAuthResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster
 
@@ -330,7 +330,7 @@ Public Class CabineTRACKCoreService
                     RaiseEvent ClientConnectionChanged(Station, Station.IsError = False)
 
                 Case Else
-                    Response.SetError(ErrorCode.DatabaseError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
@@ -353,7 +353,7 @@ Public Class CabineTRACKCoreService
     Public Function StationLogOff() As CoreResponse Implements ICoreService.StationLogOff
 
         Dim StationName As String = GetRemoteEndpoint()
-        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Response As CoreResponse = New CoreResponse(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
 
         Dim Station As StationMaster = Nothing
 
@@ -397,7 +397,7 @@ Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function GetStationMaster(ByVal Con As SqlConnection, ByVal StationName As String) As StationMaster
 
-        Dim Result As StationMaster = New StationMaster(ErrorCode.ServerFault, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
+        Dim Result As StationMaster = New StationMaster(ErrorCode.ServiceNotFunctional, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
         Try
             Using Cmd As SqlCommand = Con.CreateCommand
                 Cmd.CommandText = My.Resources.SQL.UI_PKG_GETSTATIONINFO
@@ -414,13 +414,13 @@ Public Class CabineTRACKCoreService
                     Else
                         ' The station name and system name are passed as format arguments for the
                         ' message.
-                        Result.SetError(ErrorCode.NotAuthorized, String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME))
+                        Result.SetError(ErrorCode.StationNotRegistered, String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME))
                     End If
                 End Using
             End Using
         Catch ex As Exception
             Log(LogLevel.Error, My.Resources.CoreMessages.ERR_GET_STATION_MASTER, ex)
-            Result.SetError(ErrorCode.DatabaseError, ex.Message)
+            Result.SetError(ErrorCode.InvalidSqlOperation, ex.Message)
         End Try
         Return Result
     End Function
@@ -447,7 +447,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_STATION_NAME, SqlDbType.VarChar).Value = TagObs.StationName
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_READER_ID, SqlDbType.Int).Value = TagObs.ReaderId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_ANTENNA, SqlDbType.Int).Value = TagObs.Antenna
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = Val(TagObs.RsnCode)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.TagFormat)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RUN_NUMBER, SqlDbType.VarChar).Value = TagObs.RunNumber
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_WAREHOUSE, SqlDbType.VarChar).Value = TagObs.Warehouse
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_USER_ID, SqlDbType.VarChar).Value = TagObs.UserId
@@ -519,7 +519,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Timestamp = Reader.GetAsDate(My.Resources.SQL.COL_TS_TAG_RECORD_TIME)
 
                                         Case My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC
-                                            TagObs.SetObsType(Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC))
+                                            TagObs.TagDescription = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC)
 
                                         Case My.Resources.SQL.COL_TS_TAG_STATION_NAME
                                             TagObs.StationName = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_STATION_NAME)
@@ -531,7 +531,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Antenna = Reader.GetAsInteger(My.Resources.SQL.COL_TS_TAG_ANTENNA)
 
                                         Case My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC
-                                            TagObs.RsnCode = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC)
+                                            TagObs.TagFormat = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC)
 
                                         Case My.Resources.SQL.COL_TS_TAG_RUN_NUMBER
                                             TagObs.RunNumber = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_RUN_NUMBER)

@@ -30,6 +30,7 @@ Public Class ServiceTests
         Dim log As String = EventLogText(folder)
         Assert.Contains("Service starting", log)
         Assert.Contains("Service stopping", log)
+        Directory.Delete(folder, True)
     End Sub
 
     <Fact>
@@ -47,6 +48,7 @@ Public Class ServiceTests
         Assert.Single(aside)
         Assert.Equal("not a settings file", File.ReadAllText(aside(0)))
         Assert.Contains("ListenPort", File.ReadAllText(SettingsFile(folder)))
+        Directory.Delete(folder, True)
     End Sub
 
     Private Shared Function NewFolder() As String

@@ -23,10 +23,10 @@ Public Class CabineTRACKCoreService
 
 
     ''' <summary>
-    ''' Shared by every service instance. It starts Stopped, so the first successful open against
-    ''' the configured connection string raises DBConnectionStateChange with Running.
+    ''' Shared by every service instance. It starts Closed, so the first successful open against
+    ''' the configured connection string raises DBConnectionStateChange with Open.
     ''' </summary>
-    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(ServiceStatus.ServiceState.Stopped)
+    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(Nothing, ServiceStatus.ServiceState.Closed, Nothing)
 
 
     ''' <summary>
@@ -58,6 +58,12 @@ Public Class CabineTRACKCoreService
     ''' </summary>
     ''' <remarks></remarks>
     Public Shared Event DBConnectionStateChange As ServiceStateChangedDelegate
+
+    ''' <summary>
+    ''' Calling it runs the shared initialisers, so the shared status exists before any call.
+    ''' </summary>
+    Public Shared Sub Initialize()
+    End Sub
 
     ''' <summary>
     ''' Returns the version of the service
@@ -108,7 +114,7 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
 
-                    Response.SetSuccess()
+                    Response.ClearError()
                     ' Station status is not stored anywhere; it reaches listeners only through
                     ' this event. Shared event handlers run synchronously on this request thread
                     ' while Conn is still open, and an exception from a handler fails the call.
@@ -116,7 +122,7 @@ Public Class CabineTRACKCoreService
 
                 Case Else
                     ' Reached only when the connection could not be opened. For the configured
-                    ' connection string, that has also set the shared database status to Stopped.
+                    ' connection string, that has also set the shared database status to Closed.
                     Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
@@ -170,7 +176,7 @@ Public Class CabineTRACKCoreService
                     ' saving. This changes the caller's object, which is also what listeners
                     ' receive.
                     If String.IsNullOrWhiteSpace(TagObs.Warehouse) Then
-                        TagObs.Warehouse = App.Configuration.Warehouse
+                        TagObs.Warehouse = App.Configuration.DefaultWareHouse
                     End If
 
                     ' A non-blank alias replaces the registered name as the stored station name.
@@ -183,7 +189,7 @@ Public Class CabineTRACKCoreService
                     ' during the save. It returns False both for a procedure error and for an
                     ' unreachable database.
                     If SaveTagObservation(TagObs) Then
-                        Response.ErrCode = ErrorCode.NoError
+                        Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
                         Response.ErrCode = ErrorCode.StorageError
@@ -246,7 +252,7 @@ Public Class CabineTRACKCoreService
                     ' Stored as received: unlike tag observations, no warehouse default or station
                     ' name is applied.
                     If SaveRunVerification(RunVer) Then
-                        Response.ErrCode = ErrorCode.NoError
+                        Response.ErrCode = ErrorCode.Success
                         Response.ErrMsg = Nothing
                     Else
                         Response.ErrCode = ErrorCode.StorageError
@@ -306,7 +312,7 @@ Public Class CabineTRACKCoreService
 
                         ' The token set below is a new GUID on each logon; nothing in this class
                         ' stores or checks it.
-                        Response.SetSuccess()
+                        Response.ClearError()
 
                         ' Auth Token is basically just a GUID. In the future, we may need to
                         ' do something with license codes, and we may want a way for the client
@@ -370,7 +376,7 @@ Public Class CabineTRACKCoreService
 
                     ' Logoff changes nothing in the database; success only means the station is
                     ' registered.
-                    Response.SetSuccess()
+                    Response.ClearError()
 
             End Select
         End Using
@@ -399,7 +405,7 @@ Public Class CabineTRACKCoreService
                 Using Reader As SqlDataReader = Cmd.ExecuteReader
                     ' Only the first matching row is used; any further rows are ignored.
                     If Reader.Read Then
-                        Result.SetSuccess()
+                        Result.ClearError()
                         Result.Name = Reader.GetAsString(My.Resources.SQL.COL_STNUI_NAME)
                         Result.Description = Reader.GetAsString(My.Resources.SQL.COL_STNUI_DESCRIPTION)
                         Result.IPAddress = Reader.GetAsString(My.Resources.SQL.COL_STNUI_IPADDRESS)
@@ -408,7 +414,7 @@ Public Class CabineTRACKCoreService
                     Else
                         ' The station name and system name are passed as format arguments for the
                         ' message.
-                        Result.SetError(ErrorCode.StationNotRegistered, My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
+                        Result.SetError(ErrorCode.StationNotRegistered, String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME))
                     End If
                 End Using
             End Using
@@ -436,8 +442,8 @@ Public Class CabineTRACKCoreService
                     Using Cmd As New SqlCommand(My.Resources.SQL.CORE_PKG_INSERTTAG, Conn)
 
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RECORD_TIME, SqlDbType.DateTime).Value = TagObs.Timestamp
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.TagCategory)
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = TagObs.TagData
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.ObsType)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = TagObs.EPCData
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_STATION_NAME, SqlDbType.VarChar).Value = TagObs.StationName
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_READER_ID, SqlDbType.Int).Value = TagObs.ReaderId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_ANTENNA, SqlDbType.Int).Value = TagObs.Antenna
@@ -595,7 +601,7 @@ Public Class CabineTRACKCoreService
 
     ''' <summary>
     ''' Marks a tag record processed, taking the processed time from this server's clock, not the
-    ''' database's. Success means the procedure returned ErrorCode.NoError.
+    ''' database's. Success means the procedure returned ErrorCode.Success.
     ''' </summary>
     Friend Shared Function UpdateRecordFlag(ByVal RecordId As Long, ByVal PostCode As Integer) As Boolean
 
@@ -613,7 +619,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -649,7 +655,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -836,7 +842,7 @@ Public Class CabineTRACKCoreService
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
                         Cmd.ExecuteNonQuery()
 
-                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.NoError
+                        bResult = Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = ErrorCode.Success
 
                     End Using
 
@@ -1056,15 +1062,15 @@ Public Class CabineTRACKCoreService
     ''' state changes.
     ''' </summary>
     Private Shared Sub SetServiceStatus(ByVal S As ServiceStatus, ByVal Connected As Boolean, ByVal Message As String)
-        Dim ss As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Stopped
+        Dim ss As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Closed
         S.ErrMsg = Message
         If Connected Then
-            ss = ServiceStatus.ServiceState.Running
+            ss = ServiceStatus.ServiceState.Open
         Else
-            ss = ServiceStatus.ServiceState.Stopped
+            ss = ServiceStatus.ServiceState.Closed
         End If
 
-        ' The event fires only when the state flips between Running and Stopped, so repeated
+        ' The event fires only when the state flips between Open and Closed, so repeated
         ' failures raise it once. ErrMsg is still overwritten on every call, and with the shown
         ' callers it becomes empty after a success.
         If S.State <> ss Then
@@ -1094,10 +1100,10 @@ Public Class CabineTRACKCoreService
 
         End Try
 
-        ' Only a connection opened with exactly App.Configuration.ConnectionString updates the
+        ' Only a connection opened with exactly the configured connection string updates the
         ' shared database status. A test against any other string leaves the status alone and
         ' raises no DBConnectionStateChange.
-        If Conn.ConnectionString = App.Configuration.ConnectionString Then
+        If Conn.ConnectionString = StoragePaths.GetSqlConnectionString() Then
             SetServiceStatus(CoreServiceStatus, Result, ErrMsg)
         End If
 
@@ -1144,4 +1150,35 @@ Public Class CabineTRACKCoreService
     Public Delegate Sub ClientTagObsReceivedDelegate(ByVal StnMaster As StationMaster, ByVal TagObs As TagObservation)
 
 End Class
+End Namespace
+
+Namespace CabineTRACK.Talvonia.Core
+''' <summary>
+''' Reads a column by name; a NULL gives the type's default (Nothing for a String).
+''' </summary>
+Public Module DataReaderColumns
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsString(ByVal Reader As IDataRecord, ByVal Name As String) As String
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), Nothing, CStr(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsInteger(ByVal Reader As IDataRecord, ByVal Name As String) As Integer
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), 0, CInt(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsLong(ByVal Reader As IDataRecord, ByVal Name As String) As Long
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), 0L, CLng(Value))
+    End Function
+
+    <Runtime.CompilerServices.Extension()>
+    Public Function GetAsDate(ByVal Reader As IDataRecord, ByVal Name As String) As Date
+        Dim Value As Object = Reader(Name)
+        Return If(IsDBNull(Value), Date.MinValue, CDate(Value))
+    End Function
+End Module
 End Namespace

@@ -45,13 +45,13 @@ Namespace Westwind.Utilities.Configuration
 
         ''' <summary>
         ''' Sets Config's properties from the section's values (a value that does not convert is
-        ''' skipped); a missing or unreadable file or section is written from Config's current values.
+        ''' skipped); a missing file or section is written from Config's current values.
         ''' </summary>
         Public Function Read(Config As AppConfiguration) As Boolean Implements IConfigurationProvider.Read
             Dim Section As XElement = Nothing
             Try
                 Section = XDocument.Load(ConfigurationFile).Root.Element(ConfigurationSection)
-            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is XmlException
+            Catch ex As Exception When TypeOf ex Is IOException
             End Try
             If Section Is Nothing Then Return Write(Config)
             For Each Item As XElement In Section.Elements("add")

@@ -3,6 +3,8 @@
 ' and runs their batches and sp_executesql calls on one SQLite file per database (the connection's
 ' Initial Catalog) through Mono.Data.Sqlite. Settings: appSettings of SqlServerStandIn.exe.config
 ' (Port, DataFolder, User, Password). Start: mono SqlServerStandIn.exe
+' Like SQL Server's sqlcmd, "-d <database> -i <file>" or "-d <database> -Q <T-SQL>" instead runs that
+' batch on the database, prints the rows it returns and ends (exit code 1 after an error).
 
 ''' <summary>The stand-in's settings, from its app.config.</summary>
 Friend Class StandInSettings
@@ -24,8 +26,9 @@ End Class
 
 Module Program
 
-    Sub Main()
+    Function Main(args As String()) As Integer
         Dim settings = StandInSettings.Load()
+        If args.Length > 0 Then Return RunBatch(settings, args)
         Dim listener As New TcpListener(IPAddress.Loopback, settings.Port)
         listener.Start()
         Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:{0}; databases in {1}", settings.Port, settings.DataFolder)
@@ -38,6 +41,24 @@ Module Program
             Dim worker As New Thread(AddressOf connection.Run) With {.IsBackground = True}
             worker.Start()
         Loop
-    End Sub
+    End Function
+
+    Private Function RunBatch(settings As StandInSettings, args As String()) As Integer
+        Dim opt = Function(name As String) If(Array.IndexOf(args, name) >= 0 AndAlso Array.IndexOf(args, name) + 1 < args.Length, args(Array.IndexOf(args, name) + 1), Nothing)
+        Dim sql = If(opt("-Q"), File.ReadAllText(opt("-i")))
+        Directory.CreateDirectory(settings.DataFolder)
+        Using session As New SqlSession(Path.Combine(settings.DataFolder, If(opt("-d"), "master") & ".sqlite"))
+            Dim o = session.Run(sql, New Dictionary(Of String, Object))
+            For Each rs In o.Items.OfType(Of ResultSet)()
+                Console.WriteLine(String.Join(vbTab, rs.Columns.Select(Function(c) c.Name)))
+                For Each row In rs.Rows
+                    Console.WriteLine(String.Join(vbTab, row.Select(Function(v) Convert.ToString(v, CultureInfo.InvariantCulture))))
+                Next
+            Next
+            If o.Error Is Nothing Then Return 0
+            Console.Error.WriteLine("Msg {0}: {1}", o.Error.Number, o.Error.Message)
+            Return 1
+        End Using
+    End Function
 
 End Module

@@ -4,6 +4,8 @@
 ' against the settings, takes MARS (SMP session headers) when the client asks for it, runs SQL batches,
 ' sp_executesql RPCs and transaction requests through SqlSession, and answers with the tokens SqlClient
 ' reads: ENVCHANGE, LOGINACK, COLMETADATA, ROW, RETURNSTATUS, RETURNVALUE, ERROR, DONE/DONEPROC/DONEINPROC.
+' As SQL Server, it refuses an sp_executesql parameter sent as "default" (SqlClient's form of a Value of
+' Nothing, not DBNull) with error 8178.
 
 Friend Class TdsConnection
 
@@ -232,6 +234,11 @@ Friend Class TdsConnection
         Dim vars As New Dictionary(Of String, Object)
         For Each p In params.Skip(2)
             vars(p.Key) = p.Value
+            If Not p.Supplied Then ' SqlClient sends a parameter whose Value is Nothing (not DBNull) as "default"
+                w.ErrorToken(8178, 1, 16, "The parameterized query expects the parameter '" & p.Name & "', which was not supplied.")
+                w.Done(&HFE, 2, 0, 0)
+                Return
+            End If
         Next
         Dim noCount = Session.NoCount ' SET options inside sp_executesql end with it
         Dim outcome = Session.Run(If(params.Count > 0, CStr(params(0).Value), ""), vars)
@@ -385,7 +392,7 @@ Friend Class TdsConnection
     End Class
 
     ''' <summary>
-    ''' One RPC parameter: its name, whether it is OUTPUT, its value and the kind it goes back as. SqlClient
+    ''' One RPC parameter: its name, whether it is OUTPUT, whether it has a value (not "default"), its value and the kind it goes back as. SqlClient
     ''' sends the nullable types: INTN, BITN, FLTN, DATETIMN, DECIMALN, DATE, DATETIME2, (N)(VAR)CHAR,
     ''' VARBINARY and, for a statement over 4000 characters, NTEXT.
     ''' </summary>
@@ -393,6 +400,7 @@ Friend Class TdsConnection
         Public Name As String
         Public Key As String  ' the variable's name as SqlSession keeps it: lower case, without @
         Public Output As Boolean
+        Public Supplied As Boolean
         Public Value As Object
         Public Kind As ColKind
         Public Precision As Byte = 38
@@ -401,7 +409,9 @@ Friend Class TdsConnection
         Public Shared Function Read(r As PayloadReader) As RpcParam
             Dim p As New RpcParam With {.Name = r.BVar()}
             p.Key = p.Name.TrimStart("@"c).ToLowerInvariant()
-            p.Output = (r.B() And 1) <> 0
+            Dim status = r.B()
+            p.Output = (status And 1) <> 0
+            p.Supplied = (status And 2) = 0
             Dim type = r.B()
             Dim raw As Byte()
             Select Case type

@@ -165,10 +165,9 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
                     If Station.IsError Then
-                        ' Every lookup failure, including an SQL exception inside
-                        ' GetStationMaster, reaches the client as StationNotRegistered.
-                        Response.ErrCode = ErrorCode.StationNotRegistered
-                        Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
+                        ' The lookup's own code: StationNotRegistered, or InvalidSqlOperation
+                        ' when the query failed.
+                        Response.SetError(Station.ErrCode, Station.ErrMsg)
                         Exit Select
                     End If
 
@@ -244,8 +243,7 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
                     If Station.IsError Then
-                        Response.ErrCode = ErrorCode.StationNotRegistered
-                        Response.ErrMsg = String.Format(My.Resources.CoreMessages.STATION_NOT_REGISTERED, StationName, My.Resources.General.SYSTEM_NAME)
+                        Response.SetError(Station.ErrCode, Station.ErrMsg)
                         Exit Select
                     End If
 
@@ -368,9 +366,8 @@ Public Class CabineTRACKCoreService
                         Exit Select
                     End If
                     If Station.IsError Then
-                        ' An unregistered station still gets the default ServiceNotFunctional
-                        ' response.
                         Log(LogLevel.Error, My.Resources.CoreMessages.LOGOFF_FAIL_STATION_NOT_REGISTERED)
+                        Response.SetError(Station.ErrCode, Station.ErrMsg)
                         Exit Select
                     End If
 
@@ -378,11 +375,13 @@ Public Class CabineTRACKCoreService
                     ' registered.
                     Response.ClearError()
 
+                Case Else
+                    Response.SetError(ErrorCode.WebServiceError, My.Resources.CoreMessages.SERVICE_NOT_FUNCTIONAL)
             End Select
         End Using
 
-        ' Raise Connection Status Event
-        RaiseEvent ClientConnectionChanged(Station, False)
+        ' Raise Connection Status Event (there is no station to tell of when the database is down)
+        If Station IsNot Nothing Then RaiseEvent ClientConnectionChanged(Station, False)
 
         Response.CurrentTime = Date.Now
 
@@ -443,14 +442,14 @@ Public Class CabineTRACKCoreService
 
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RECORD_TIME, SqlDbType.DateTime).Value = TagObs.Timestamp
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.ObsType)
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = TagObs.EPCData
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_DATA, SqlDbType.VarChar).Value = If(CObj(TagObs.EPCData), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_STATION_NAME, SqlDbType.VarChar).Value = TagObs.StationName
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_READER_ID, SqlDbType.Int).Value = TagObs.ReaderId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_ANTENNA, SqlDbType.Int).Value = TagObs.Antenna
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = CInt(TagObs.TagFormat)
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RUN_NUMBER, SqlDbType.VarChar).Value = TagObs.RunNumber
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_LOCATION_CATEGORY_ID, SqlDbType.Int).Value = AscW(TagObs.RsnCode)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_RUN_NUMBER, SqlDbType.VarChar).Value = If(CObj(TagObs.RunNumber), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_WAREHOUSE, SqlDbType.VarChar).Value = TagObs.Warehouse
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_USER_ID, SqlDbType.VarChar).Value = TagObs.UserId
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_USER_ID, SqlDbType.VarChar).Value = If(CObj(TagObs.UserId), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_TS_TAG_POSTCODE, SqlDbType.Int).Value = TagObs.PostCode
                         ' The procedure's return code is the only success signal; affected rows
                         ' are not checked.
@@ -519,7 +518,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Timestamp = Reader.GetAsDate(My.Resources.SQL.COL_TS_TAG_RECORD_TIME)
 
                                         Case My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC
-                                            TagObs.TagDescription = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC)
+                                            TagObs.ObsType = Reader.GetAsInteger(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC)
 
                                         Case My.Resources.SQL.COL_TS_TAG_STATION_NAME
                                             TagObs.StationName = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_STATION_NAME)
@@ -531,7 +530,7 @@ Public Class CabineTRACKCoreService
                                             TagObs.Antenna = Reader.GetAsInteger(My.Resources.SQL.COL_TS_TAG_ANTENNA)
 
                                         Case My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC
-                                            TagObs.TagFormat = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC)
+                                            TagObs.RsnCode = CChar(Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_LOCATION_CATEGORY_DESC))
 
                                         Case My.Resources.SQL.COL_TS_TAG_RUN_NUMBER
                                             TagObs.RunNumber = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_RUN_NUMBER)
@@ -686,8 +685,8 @@ Public Class CabineTRACKCoreService
                     Using Cmd As New SqlCommand(My.Resources.SQL.CORE_PKG_INSERTRUNVERIFY, Conn)
 
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_CRE_TIME, SqlDbType.DateTime).Value = RunVer.CreateDate
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_WAREHOUSE, SqlDbType.VarChar).Value = RunVer.Warehouse
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_RUN_NUMBER, SqlDbType.VarChar).Value = RunVer.RunNumber
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_WAREHOUSE, SqlDbType.VarChar).Value = If(CObj(RunVer.Warehouse), DBNull.Value)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_RUN_NUMBER, SqlDbType.VarChar).Value = If(CObj(RunVer.RunNumber), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_RUN_QTY, SqlDbType.Int).Value = RunVer.RunQty
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_NUMBER_GOOD, SqlDbType.Int).Value = RunVer.NumberGood
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RUN_VERIFY_NUMBER_BAD, SqlDbType.Int).Value = RunVer.NumberBad
@@ -937,12 +936,12 @@ Public Class CabineTRACKCoreService
                 Try
                     Using Cmd As SqlCommand = Conn.CreateCommand
                         Cmd.CommandText = My.Resources.SQL.UI_PKG_UPDATESTATION
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_DESCRIPTION, SqlDbType.VarChar).Value = StnMaster.Description
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_DESCRIPTION, SqlDbType.VarChar).Value = If(CObj(StnMaster.Description), DBNull.Value)
                         ' The station-name parameter carries the IP address. This matches
                         ' GetStationMaster, which looks stations up by the caller's address under
                         ' the same parameter.
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STATION_NAME, SqlDbType.VarChar).Value = StnMaster.IPAddress
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ALIAS, SqlDbType.VarChar).Value = StnMaster.StationAlias
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ALIAS, SqlDbType.VarChar).Value = If(CObj(StnMaster.StationAlias), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ID, SqlDbType.Int).Value = StnMaster.StationId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_NAME, SqlDbType.VarChar).Value = StnMaster.Name
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
@@ -977,11 +976,11 @@ Public Class CabineTRACKCoreService
                 Try
                     Using Cmd As New SqlCommand(My.Resources.SQL.UI_PKG_INSERTSTATION, Conn)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_NAME, SqlDbType.VarChar).Value = StnMaster.Name
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_DESCRIPTION, SqlDbType.VarChar).Value = StnMaster.Description
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_DESCRIPTION, SqlDbType.VarChar).Value = If(CObj(StnMaster.Description), DBNull.Value)
                         ' As in UpdateStationMaster, the station-name parameter carries the IP
                         ' address.
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STATION_NAME, SqlDbType.VarChar).Value = StnMaster.IPAddress
-                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ALIAS, SqlDbType.VarChar).Value = StnMaster.StationAlias
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ALIAS, SqlDbType.VarChar).Value = If(CObj(StnMaster.StationAlias), DBNull.Value)
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_ID, SqlDbType.Int).Value = StnMaster.StationId
                         Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
 
@@ -1088,6 +1087,12 @@ Public Class CabineTRACKCoreService
 
         Dim Result As Boolean = False
 
+        ' Only a connection with exactly the configured connection string updates the shared
+        ' database status. A test against any other string leaves the status alone and raises no
+        ' DBConnectionStateChange. It is compared before Open: an open connection's string leaves
+        ' the password out.
+        Dim Configured As Boolean = (Conn.ConnectionString = StoragePaths.GetSqlConnectionString())
+
         Try
             ' Open the connection
             Conn.Open()
@@ -1100,10 +1105,7 @@ Public Class CabineTRACKCoreService
 
         End Try
 
-        ' Only a connection opened with exactly the configured connection string updates the
-        ' shared database status. A test against any other string leaves the status alone and
-        ' raises no DBConnectionStateChange.
-        If Conn.ConnectionString = StoragePaths.GetSqlConnectionString() Then
+        If Configured Then
             SetServiceStatus(CoreServiceStatus, Result, ErrMsg)
         End If
 

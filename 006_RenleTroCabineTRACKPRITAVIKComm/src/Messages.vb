@@ -106,10 +106,6 @@ Public Class TagObservation : Inherits HostMessage
     <DataMember(Order:=8)> Public RsnCode As Char
     <DataMember(Order:=9)> Public UserId As String
 
-    ''' <summary>What the Core's store keeps with an observation besides the contract (not sent).</summary>
-    <Xml.Serialization.XmlIgnore()> Public TagFormat As String
-    <Xml.Serialization.XmlIgnore()> Public TagDescription As String
-
     ''' <summary>Root element names of an observation sent as XML (what XmlSerialize writes) and of a disarm message.</summary>
     Public Const TagName As String = "TagObservation"
     Public Const TagDisarmName As String = "TagDisarm"

@@ -50,9 +50,11 @@ Public Class RFIDExportDBManager
                 shutDownRequested = True
             Else
                 ' While the connection is closed, a pass only tries to reopen it and then waits
-                ' with the previous pass's delay, initially 60 s. No rows are loaded.
+                ' with the previous pass's delay, initially 60 s. No rows are loaded. A failed
+                ' reopen clears the new-observations signal, else the wait would end at once.
                 If (Not DBManager2.IsOpen) Then
                     DBManager2.Open(Singletons.StoragePaths.GetOdbcConnectionString())
+                    If Not DBManager2.IsOpen Then mWaitForNewObservations.Reset()
                 Else
                     '--------------------
                     ' 1. call  code that populates the two record queues

@@ -7,9 +7,9 @@ Public Class DBManager
 
     ''' <summary>
     ''' All clients share this one InstanceContext, so duplex callbacks from the service reach the
-    ''' same CoreUIHandler instance.
+    ''' same CoreUICallbackHandler instance.
     ''' </summary>
-    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUIHandler)
+    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUICallbackHandler)
     Public Shared Function GetStationList() As List(Of StationMaster)
         Dim Item As List(Of StationMaster) = New List(Of StationMaster)
         Dim _Client As CoreUIClient = Nothing
@@ -21,7 +21,7 @@ Public Class DBManager
             _Client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _Client.Abort()
+            _Client?.Abort()
             ' On failure this returns Nothing rather than an empty list, so callers can tell a
             ' failed fetch from a list with no stations.
             Item = Nothing
@@ -40,7 +40,7 @@ Public Class DBManager
             Result = _client.UpdateStation(StnInfo)
             _client.Close()
         Catch ex As Exception
-            _client.Abort()
+            _client?.Abort()
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortAndReinstantiate()
         End Try
@@ -61,7 +61,7 @@ Public Class DBManager
             _client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client.Abort()
+            _client?.Abort()
             AbortAndReinstantiate()
         End Try
 
@@ -78,11 +78,20 @@ Public Class DBManager
             _client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client.Abort()
+            _client?.Abort()
             AbortAndReinstantiate()
         End Try
         Return Result
     End Function
+
+    ''' <summary>
+    ''' After a failed call the shared callback context is dropped and a new one made for the next
+    ''' call.
+    ''' </summary>
+    Private Shared Sub AbortAndReinstantiate()
+        DataSource.Abort()
+        DataSource = New InstanceContext(New CoreUICallbackHandler)
+    End Sub
 
     Public Shared Function AddStation(ByVal StnInfo As StationMaster, ByVal SeqNum As Integer) As Boolean
 

@@ -32,7 +32,7 @@ Public Class frmMain
 
 #Region "Private state variables"
 
-    Private _mtstsMinToSysTrayStatus As Boolean = True
+    Private _mtstsMinToSysTrayStatus As Boolean = False
 
 #End Region 'Private state variables
 
@@ -49,6 +49,19 @@ Public Class frmMain
 #End Region 'Private declarations (constants, state variables, instances,...)
 
 #Region "Overloads..."
+
+    ''' <summary>
+    ''' The window comes back as it was saved, then the application starts and connects.
+    ''' </summary>
+    Protected Overrides Sub OnLoad(e As EventArgs)
+
+        MyBase.OnLoad(e)
+
+        dgvStationStatus.Rows.Clear()
+        RestoreWindowState()
+        InitApplication()
+
+    End Sub
 
     Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
 
@@ -156,9 +169,9 @@ Public Class frmMain
 
             If ces.StationCOntrolAdded Then
 
-                _cucCoreUIClientCOntrol.AddStationControl()
+                _cucCoreUIClientCOntrol.UpdateStationList()
                 ' Refreshing every station adds rows for any new ones and redraws the rest.
-                For Each sci As StationInfo In _cucCoreUIClientCOntrol.Stations
+                For Each sci As StationInfo In _cucCoreUIClientCOntrol.GetAllStations()
 
                     RefreshDisplayedStationFromSource(sci)
 
@@ -185,8 +198,9 @@ Public Class frmMain
             End Select
 
             ' The whole initialization runs again after the options dialog, whatever its result.
-            ' This rebuilds the logger, the tray manager and the client control from the current
-            ' settings.
+            ' The old client is stopped and its handlers removed first; the logger and the client
+            ' control are then rebuilt from the current settings.
+            ReleaseAppResources()
             InitApplication()
 
         End Using
@@ -248,7 +262,7 @@ Public Class frmMain
 
             Dim ipAddress As String = dgvStationStatus.CurrentCell.Value.ToString()
             If Regex.IsMatch(ipAddress, "^" & IP_ADDRESS_PATTERN & "$") Then
-                Process.Start("", ipAddress & "")
+                Process.Start("http://" & ipAddress & "/")
             End If
 
         End If
@@ -287,19 +301,19 @@ Public Class frmMain
                 ' Each event type maps to one grid operation. Unlisted types are ignored.
                 Select Case type
 
-                    Case StationEventType.[New]
+                    Case StationEventType.ADD_STATION
                         AddNewStationToGrid(info)
 
-                    Case StationEventType.StatusChanged
+                    Case StationEventType.UPDATE_CONNECTION_STATUS
                         UpdateStationState(info)
 
-                    Case StationEventType.Refreshed
+                    Case StationEventType.UPDATE_STATION
                         RefreshDisplayedStationFromSource(info)
 
-                    Case StationEventType.Removed
+                    Case StationEventType.REMOVE_STATION
                         RemoveStationFromGrid(info)
 
-                    Case StationEventType.Updated
+                    Case StationEventType.UPDATE_STATION_STATUS
                         UpdateStationControl(info)
 
                 End Select
@@ -382,7 +396,7 @@ Public Class frmMain
             mnuToolsEditStations.Enabled = True
 
             'show the current state of the services...
-            Dim services As List(Of ServiceStatus) = _cucCoreUIClientCOntrol.Services
+            Dim services As List(Of ServiceStatus) = _cucCoreUIClientCOntrol.GetServiceStatuses()
             ' The services list may be Nothing, and then no database labels are updated here.
             If services IsNot Nothing Then
                 For Each sst As ServiceStatus In services
@@ -391,7 +405,7 @@ Public Class frmMain
             End If
 
             'show the current stations...
-            Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.Stations
+            Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
             For Each sci As StationInfo In stations
                 RefreshDisplayedStationFromSource(sci)
             Next
@@ -401,8 +415,8 @@ Public Class frmMain
             mnuToolsEditStations.Enabled = False
             dgvStationStatus.Rows.Clear()
             SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-            SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.[OFF])
-            SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.[OFF])
+            SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
+            SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
 
         End If
 
@@ -438,27 +452,27 @@ Public Class frmMain
 
         'show the initial (off-line) status...
         SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.[OFF])
-        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.[OFF])
+        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
+        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
 
         ' Prepare the system tray manager...
-        _mtstmMinToSysTrayMgr = New MinToSysTrayMgr(Me)
+        If _mtstmMinToSysTrayMgr Is Nothing Then _mtstmMinToSysTrayMgr = New MinToSysTrayMgr(Me)
         ' The manager takes its first state from the checkbox, not from the backing field.
         _mtstmMinToSysTrayMgr.Enabled = chkMinimizeToSysTray.Checked
 
         'read services and start connection...
-        _cucCoreUIClientCOntrol = CoreUIClientControl.Create(App.Configuration.CoreUIClientSettings)
+        _cucCoreUIClientCOntrol = New CoreUIClientControl(App.Configuration.CoreUIClientSettings)
         AddHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
 
         'get any station updates...
-        AddHandler CoreUIClientControl.StationChanged, AddressOf cServer_TrackingStationChanged
+        AddHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
 
         'get any service state changes...
-        AddHandler CoreUIClientControl.ServiceStateChanged, AddressOf sClient_ServiceStateChanged
+        AddHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf sClient_ServiceStateChanged
 
-        ' Connect is called only after all handlers are attached, so the first connection and
+        ' Start is called only after all handlers are attached, so the first connection and
         ' station events reach this form.
-        Me._cucCoreUIClientCOntrol.Connect()
+        Me._cucCoreUIClientCOntrol.Start()
 
     End Sub
 
@@ -472,12 +486,12 @@ Public Class frmMain
         If _cucCoreUIClientCOntrol IsNot Nothing Then
 
             RemoveHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
-            RemoveHandler CoreUIClientControl.StationChanged, AddressOf cServer_TrackingStationChanged
-            RemoveHandler CoreUIClientControl.ServiceStateChanged, AddressOf sClient_ServiceStateChanged
+            RemoveHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
+            RemoveHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf sClient_ServiceStateChanged
 
         End If
 
-        RunThreads(ThreadingModels.COMPLETE_THREADS_REQUEST, _cucCoreUIClientCOntrol)
+        ThreadManager.ShutdownThreads(3000, _cucCoreUIClientCOntrol)
 
         'write final log and shutdown application...
         Logger.LogInfoMessage(
@@ -507,9 +521,9 @@ Public Class frmMain
 
         Me.SuspendLayout()
 
-        ' Only the ON state counts as on-line, and every other state is shown as OFF-LINE.
+        ' Only the Open state counts as on-line, and every other state is shown as OFF-LINE.
         ' Disabling the label greys it.
-        If State = ServiceStatus.ServiceState.[ON] Then
+        If State = ServiceStatus.ServiceState.Open Then
             cbox.Text = String.Format("{0}: ON-LINE", Name)
             cbox.ForeColor = Color.Black
             cbox.BackColor = Color.LimeGreen
@@ -578,6 +592,8 @@ Public Class frmMain
 
         Dim blOptimized As Boolean = App.Configuration.WindowStateOptimization
 
+        App.Configuration.Write()
+
     End Sub
 
 #End Region 'Set Window State
@@ -641,7 +657,7 @@ Public Class frmMain
     ''' </summary>
     Private Sub RefreshDisplayedStationFromSource(info As StationInfo)
 
-        Dim row As DataGridViewRow = FindStationRow(info.StnName)
+        Dim row As DataGridViewRow = FindStationRow(info.Name)
         If row IsNot Nothing Then
             DisplayStationInfo(row, info)
             Return
@@ -653,7 +669,7 @@ Public Class frmMain
 
     Private Sub RemoveStationFromGrid(info As StationInfo)
 
-        Dim row As DataGridViewRow = FindStationRow(info.StnName)
+        Dim row As DataGridViewRow = FindStationRow(info.Name)
         If row IsNot Nothing Then
             dgvStationStatus.Rows.Remove(row)
         End If
@@ -665,11 +681,11 @@ Public Class frmMain
     ''' </summary>
     Private Sub UpdateStationState(info As StationInfo)
 
-        Dim row As DataGridViewRow = FindStationRow(info.StnName)
+        Dim row As DataGridViewRow = FindStationRow(info.Name)
         If row IsNot Nothing Then
 
             DisplayTrackingStatus(row, info)
-            If info.IsConnected Then
+            If info.IsOnLine Then
                 DisplayStationStatus(row, info.StnStatus)
                 Return
             End If
@@ -686,7 +702,7 @@ Public Class frmMain
     ''' </summary>
     Private Sub UpdateStationControl(info As StationInfo)
 
-        Dim row As DataGridViewRow = FindStationRow(info.StnName)
+        Dim row As DataGridViewRow = FindStationRow(info.Name)
         If row IsNot Nothing Then
             DisplayStationDefs(row, info.StnMaster)
             DisplayStationStatus(row, info.StnStatus)
@@ -804,7 +820,7 @@ Public Class frmMain
 
         DisplayStationDefs(row, info.StnMaster)
         DisplayTrackingStatus(row, info)
-        If info.IsConnected Then
+        If info.IsOnLine Then
             DisplayStationStatus(row, info.StnStatus)
             Return
         End If
@@ -852,7 +868,7 @@ Public Class frmMain
 
         Me.SuspendLayout()
 
-        If info.IsConnected Then
+        If info.IsOnLine Then
             ' The cell has no text, so green or red is the only sign of the connection state.
             SetCell(row.Cells(IP_STATUS_COL_IDX), "", Color.Black, Color.LimeGreen)
         Else

@@ -1,0 +1,26 @@
+Option Strict On
+Option Explicit On
+
+' The application framework's settings part (normally generated from Application.myapp):
+' main form frmMain, the program ends once the main form closes, My.Settings saved on exit.
+Namespace My
+
+    Partial Friend Class MyApplication
+
+        <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
+        Public Sub New()
+            MyBase.New(Global.Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+            Me.IsSingleInstance = False
+            Me.EnableVisualStyles = True
+            Me.SaveMySettingsOnExit = True
+            Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
+        Protected Overrides Sub OnCreateMainForm()
+            Me.MainForm = Global.CabineTRACK.Talvonia.CoreUI.frmMain
+        End Sub
+
+    End Class
+
+End Namespace

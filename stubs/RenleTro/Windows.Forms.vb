@@ -8,8 +8,8 @@ Namespace RenleTro.Windows.Forms
 
     ''' <summary>
     ''' Checks the text of the controls added to it, each by its own rule, as the text changes. A
-    ''' control whose text breaks its rule gets an error mark beside it; ControlValidated then tells
-    ''' whether all the added controls are valid.
+    ''' control whose text breaks its rule gets an error mark beside it. ControlValidated, raised when
+    ''' a control is added and when its text changes, tells whether all the added controls are valid.
     ''' </summary>
     Public Class FormValidator
         Public Event ControlValidated(Ctrl As Control, IsValid As Boolean)
@@ -71,6 +71,7 @@ Namespace RenleTro.Windows.Forms
             mRules(Ctrl) = Rule
             Ctrl.Text = If(Value, "")
             AddHandler Ctrl.TextChanged, AddressOf Ctrl_TextChanged
+            RaiseEvent ControlValidated(Ctrl, IsValid)
         End Sub
 
         Private Sub Ctrl_TextChanged(sender As Object, e As EventArgs)

@@ -21,7 +21,7 @@ Public Class DBManager
             _Client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _Client?.Abort()
+            AbortClient(_Client)
             ' On failure this returns Nothing rather than an empty list, so callers can tell a
             ' failed fetch from a list with no stations.
             Item = Nothing
@@ -40,7 +40,7 @@ Public Class DBManager
             Result = _client.UpdateStation(StnInfo)
             _client.Close()
         Catch ex As Exception
-            _client?.Abort()
+            AbortClient(_client)
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortAndReinstantiate()
         End Try
@@ -61,7 +61,7 @@ Public Class DBManager
             _client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client?.Abort()
+            AbortClient(_client)
             AbortAndReinstantiate()
         End Try
 
@@ -78,7 +78,7 @@ Public Class DBManager
             _client.Close()
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client?.Abort()
+            AbortClient(_client)
             AbortAndReinstantiate()
         End Try
         Return Result
@@ -91,6 +91,17 @@ Public Class DBManager
     Private Shared Sub AbortAndReinstantiate()
         DataSource.Abort()
         DataSource = New InstanceContext(New CoreUICallbackHandler)
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono, Abort on a client whose channel could not be made tries to make it again and
+    ''' throws; the client is dropped either way.
+    ''' </summary>
+    Private Shared Sub AbortClient(Client As CoreUIClient)
+        Try
+            Client?.Abort()
+        Catch ex As Exception
+        End Try
     End Sub
 
     Public Shared Function AddStation(ByVal StnInfo As StationMaster, ByVal SeqNum As Integer) As Boolean

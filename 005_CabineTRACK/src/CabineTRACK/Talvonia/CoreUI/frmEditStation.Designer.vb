@@ -196,7 +196,7 @@ Partial Class frmEditStation
                 Me.Label3.Name = "Label3"
                 Me.Label3.Size = New System.Drawing.Size(111, 22)
                 Me.Label3.TabIndex = 6
-                Me.Label3.Text = "Description"
+                Me.Label3.Text = "Alias"
                 '
                 'cbEnableStationAlias
                 '
@@ -236,8 +236,8 @@ Partial Class frmEditStation
                 Me.ControlBox = False
                 Me.Controls.Add(Me.Label6)
                 Me.Controls.Add(Me.txtStationId)
-                Me.Controls.Add(Me.pnlAliasName)
                 Me.Controls.Add(Me.cbEnableStationAlias)
+                Me.Controls.Add(Me.pnlAliasName)
                 Me.Controls.Add(Me.txtDescription)
                 Me.Controls.Add(Me.Label2)
                 Me.Controls.Add(Me.rtxActivationKey)

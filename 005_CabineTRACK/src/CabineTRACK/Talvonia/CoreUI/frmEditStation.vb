@@ -54,8 +54,12 @@ Public Class frmEditStation
             Me.Close()
         End Sub
 
+        ''' <summary>
+        ''' Each validator reports on its own controls, so OK needs the form's and, while the alias
+        ''' is on, the alias's.
+        ''' </summary>
         Private Sub CtrlValidate_CheckValidParam(Ctrl As Control, IsValid As Boolean)
-            btnOK.Enabled = IsValid
+            btnOK.Enabled = mValidator.IsValid AndAlso (mValidatorAliasName Is Nothing OrElse mValidatorAliasName.IsValid)
         End Sub
 
         Private Sub InitializeValidation()
@@ -171,7 +175,7 @@ Public Class frmEditStation
                     ' clash with its own stored IP address.
                     If name <> StnMasterObj.Name Then
                         If IPAddress = StnMasterObj.IPAddress Then
-                            MessageBox.Show($"Service '{IPAddress}' is already attached to Station '{name}'.", "Station Exists", MessageBoxButtons.YesNo, MessageBoxIcon.Error)
+                            MessageBox.Show($"Service '{IPAddress}' is already attached to Station '{StnMasterObj.Name}'.", "Station Exists", MessageBoxButtons.YesNo, MessageBoxIcon.Error)
 
                             Return True
                         End If
@@ -232,6 +236,8 @@ Public Class frmEditStation
                 End If
 
             End If
+
+            CtrlValidate_CheckValidParam(Me.txtStationAliasName, True)
 
         End Sub
 

@@ -28,6 +28,13 @@ Public Class AppConfig
     Private Const cDefaultStationDisplayOrder As String = ""
     Public Property StationDisplayOrder As String
 
+    ''' <summary>
+    ''' The program that opens a station's web page (its address is passed as http://IP/): xdg-open
+    ''' on Linux, e.g. iexplore on Windows. Mono's Process.Start does not open a bare address.
+    ''' </summary>
+    Private Const cDefaultStationPageProgram As String = "xdg-open"
+    Public Property StationPageProgram As String
+
     ' The saved window. The settings file holds values that convert from text, so the bounds are
     ' kept as "X, Y, Width, Height" (empty: none saved) and the window state as its number.
     Private Const cDefaultWindowBounds As String = ""
@@ -65,6 +72,7 @@ Public Class AppConfig
     Public Sub SetDefaults()
         CoreUIClientSettings = cDefaultCoreUIClientSettings
         StationDisplayOrder = cDefaultStationDisplayOrder
+        StationPageProgram = cDefaultStationPageProgram
         WindowBounds = cDefaultWindowBounds
         YourWindowState = cDefaultYourWindowState
         OptionsKeepWindowOnTop = cDefaultOptionsKeepWindowOnTop

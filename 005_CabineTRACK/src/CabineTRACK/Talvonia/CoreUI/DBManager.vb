@@ -14,11 +14,10 @@ Public Class DBManager
         Dim Item As List(Of StationMaster) = New List(Of StationMaster)
         Dim _Client As CoreUIClient = Nothing
         Try
-            ' A new client is opened per call and closed once it returns; on failure it is aborted
-            ' instead, as a faulted channel cannot be closed cleanly.
+            ' A new client is opened per call and dropped once it returns.
             _Client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Item = _Client.GetStationList()
-            _Client.Close()
+            AbortClient(_Client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortClient(_Client)
@@ -38,7 +37,7 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.UpdateStation(StnInfo)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
             AbortClient(_client)
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
@@ -58,7 +57,7 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.InsertStation(StnInfo)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortClient(_client)
@@ -75,7 +74,7 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.DeleteStation(LineNumber)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortClient(_client)
@@ -94,7 +93,9 @@ Public Class DBManager
     End Sub
 
     ''' <summary>
-    ''' Under Mono, Abort on a client whose channel could not be made tries to make it again and
+    ''' The client is aborted, not closed: under Mono, Close on a duplex client waits a minute for the
+    ''' service's end of the session, which never comes, and then throws, after the call itself has
+    ''' completed. Abort on a client whose channel could not be made tries to make it again and
     ''' throws; the client is dropped either way.
     ''' </summary>
     Private Shared Sub AbortClient(Client As CoreUIClient)

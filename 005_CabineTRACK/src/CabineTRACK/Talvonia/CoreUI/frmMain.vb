@@ -262,7 +262,7 @@ Public Class frmMain
 
             Dim ipAddress As String = dgvStationStatus.CurrentCell.Value.ToString()
             If Regex.IsMatch(ipAddress, "^" & IP_ADDRESS_PATTERN & "$") Then
-                Process.Start("http://" & ipAddress & "/")
+                Process.Start(App.Configuration.StationPageProgram, "http://" & ipAddress & "/")
             End If
 
         End If

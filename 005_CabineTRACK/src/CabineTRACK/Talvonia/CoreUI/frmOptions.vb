@@ -21,7 +21,7 @@ Public Class frmOptions
         End If
         cboEndpoint.Text = App.Configuration.CoreUIClientSettings
         cboLogLevel.Items.AddRange([Enum].GetNames(GetType(RenleTro.Logger.LogLevel)))
-        cboLogLevel.Text = My.Settings.LogLevel
+        cboLogLevel.Text = Logger.Parse(My.Settings.LogLevel).ToString()
 
         Dim tlpOptions As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 2, .Padding = New Padding(8)}
         tlpOptions.Controls.AddRange({New Label With {.Text = "Core endpoint", .AutoSize = True}, cboEndpoint,

@@ -7,21 +7,20 @@ Public Class DBManager
 
     ''' <summary>
     ''' All clients share this one InstanceContext, so duplex callbacks from the service reach the
-    ''' same CoreUIHandler instance.
+    ''' same CoreUICallbackHandler instance.
     ''' </summary>
-    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUIHandler)
+    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUICallbackHandler)
     Public Shared Function GetStationList() As List(Of StationMaster)
         Dim Item As List(Of StationMaster) = New List(Of StationMaster)
         Dim _Client As CoreUIClient = Nothing
         Try
-            ' A new client is opened per call and closed once it returns; on failure it is aborted
-            ' instead, as a faulted channel cannot be closed cleanly.
+            ' A new client is opened per call and dropped once it returns.
             _Client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Item = _Client.GetStationList()
-            _Client.Close()
+            AbortClient(_Client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _Client.Abort()
+            AbortClient(_Client)
             ' On failure this returns Nothing rather than an empty list, so callers can tell a
             ' failed fetch from a list with no stations.
             Item = Nothing
@@ -38,9 +37,9 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.UpdateStation(StnInfo)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
-            _client.Abort()
+            AbortClient(_client)
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortAndReinstantiate()
         End Try
@@ -58,10 +57,10 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.InsertStation(StnInfo)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client.Abort()
+            AbortClient(_client)
             AbortAndReinstantiate()
         End Try
 
@@ -75,14 +74,36 @@ Public Class DBManager
         Try
             _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
             Result = _client.DeleteStation(LineNumber)
-            _client.Close()
+            AbortClient(_client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
-            _client.Abort()
+            AbortClient(_client)
             AbortAndReinstantiate()
         End Try
         Return Result
     End Function
+
+    ''' <summary>
+    ''' After a failed call the shared callback context is dropped and a new one made for the next
+    ''' call.
+    ''' </summary>
+    Private Shared Sub AbortAndReinstantiate()
+        DataSource.Abort()
+        DataSource = New InstanceContext(New CoreUICallbackHandler)
+    End Sub
+
+    ''' <summary>
+    ''' The client is aborted, not closed: under Mono, Close on a duplex client waits a minute for the
+    ''' service's end of the session, which never comes, and then throws, after the call itself has
+    ''' completed. Abort on a client whose channel could not be made tries to make it again and
+    ''' throws; the client is dropped either way.
+    ''' </summary>
+    Private Shared Sub AbortClient(Client As CoreUIClient)
+        Try
+            Client?.Abort()
+        Catch ex As Exception
+        End Try
+    End Sub
 
     Public Shared Function AddStation(ByVal StnInfo As StationMaster, ByVal SeqNum As Integer) As Boolean
 

@@ -46,7 +46,7 @@ Public Class SvcMain
 
         NA.Logger.InitializeLogging()
 
-        ' DebugLogging decides whether Debug entries reach the event log; otherwise Info is the
+        ' VerboseLogging decides whether Debug entries reach the event log; otherwise Info is the
         ' lowest level written.
         If App.Configuration.VerboseLogging Then
             NA.Logger.AddLogger(New NA.EventLogLogger(NA.Logger.LogLevel.Debug, EVENTLOGGER_SOURCE, EVENTLOGGER_LOGNAME))

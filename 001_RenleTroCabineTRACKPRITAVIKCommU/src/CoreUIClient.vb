@@ -141,6 +141,10 @@ Public Class CoreUICallbackHandler
     Public Shared Event ServiceStateStateChanged As ServiceStateChangedDelegate
     Public Shared Event StationEvent As StationChangedDelegate
 
+    ''' <summary>The ServiceName of the Core's CabineTRACK database status and of the RFID export's ODBC database status.</summary>
+    Public Const SVC_CABINETRACK_DB As String = "CabineTRACK DB"
+    Public Const SVC_PRITAVIK_DB As String = "PRITAVIK ODBC"
+
     Public Sub ServiceStateChanged(ByVal DBStatus As ServiceStatus) Implements ICoreUIServiceEvents.ServiceStateChanged
         RaiseEvent ServiceStateStateChanged(DBStatus)
     End Sub
@@ -341,8 +345,8 @@ Public Class CoreUIClientControl
                 End If
 
                 ' The version call runs only when the whole wait ends with no event set, so it
-                ' acts as the keep-alive; if it fails, the channel faults and a later pass
-                ' reconnects.
+                ' acts as the keep-alive; if it fails, the Catch below closes the client and a
+                ' later pass reconnects.
                 If (WaitHandle.WaitAny(WaitEvents, CurrentWaitTimeout, False) = WaitHandle.WaitTimeout) Then
 
                     If (IsConnected) Then
@@ -354,6 +358,9 @@ Public Class CoreUIClientControl
             Catch ex As Exception
                 ' Errors are logged and the loop goes on; only the shutdown event ends it.
                 AppLogger.LogMsg(LogLevel.Error, "{0}", ex)
+                ' Under Mono a failed call leaves the channel Opened rather than Faulted, so the
+                ' client is closed here, or IsConnected would stay True with the Core gone.
+                CloseConnection()
             End Try
 
         Loop While Not Disconnected
@@ -394,8 +401,12 @@ Public Class CoreUIClientControl
 
         Catch ex As Exception
             ' Close can throw, for example on a timeout; Abort drops the channel without
-            ' waiting.
-            m_Client.Abort()
+            ' waiting. Under Mono Abort throws too when the Core is down; the event below must
+            ' still be set, or no new client is ever built.
+            Try
+                m_Client.Abort()
+            Catch
+            End Try
         Finally
             ' m_Client is always Nothing after this, so a new client must be created before
             ' the next call; IsConnected treats Nothing as not connected.

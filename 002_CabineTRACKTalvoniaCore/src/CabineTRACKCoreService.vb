@@ -26,7 +26,7 @@ Public Class CabineTRACKCoreService
     ''' Shared by every service instance. It starts Closed, so the first successful open against
     ''' the configured connection string raises DBConnectionStateChange with Open.
     ''' </summary>
-    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(Nothing, ServiceStatus.ServiceState.Closed, Nothing)
+    Private Shared CoreServiceStatus As ServiceStatus = New ServiceStatus(CoreUICallbackHandler.SVC_CABINETRACK_DB, ServiceStatus.ServiceState.Closed, Nothing)
 
 
     ''' <summary>

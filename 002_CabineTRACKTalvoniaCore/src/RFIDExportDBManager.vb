@@ -319,7 +319,7 @@ Public Class RFIDExportDBManager
         ''' <summary>
         ''' ErrMsg is overwritten by the first SetConnectionState call.
         ''' </summary>
-        Private Shared mDBConnectionState As ServiceStatus = New ServiceStatus() With {.ErrMsg = "TEST LOG"}
+        Private Shared mDBConnectionState As ServiceStatus = New ServiceStatus() With {.ServiceName = CoreUICallbackHandler.SVC_PRITAVIK_DB, .ErrMsg = "TEST LOG"}
 
         Private Shared mWriteVerboseLogFiles As Boolean = True
 

@@ -40,10 +40,11 @@ Public Class SystemManager
     Protected Shared mDataSnapshotMgr As DataSnapshotManager
 
     ''' <summary>
-    ''' These names must match the ServiceName the services report, or their updates are ignored.
+    ''' These names must match the ServiceName the services report, or their updates are ignored:
+    ''' the CabineTRACK database (CabineTRACKCoreService) and the RFID export's ODBC database (DBManager2).
     ''' </summary>
-    Private Shared mDbStat As New NAS.ServiceStatus("Communicating", NAS.ServiceStatus.ServiceState.Unknown, "")
-    Private Shared mSnapshotStat As New NAS.ServiceStatus("Snapshot Engine", NAS.ServiceStatus.ServiceState.Unknown, "")
+    Private Shared mDbStat As New NAS.ServiceStatus(NAS.CoreUICallbackHandler.SVC_CABINETRACK_DB, NAS.ServiceStatus.ServiceState.Unknown, "")
+    Private Shared mSnapshotStat As New NAS.ServiceStatus(NAS.CoreUICallbackHandler.SVC_PRITAVIK_DB, NAS.ServiceStatus.ServiceState.Unknown, "")
 
 #End Region ' SHARED
 
@@ -173,7 +174,7 @@ Public Class SystemManager
     End Function
 
     Public Shared Function GetDatabaseStatus() As Generic.List(Of NAS.ServiceStatus)
-        ' Always two entries, database first, then snapshot.
+        ' Always two entries, the CabineTRACK database first, then the ODBC database.
         Return New Generic.List(Of NAS.ServiceStatus)({mDbStat, mSnapshotStat})
     End Function
 

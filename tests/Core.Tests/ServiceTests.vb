@@ -51,7 +51,7 @@ Public Class ServiceTests
         Directory.Delete(folder, True)
     End Sub
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim folder As String = Path.Combine(Path.GetTempPath(), "CoreTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         Return folder
@@ -65,7 +65,7 @@ Public Class ServiceTests
         Return String.Join(vbLf, Directory.GetFiles(Path.Combine(folder, "eventlog"), "*", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
     End Function
 
-    Private Shared Function StartService(folder As String) As Process
+    Friend Shared Function StartService(folder As String) As Process
         Dim psi As New ProcessStartInfo("mono-service", $"--no-daemon -l:{Path.Combine(folder, "svc.lock")} -d:{Path.GetDirectoryName(Exe)} {Exe}") With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(folder, "eventlog")
@@ -77,7 +77,7 @@ Public Class ServiceTests
     End Function
 
     ''' <summary>mono-service runs OnStop on SIGTERM and then ends.</summary>
-    Private Shared Sub StopService(p As Process)
+    Friend Shared Sub StopService(p As Process)
         Process.Start("kill", "-TERM " & p.Id).WaitForExit()
         If Not p.WaitForExit(60000) Then
             p.Kill()
@@ -85,12 +85,12 @@ Public Class ServiceTests
         End If
     End Sub
 
-    Private Shared Function Address(contract As String) As String
+    Friend Shared Function Address(contract As String) As String
         Return XDocument.Load(Exe & ".config").Descendants("endpoint").First(Function(e) e.Attribute("contract").Value.EndsWith("." & contract)).Attribute("address").Value
     End Function
 
     ''' <summary>Asks the station contract for the version until the service answers (60 s at most).</summary>
-    Private Shared Function WaitForStationVersion() As String
+    Friend Shared Function WaitForStationVersion() As String
         Dim factory As New ChannelFactory(Of ICoreService)(New BasicHttpBinding(), New EndpointAddress(Address("ICoreService")))
         Dim until As Date = Date.Now.AddSeconds(60)
         Do

@@ -57,11 +57,11 @@ Public Class ServiceTests
         Return folder
     End Function
 
-    Private Shared Function SettingsFile(folder As String) As String
+    Friend Shared Function SettingsFile(folder As String) As String
         Return Path.Combine(folder, "data", SettingsName & ".json")
     End Function
 
-    Private Shared Function EventLogText(folder As String) As String
+    Friend Shared Function EventLogText(folder As String) As String
         Return String.Join(vbLf, Directory.GetFiles(Path.Combine(folder, "eventlog"), "*", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
     End Function
 

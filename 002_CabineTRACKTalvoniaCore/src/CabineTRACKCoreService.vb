@@ -1005,6 +1005,40 @@ Public Class CabineTRACKCoreService
     End Function
 
     ''' <summary>
+    ''' Deletes the station of that name; True only when the procedure returns 0 (a row was deleted).
+    ''' </summary>
+    Friend Shared Function DeleteStation(ByVal Name As String) As Boolean
+
+        Dim bResult As Boolean = False
+
+        Using Conn As New SqlConnection(StoragePaths.GetSqlConnectionString())
+
+            If TryOpenConnection(Conn) Then
+                Try
+                    Using Cmd As New SqlCommand(My.Resources.SQL.UI_PKG_DELETESTATION, Conn)
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_STNUI_NAME, SqlDbType.VarChar).Value = Name
+                        Cmd.Parameters.Add(My.Resources.SQL.PARAM_RETURN_VALUE, SqlDbType.Int).Direction = ParameterDirection.ReturnValue
+
+                        Cmd.ExecuteNonQuery()
+
+                        bResult = (Cmd.Parameters(My.Resources.SQL.PARAM_RETURN_VALUE).Value = 0)
+                    End Using
+
+                Catch ex As Exception
+
+                    bResult = False
+                    Log(LogLevel.Error, My.Resources.CoreMessages.ERR_DELETING_STATION, ex.Message)
+
+                End Try
+            End If
+
+        End Using
+
+        Return bResult
+
+    End Function
+
+    ''' <summary>
     ''' True only when the procedure returns 0. An unreachable database or an exception also gives
     ''' False, which cannot be told apart from the procedure's other outcome.
     ''' </summary>

@@ -100,7 +100,10 @@ Public Class CabineTRACKCoreUIService
     Private Shared Sub Unsubscribe(callback As ICoreUIServiceEvents)
         SyncLock _clients
             Try
-                _clients.Remove(callback)
+                ' Under Mono each GetCallbackChannel call gives a new proxy for the same session, so
+                ' the entry is found by its session.
+                Dim i As Integer = _clients.FindIndex(Function(c) c Is callback OrElse CType(c, IContextChannel).SessionId = CType(callback, IContextChannel).SessionId)
+                If i >= 0 Then _clients.RemoveAt(i)
             Catch ex As Exception
                 Logger.Log(ex, LogLevel.Warn)
             End Try
@@ -140,7 +143,7 @@ Public Class CabineTRACKCoreUIService
     End Function
 
     Public Function DeleteStation(LineNumber As String) As Boolean Implements ICoreUIService.DeleteStation
-        Return CabineTRACKCoreService.StationNameExists(LineNumber)
+        Return CabineTRACKCoreService.DeleteStation(LineNumber)
     End Function
 
 

@@ -20,7 +20,7 @@ Public Class StationFixture
     Public ReadOnly Folder As String = ServiceTests.NewFolder()
     Public ReadOnly ConnectionString As String
     Private StandIn As Process
-    Private Service As Process
+    Friend Service As Process
 
     Public Sub New()
         Dim bin As String = AppDomain.CurrentDomain.BaseDirectory
@@ -30,8 +30,10 @@ Public Class StationFixture
         Directory.CreateDirectory(Path.GetDirectoryName(ServiceTests.SettingsFile(Folder)))
         File.Copy(Path.Combine(bin, "CabineTRACK.Talvonia.Core.json"), ServiceTests.SettingsFile(Folder))
         Dim s = XDocument.Load(ServiceTests.SettingsFile(Folder)).Descendants("add").ToDictionary(Function(e) e.@key, Function(e) e.@value)
+        ' Not enlisted: once this process has called the Core over WCF, an enlisted connection here
+        ' leaves the stand-in's database locked against the Core's writes until the process ends.
         ConnectionString = New SqlConnectionStringBuilder With {.DataSource = s("SQLCabineTRACKDataSource"), .InitialCatalog = "CabineTRACK",
-            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False}.ToString()
+            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False, .Enlist = False}.ToString()
         Try
             StartStandIn()
             Sql(File.ReadAllText(Path.Combine(bin, "CabineTRACK.sql")))

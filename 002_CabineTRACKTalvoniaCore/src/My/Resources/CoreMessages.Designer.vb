@@ -108,6 +108,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property ERR_DELETING_STATION() As String
+            Get
+                Return ResourceManager.GetString("ERR_DELETING_STATION")
+            End Get
+        End Property
+
         Friend ReadOnly Property ERR_CHECKING_STATION_NAME() As String
             Get
                 Return ResourceManager.GetString("ERR_CHECKING_STATION_NAME")

@@ -372,6 +372,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property UI_PKG_DELETESTATION() As String
+            Get
+                Return ResourceManager.GetString("UI_PKG_DELETESTATION")
+            End Get
+        End Property
+
         Friend ReadOnly Property UI_PKG_GETSTATIONINFO() As String
             Get
                 Return ResourceManager.GetString("UI_PKG_GETSTATIONINFO")

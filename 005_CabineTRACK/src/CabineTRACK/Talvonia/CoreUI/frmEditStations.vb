@@ -2,8 +2,9 @@ Namespace CabineTRACK.Talvonia.CoreUI
 
 ''' <summary>
 ''' Tools > Edit Stations: lists the stations the Core keeps and adds, edits and deletes them through
-''' DBManager. After a change the Core accepted, both flags are set, so that frmMain has the Core
-''' reload its stations and redraws the grid.
+''' DBManager; after a change the Core accepted, StationCOntrolAdded is set, so that frmMain has the
+''' Core reload its stations and redraws the grid. Move Up/Down set the grid's display order (the
+''' list's order, StationDisplayOrder) and StationsUpdated, so that frmMain reorders the grid.
 ''' </summary>
 Public Class frmEditStations
     Inherits Form
@@ -18,11 +19,13 @@ Public Class frmEditStations
     Private WithEvents btnAdd As New Button With {.Text = "&Add..."}
     Private WithEvents btnEdit As New Button With {.Text = "&Edit..."}
     Private WithEvents btnDelete As New Button With {.Text = "&Delete"}
+    Private WithEvents btnUp As New Button With {.Text = "Move &Up"}
+    Private WithEvents btnDown As New Button With {.Text = "Move D&own"}
     Private ReadOnly btnClose As New Button With {.Text = "&Close", .DialogResult = DialogResult.Cancel}
 
     Public Sub New()
         Dim pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .AutoSize = True, .FlowDirection = FlowDirection.RightToLeft}
-        pnlButtons.Controls.AddRange({btnClose, btnDelete, btnEdit, btnAdd})
+        pnlButtons.Controls.AddRange({btnClose, btnDelete, btnEdit, btnAdd, btnDown, btnUp})
         lvStations.Columns.Add("Name", 120)
         lvStations.Columns.Add("Description", 200)
         lvStations.Columns.Add("IP Address", 110)
@@ -51,7 +54,9 @@ Public Class frmEditStations
             MessageBox.Show("The station list could not be read from the Core.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If
-        For Each Stn As StationMaster In mStations
+        ' Listed in the display order: the stations it names first, then the others.
+        Dim Order As New List(Of String)(App.Configuration.StationDisplayOrder.Split(","c))
+        For Each Stn As StationMaster In mStations.OrderBy(Function(S) If(Order.Contains(S.Name), Order.IndexOf(S.Name), Order.Count))
             lvStations.Items.Add(New ListViewItem({Stn.Name, Stn.Description, Stn.IPAddress, Stn.StationAlias, CStr(Stn.StationId)}) With {.Tag = Stn})
         Next
     End Sub
@@ -92,12 +97,27 @@ Public Class frmEditStations
     ''' </summary>
     Private Sub Saved(Accepted As Boolean)
         If Accepted Then
-            StationsUpdated = True
             StationCOntrolAdded = True
         Else
             MessageBox.Show("The Core did not save the change.", Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
         LoadStations()
+    End Sub
+
+    ''' <summary>
+    ''' Moves the selected station one place; the list's order is saved as the display order.
+    ''' </summary>
+    Private Sub btnUpDown_Click(sender As Object, e As EventArgs) Handles btnUp.Click, btnDown.Click
+        If lvStations.SelectedItems.Count = 0 Then Return
+        Dim Item As ListViewItem = lvStations.SelectedItems(0)
+        Dim Index As Integer = Item.Index + If(sender Is btnUp, -1, 1)
+        If Index < 0 OrElse Index >= lvStations.Items.Count Then Return
+        lvStations.Items.Remove(Item)
+        lvStations.Items.Insert(Index, Item)
+        Item.Selected = True
+        App.Configuration.StationDisplayOrder = String.Join(",", lvStations.Items.Cast(Of ListViewItem).Select(Function(I) I.Text))
+        App.Configuration.Write()
+        StationsUpdated = True
     End Sub
 
 End Class

@@ -302,7 +302,9 @@ Public Class frmMain
                 Select Case type
 
                     Case StationEventType.ADD_STATION
-                        AddNewStationToGrid(info)
+                        ' A station the grid already shows (from a refresh after a change) is
+                        ' redrawn rather than added twice.
+                        RefreshDisplayedStationFromSource(info)
 
                     Case StationEventType.UPDATE_CONNECTION_STATUS
                         UpdateStationState(info)
@@ -610,6 +612,8 @@ Public Class frmMain
 
             'if we have an empty rectangle, don't set the bounds
             'if not, set the bounds...
+            ' Manual, or Mono centres the window after OnLoad and the saved place is lost.
+            Me.StartPosition = FormStartPosition.Manual
             Me.Bounds = App.Configuration.YourBounds
 
         End If
@@ -732,6 +736,8 @@ Public Class frmMain
 
         cell.Style.ForeColor = foreColor
         cell.Style.BackColor = backColor
+        ' Mono repaints no cell for a change of its style alone.
+        If cell.DataGridView IsNot Nothing Then cell.DataGridView.InvalidateCell(cell)
 
     End Sub
 

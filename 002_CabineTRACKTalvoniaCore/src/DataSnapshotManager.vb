@@ -204,13 +204,13 @@ Namespace CabineTRACK.Talvonia.Core
                             For Each TableName As String In mTableNames
                                 ' The next removal time moves forward when any table's delete
                                 ' succeeds. If every delete fails, it stays in the past and
-                                ' removal is attempted again on the next pass that has no snapshot
-                                ' due.
+                                ' removal is attempted again after the retry interval (below).
                                 If RemoveExpiredRecords(Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval)), TableName) Then
                                     mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
                                 End If
 
                             Next
+                            If (Now - mNextRemoveExpiredHostRecordsTime).TotalSeconds >= 0 Then WaitHandle.WaitAny(WaitHandles, CInt(IniRetryInterval) * 60000, True)
 
                         Else
 

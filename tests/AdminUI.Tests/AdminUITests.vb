@@ -186,7 +186,7 @@ Public Class AdminUITests
         Dim main As frmMain = fx.OpenMain()
         Dim labels As Func(Of String()) = Function() {fx.Label(main, "tsslCabineTRACKDBStatus"), fx.Label(main, "tsslCWSDBStatus")}
         Try
-            fx.WaitUntil(labels, Function(s) s.SequenceEqual({"CabineTRACK DB: ON-LINE LimeGreen", "PRITAVIK ODBC: OFF-LINE Red"}), 10, "statuses")
+            fx.WaitUntil(labels, Function(s) s.SequenceEqual({"CabineTRACK DB: ON-LINE LimeGreen", "PRITAVIK ODBC: ON-LINE LimeGreen"}), 10, "statuses")
             fx.StopStandIn()
             Try
                 ' A pooled connection fails at its query; the next one fails to open, and the Core pushes the closed database.

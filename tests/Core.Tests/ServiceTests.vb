@@ -70,6 +70,7 @@ Public Class ServiceTests
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(folder, "eventlog")
         psi.EnvironmentVariables("XDG_DATA_HOME") = Path.Combine(folder, "data")
+        psi.EnvironmentVariables("ODBCINI") = Path.Combine(Path.GetDirectoryName(Exe), "odbc.ini")
         Dim p As Process = Process.Start(psi)
         p.BeginOutputReadLine()
         p.BeginErrorReadLine()

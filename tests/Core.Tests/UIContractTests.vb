@@ -169,7 +169,7 @@ Public Class UIContractTests
     Public Sub StatusesNameBothDatabasesAndTheDatabaseGoingDownIsPushed()
         Dim statuses As List(Of ServiceStatus) = fx.Control.GetServiceStatuses()
         Assert.Equal({CoreUICallbackHandler.SVC_CABINETRACK_DB, CoreUICallbackHandler.SVC_PRITAVIK_DB}, statuses.Select(Function(s) s.ServiceName))
-        Assert.Equal({"Open", "Closed"}, statuses.Select(Function(s) s.State.ToString()))
+        Assert.Equal({"Open", "Open"}, statuses.Select(Function(s) s.State.ToString()))
         Dim c As CoreUIClient = CoreUIFixture.Client()
         fx.StopStandIn()
         Try

@@ -520,6 +520,9 @@ Public Class CabineTRACKCoreService
                                         Case My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC
                                             TagObs.ObsType = Reader.GetAsInteger(My.Resources.SQL.COL_TS_TAG_CATEGORY_DESC)
 
+                                        Case My.Resources.SQL.COL_TS_TAG_DATA
+                                            TagObs.EPCData = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_DATA)
+
                                         Case My.Resources.SQL.COL_TS_TAG_STATION_NAME
                                             TagObs.StationName = Reader.GetAsString(My.Resources.SQL.COL_TS_TAG_STATION_NAME)
 

@@ -78,7 +78,7 @@ Public Class RFIDExportDBManager
                         ' to RFIDEXPORT.
                         If tagObs.ObsType = TagObservation.ObservationType.PalletItemAdd Then
                             ' need to add a palletidscan record
-                            Dim tmpPltItmRec As RFIDPalletItemRecord = New RFIDPalletItemRecord(tagObs.Timestamp, tagObs.TagId, tagObs.RunNumber, tagObs.Warehouse, tagObs.UserId, 0, 0, "")
+                            Dim tmpPltItmRec As RFIDPalletItemRecord = New RFIDPalletItemRecord(tagObs.Timestamp, tagObs.TagId, tagObs.StationName, tagObs.Warehouse, tagObs.UserId, 0, 0, "")
                             If LogRFIDPalletItem(tmpPltItmRec) Then
                                 CabineTRACKCoreService.UpdateRecordFlag(tagObs.RecordId, -1)
                             Else
@@ -375,21 +375,20 @@ Public Class RFIDExportDBManager
 
                     Using InsertRFIDRecCmd As Odbc.OdbcCommand = New Odbc.OdbcCommand("INSERT INTO RFIDEXPORT(ITEMNUMBER, RFIDSN, TRANSACTIONDATETIME, STATUSTYPE, RFIDMASKCODE, Location, WAREHOUSE) VALUES (?, ?, ?, ?, ?, ?, ?)", mLocalDBConn)
 
-                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", RFIDExport.Warehouse))
-
-                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", RFIDExport.RunNumber))
-
-                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", RFIDExport.ItemNumber))
+                        ' One value per ? marker, in the order of the columns (ODBC binds by position).
+                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", RFIDExport.ItemNumber))
 
                         InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", RFIDExport.TagId))
 
                         InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", RFIDExport.TimeStamp.ToString("u")))
 
-                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", RFIDExport.TimeStamp.ToString()))
-
                         InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@STATUSTYPE", RFIDExport.StatusType))
 
                         InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDMASKCODE", RFIDExport.R2RSN))
+
+                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@Location", RFIDExport.RunNumber))
+
+                        InsertRFIDRecCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", RFIDExport.Warehouse))
 
                         If Open() Then
                             ' Only exactly one affected row counts as success.

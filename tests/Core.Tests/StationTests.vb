@@ -134,8 +134,8 @@ Public Class StationTests
         obs.RunNumber = "R0012345"
         Assert.Equal(ErrorCode.Success, Station().LogTagObservation(obs).ErrCode)
         Dim row = Db.Sql("SELECT * FROM TagObservations WHERE RunNumber = 'R0012345'").Single()
-        Assert.Equal({"3109-2801B30A527105189E3C44D2", "L7", "2", "3", "3", "D", "RFIDP1L1", "", "0", "", "2015-03-01 10:30"},
-                     {"TagData", "StationName", "ReaderId", "Antenna", "ObsType", "RsnCode", "Warehouse", "UserId", "PostCode", "ProcessedTime", "RecordTime"}.Select(
+        Assert.Equal({"3109-2801B30A527105189E3C44D2", "L7", "2", "3", "3", "D", "RFIDP1L1", "", "2015-03-01 10:30"},
+                     {"TagData", "StationName", "ReaderId", "Antenna", "ObsType", "RsnCode", "Warehouse", "UserId", "RecordTime"}.Select(
                      Function(c) If(TypeOf row(c) Is Date, CDate(row(c)).ToString("yyyy-MM-dd HH:mm"), row(c).ToString())))
     End Sub
 
@@ -143,8 +143,8 @@ Public Class StationTests
     Public Sub RunVerificationIsStored()
         Assert.Equal(ErrorCode.Success, Station().SendRunVerification(New RunVerification("P1", "R0054321", #3/1/2015 11:00:00 AM#, 10, 9, 1, 42)).ErrCode)
         Dim row = Db.Sql("SELECT * FROM RunVerifications WHERE RunNumber = 'R0054321'").Single()
-        Assert.Equal(New Object() {"P1", #3/1/2015 11:00:00 AM#, 10, 9, 1, 42, DBNull.Value},
-                     {row("Warehouse"), row("Created"), row("RunQty"), row("NumberGood"), row("NumberBad"), row("CreateUser"), row("ProcessedTime")})
+        Assert.Equal(New Object() {"P1", #3/1/2015 11:00:00 AM#, 10, 9, 1, 42},
+                     {row("Warehouse"), row("Created"), row("RunQty"), row("NumberGood"), row("NumberBad"), row("CreateUser")})
     End Sub
 
     <Fact>

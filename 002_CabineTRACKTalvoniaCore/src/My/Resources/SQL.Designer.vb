@@ -108,6 +108,12 @@ Namespace My.Resources
             End Get
         End Property
 
+        Friend ReadOnly Property COL_TS_TAG_DATA() As String
+            Get
+                Return ResourceManager.GetString("COL_TS_TAG_DATA")
+            End Get
+        End Property
+
         Friend ReadOnly Property COL_TS_TAG_LOCATION_CATEGORY_DESC() As String
             Get
                 Return ResourceManager.GetString("COL_TS_TAG_LOCATION_CATEGORY_DESC")

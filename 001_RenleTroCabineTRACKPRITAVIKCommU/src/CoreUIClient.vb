@@ -312,6 +312,7 @@ Public Class CoreUIClientControl
                     ' not on every pass.
                     If (WasConnected) Then
                         ConnectionWaitTimer = Stopwatch.StartNew
+                        CurrentWaitTimeout = CONN_RETRY_MS
 
                         ' Notify Listeners
                         RaiseEvent ConnectionStatusChanged(Me, False)

@@ -108,10 +108,10 @@ Public Module CoreService
     ''' <summary>How long the station manager waits before it tries to start again.</summary>
     Public Const RestartWaitPeriodMs As Integer = 5000
 
-    ''' <summary>The registered stations; empty when they could not be read.</summary>
+    ''' <summary>The registered stations; throws when they could not be read, so a reload keeps the live list and a start tries again.</summary>
     Public Function GetStationList() As List(Of StationMaster)
         Dim Stations As List(Of StationMaster) = Nothing
-        CabineTRACKCoreService.LoadStationMasters(Stations)
+        If Not CabineTRACKCoreService.LoadStationMasters(Stations) Then Throw New InvalidOperationException("The station list could not be read.")
         Return Stations
     End Function
 

@@ -191,9 +191,45 @@ Public Class UIContractTests
     End Sub
 
     <Fact>
+    Public Sub AReloadWithTheDatabaseDownKeepsTheLiveStations()
+        fx.StopStandIn()
+        Try
+            ' A reload on a pooled connection fails at its query; one that fails to open pushes Closed.
+            Dim s As ServiceStatus = Nothing
+            Do
+                fx.Control.UpdateStationList()
+                Assert.True(fx.States.TryTake(s, 30000), "no reload found the database closed")
+            Loop Until s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed
+            Dim e As Tuple(Of StationEventType, StationInfo) = Nothing
+            While fx.StationEvents.TryTake(e, 1000)
+                Assert.NotEqual(StationEventType.REMOVE_STATION, e.Item1)
+            End While
+            Assert.Contains(fx.Control.GetAllStations(), Function(i) i.IPAddress = "127.0.0.1")
+        Finally
+            fx.StartStandIn()
+        End Try
+        Enabled = Not Enabled
+        Dim station = New ChannelFactory(Of ICoreService)(New BasicHttpBinding(), New EndpointAddress(ServiceTests.Address("ICoreService"))).CreateChannel()
+        Dim until As Date = Date.Now.AddSeconds(60)
+        Do Until station.SetStationStatus(New StationStatus(TimeSpan.FromMinutes(1), Enabled, True, True)).ErrCode = ErrorCode.Success
+            Assert.True(Date.Now < until, "the database did not come back")
+            Threading.Thread.Sleep(1000)
+        Loop
+        Assert.Equal(Enabled, fx.NextStationEvent(StationEventType.UPDATE_STATION_STATUS, "127.0.0.1").StnStatus.IsEnabled)
+    End Sub
+
+    <Fact>
     Public Sub CoreDownAndBackReconnects()
         ServiceTests.StopService(fx.Service)
         CoreUIFixture.WaitFor(fx.Connected, Function(c) Not c, 60)
+        ' Each failed try reports the connection down again: after a drop the tries are the retry
+        ' interval (5 s) apart, not the 15 s wait between pings.
+        Dim tries As New List(Of Date)
+        Do While tries.Count < 3
+            CoreUIFixture.WaitFor(fx.Connected, Function(c) Not c, 30)
+            tries.Add(Date.Now)
+        Loop
+        Assert.InRange((tries(2) - tries(1)).TotalSeconds, 4, 10)
         fx.Service = ServiceTests.StartService(fx.Folder)
         CoreUIFixture.WaitFor(fx.Connected, Function(c) c, 60)
         Assert.NotNull(fx.Control.GetServiceStatuses())

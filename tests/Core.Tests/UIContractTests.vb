@@ -192,14 +192,15 @@ Public Class UIContractTests
 
     <Fact>
     Public Sub AReloadWithTheDatabaseDownKeepsTheLiveStations()
+        Dim until As Date = Date.Now.AddSeconds(60)
         fx.StopStandIn()
         Try
             ' A reload on a pooled connection fails at its query; one that fails to open pushes Closed.
             Dim s As ServiceStatus = Nothing
             Do
+                Assert.True(Date.Now < until, "no reload found the database closed")
                 fx.Control.UpdateStationList()
-                Assert.True(fx.States.TryTake(s, 30000), "no reload found the database closed")
-            Loop Until s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed
+            Loop Until fx.States.TryTake(s, 5000) AndAlso s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed
             Dim e As Tuple(Of StationEventType, StationInfo) = Nothing
             While fx.StationEvents.TryTake(e, 1000)
                 Assert.NotEqual(StationEventType.REMOVE_STATION, e.Item1)
@@ -210,7 +211,7 @@ Public Class UIContractTests
         End Try
         Enabled = Not Enabled
         Dim station = New ChannelFactory(Of ICoreService)(New BasicHttpBinding(), New EndpointAddress(ServiceTests.Address("ICoreService"))).CreateChannel()
-        Dim until As Date = Date.Now.AddSeconds(60)
+        until = Date.Now.AddSeconds(60)
         Do Until station.SetStationStatus(New StationStatus(TimeSpan.FromMinutes(1), Enabled, True, True)).ErrCode = ErrorCode.Success
             Assert.True(Date.Now < until, "the database did not come back")
             Threading.Thread.Sleep(1000)

@@ -10,15 +10,16 @@ Imports RenleTro.Logger
 ''' </summary>
 Public Class CWSRFIDRecordLookup
     ''' <summary>
-    ''' The SELECT in mSqlSelectTableRFIDP1L1 names these same 26 columns in the same order, and
-    ''' the lookups read them by name. Adding, removing or renaming a column means changing this
-    ''' statement, that SELECT, the lookup queries and the five mapping blocks together.
+    ''' The SELECT in mSqlSelectTableRFIDP1L1 names these same 27 columns in the same order, and
+    ''' the lookups read them by name (R1XRN only in the cross-reference lookup's WHERE). Adding,
+    ''' removing or renaming a column means changing this statement, that SELECT, the lookup
+    ''' queries and the five mapping blocks together.
     ''' </summary>
-    Private Const mSqlCreateTableRFIDP1L1 = "CREATE TABLE [RFIDP1L1] ( [R1WH] [nchar](2) NOT NULL, [R1RN11] [nchar](11) NOT NULL, [R1MR11] [nchar](11) NULL, [R1SEQ#] [numeric](3,0) NULL, [R1RES#] [nchar](4) NULL, [R1ONLL] [numeric](9,3) NULL, [R1ONHL] [numeric](9,3) NULL, [R1CUST] [nchar](6) NULL, [R1COMP] [nchar](15) NULL, [R1MODL] [nchar](15) NULL, [R1BTPN] [nchar](15) NOT NULL, [R1QTY] [numeric](7,0) NOT NULL, [R1PNWD] [numeric](8,5) NOT NULL, [R1PNLN] [numeric](8,5) NOT NULL, [R1PNWA] [nchar](12) NULL, [R1PNLA] [nchar](12) NULL, [R1DRWD] [numeric](8,5) NULL, [R1DRLN] [numeric](8,5) NULL, [R1JOB] [numeric](6,0) NULL, [R1CRDT] [numeric](8,0) NULL, [R1CRTM] [numeric](6,0) NULL, [R1PRCD] [nvarchar](50) NULL, [R1PRDP] [numeric](5,3) NULL, [R1UCDP] [numeric](5,3) NULL, [R1UCEL] [numeric](5,3) NULL, [LoadTimestamp] [datetime] NULL )"
+    Private Const mSqlCreateTableRFIDP1L1 = "CREATE TABLE [RFIDP1L1] ( [R1WH] [nchar](2) NOT NULL, [R1RN11] [nchar](11) NOT NULL, [R1MR11] [nchar](11) NULL, [R1SEQ#] [numeric](3,0) NULL, [R1RES#] [nchar](4) NULL, [R1ONLL] [numeric](9,3) NULL, [R1ONHL] [numeric](9,3) NULL, [R1CUST] [nchar](6) NULL, [R1COMP] [nchar](15) NULL, [R1MODL] [nchar](15) NULL, [R1BTPN] [nchar](15) NOT NULL, [R1QTY] [numeric](7,0) NOT NULL, [R1PNWD] [numeric](8,5) NOT NULL, [R1PNLN] [numeric](8,5) NOT NULL, [R1PNWA] [nchar](12) NULL, [R1PNLA] [nchar](12) NULL, [R1DRWD] [numeric](8,5) NULL, [R1DRLN] [numeric](8,5) NULL, [R1JOB] [numeric](6,0) NULL, [R1CRDT] [numeric](8,0) NULL, [R1CRTM] [numeric](6,0) NULL, [R1PRCD] [nvarchar](50) NULL, [R1PRDP] [numeric](5,3) NULL, [R1UCDP] [numeric](5,3) NULL, [R1UCEL] [numeric](5,3) NULL, [LoadTimestamp] [datetime] NULL, [R1XRN] [nchar](11) NULL )"
     ''' <summary>
     ''' Unlike the RFIDP4L01 statement, this one leaves the source table as the {0} placeholder.
     ''' </summary>
-    Private Const mSqlSelectTableRFIDP1L1 = "SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0}"
+    Private Const mSqlSelectTableRFIDP1L1 = "SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp],[R1XRN] FROM {0}"
     ''' <summary>
     ''' mSqlSelectTableRFIDP4L01 lists these seven columns in the same order, and
     ''' GetPRITAVIKUserSql reads five of them by name.
@@ -65,7 +66,7 @@ Public Class CWSRFIDRecordLookup
     ''' alters one that exists. So an edited CREATE statement reaches a cache that already holds
     ''' the table only through a version change or a deleted file.
     ''' </summary>
-    Private Const mDBVersionHostCache_VAL = "1.3"
+    Private Const mDBVersionHostCache_VAL = "1.4"
     Private Const mDBVersionHostCache As Integer = 1
 
     Private mHostSqlConnectString As String
@@ -262,6 +263,17 @@ Public Class CWSRFIDRecordLookup
     End Function
 
     Const TableNameSqlCe As String = "RFIDP1L1"
+
+    ''' <summary>
+    ''' The value of the queries' CONVERT([bigint], ...) parameters: Text as a whole number, or
+    ''' DBNull (matching no row) when it is none. The multi-run query's @runnumberreal, @composite1
+    ''' and @composite2 all take the run number's value.
+    ''' </summary>
+    Private Shared Function AsBigInt(ByVal Text As String) As Object
+        Dim Value As Long
+        If Long.TryParse(Text, Value) Then Return Value
+        Return DBNull.Value
+    End Function
     ''' <summary>
     ''' The host is tried first, then the cache. A host hit sets RetrievedFromHost to True and
     ''' LocalCopyTimestamp to now. A cache hit sets RetrievedFromHost to False and
@@ -515,8 +527,10 @@ Public Class CWSRFIDRecordLookup
                     ' SqlConnection and SqlCeConnection get the parameter; any other
                     ' IDbConnection runs the query without it.
                     cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@r1rn11", RunNumber, 11, False))
+                    cmd.Parameters.Add(New SqlClient.SqlParameter("@r1rn11r2", AsBigInt(RunNumber)))
                 ElseIf TypeOf con Is SqlCeConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@r1rn11", RunNumber, 11, False))
+                    cmd.Parameters.Add(New SqlCeParameter("@r1rn11r2", AsBigInt(RunNumber)))
                 End If
 
                 Using sdr As IDataReader = (cmd.ExecuteReader)
@@ -616,8 +630,14 @@ Public Class CWSRFIDRecordLookup
 
                 If TypeOf con Is SqlClient.SqlConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@runnumber", RunNumber, 11, False))
+                    For Each Name As String In {"@runnumberreal", "@composite1", "@composite2"}
+                        cmd.Parameters.Add(New SqlClient.SqlParameter(Name, AsBigInt(RunNumber)))
+                    Next
                 ElseIf TypeOf con Is SqlCeConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@runnumber", RunNumber, 11, False))
+                    For Each Name As String In {"@runnumberreal", "@composite1", "@composite2"}
+                        cmd.Parameters.Add(New SqlCeParameter(Name, AsBigInt(RunNumber)))
+                    Next
                 End If
 
                 Using sdr As IDataReader = cmd.ExecuteReader()
@@ -700,8 +720,10 @@ Public Class CWSRFIDRecordLookup
 
                 If TypeOf con Is SqlClient.SqlConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@r1mr11", RunNumber, 11, False))
+                    cmd.Parameters.Add(New SqlClient.SqlParameter("@r1mr11r2", AsBigInt(RunNumber)))
                 ElseIf TypeOf con Is SqlCeConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@r1mr11", RunNumber, 11, False))
+                    cmd.Parameters.Add(New SqlCeParameter("@r1mr11r2", AsBigInt(RunNumber)))
                 End If
 
                 Using sdr As IDataReader = (cmd.ExecuteReader)
@@ -773,9 +795,9 @@ Public Class CWSRFIDRecordLookup
                 cmd.CommandText = sql
 
                 If TypeOf con Is SqlClient.SqlConnection Then
-                    cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@r1btpn", ManufacturingNumber, 11, False))
+                    cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@r1btpn", ManufacturingNumber, 15, False))
                 ElseIf TypeOf con Is SqlCeConnection Then
-                    cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@r1btpn", ManufacturingNumber, 11, False))
+                    cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@r1btpn", ManufacturingNumber, 15, False))
                 End If
 
                 Using sdr As IDataReader = (cmd.ExecuteReader)
@@ -850,8 +872,10 @@ Public Class CWSRFIDRecordLookup
 
                 If TypeOf con Is SqlClient.SqlConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@r1xrn", XRefNumber, 11, False))
+                    cmd.Parameters.Add(New SqlClient.SqlParameter("@r1xrnr2", AsBigInt(XRefNumber)))
                 ElseIf TypeOf con Is SqlCeConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlCeConnectionManager.AsSqlParameter("@r1xrn", XRefNumber, 11, False))
+                    cmd.Parameters.Add(New SqlCeParameter("@r1xrnr2", AsBigInt(XRefNumber)))
                 End If
 
                 Using sdr As IDataReader = (cmd.ExecuteReader)

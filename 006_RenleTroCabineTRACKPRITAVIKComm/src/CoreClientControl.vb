@@ -174,17 +174,21 @@ Public Class CoreClientControl
   Public Sub Restart(ByVal EndPointName As String,
                      ByVal CoreDBConnectionString As String)
     RegisteredEndPointName = EndPointName
-    mPRITAVIKRfidRecordLookupManager.HostSqlConnectString = CoreDBConnectionString
+    If mPRITAVIKRfidRecordLookupManager Is Nothing Then
+      mPRITAVIKRfidRecordLookupManager = New CWSRFIDRecordLookup(CoreDBConnectionString, mStoragePath, Nothing)
+    Else
+      mPRITAVIKRfidRecordLookupManager.HostSqlConnectString = CoreDBConnectionString
+    End If
     manual_RestartTracker.Set()
   End Sub
 
   ''' <summary>
-  ''' Only the Opened state counts. A client that is Created, Closing or Faulted reads as
-  ''' disconnected.
+  ''' Only the Opened state with a log-on the Core accepted counts. A client that is Created,
+  ''' Closing or Faulted, or whose log-on was refused, reads as disconnected.
   ''' </summary>
   Public ReadOnly Property IsConnected() As Boolean
     Get
-      Return ((mCoreClient IsNot Nothing) AndAlso (mCoreClient.State = CommunicationState.Opened))
+      Return ((mCoreClient IsNot Nothing) AndAlso (mCoreClient.State = CommunicationState.Opened) AndAlso LoggedInToCore())
     End Get
   End Property
 
@@ -403,7 +407,7 @@ Public Class CoreClientControl
                 If AuthResponse.IsError Then
                   'Wake up after a delay
                   Select Case AuthResponse.ErrCode
-                    Case ErrorCode.NotAuthorized
+                    Case ErrorCode.NotAuthorized, ErrorCode.StationNotRegistered
                       mMaxWaitAfterConnectionError = MAXWAIT_INVALID_CREDENTIALS
                     Case ErrorCode.InvalidActivationKey
                       mMaxWaitAfterConnectionError = MAXWAIT_INVALID_ACTIVATIONKEY
@@ -521,6 +525,9 @@ Public Class CoreClientControl
         End If
       Catch ex As Exception
         AppLogger.LogMsg(LogLevel.Error, "Error in client thread: {0}", ex)
+        ' A call that failed for want of the Core rebuilds the client: until it logs on again the
+        ' items go to the stores.
+        If TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException Then manual_RestartTracker.Set()
       End Try
     Loop While Not ShutDownNow
 
@@ -587,8 +594,8 @@ Public Class CoreClientControl
   End Function
 
   ''' <summary>
-  ''' Returns False both when the logon reply carries an error and when the call throws. The last
-  ''' error code and message are updated either way.
+  ''' Returns True when the Core answered, also with an error (AuthResponse holds it), and False
+  ''' when the call throws. The last error code and message are updated either way.
   ''' </summary>
   Private Function Login() As Boolean
     Dim Result As Boolean
@@ -600,7 +607,7 @@ Public Class CoreClientControl
       mLastStationStatus = AuthResponse.ErrCode
       SyncLock AuthResponse
         AuthResponse = Me.mCoreClient.StationLogOn()
-        Result = Not AuthResponse.IsError
+        Result = True
         Set_LastErrorCode(AuthResponse)
       End SyncLock
     Catch ex As Exception
@@ -617,6 +624,7 @@ Public Class CoreClientControl
   ''' </summary>
   Private Sub SetNewStationStatus()
     Try
+      Me.mStationStatus.UpTime = UpTime
       Me.mCoreClient.SetStationStatus(Me.mStationStatus)
     Catch ex As Exception
       manual_RestartTracker.Set()

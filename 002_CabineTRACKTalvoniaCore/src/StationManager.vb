@@ -721,6 +721,7 @@ Public Class StationManager
         Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
         If StnInfo IsNot Nothing Then
+            StnInfo.LogTransaction("IN - SERVICE")
             ' When the master differs, the whole master is replaced and UPDATE_STATION is raised.
             ' The status flags come with NewStatus below.
             If StnInfo.StnMaster <> StnMaster Then
@@ -745,6 +746,7 @@ Public Class StationManager
         Dim StnInfo As StationInfo = LookupStationByIPAddress(StnMaster.IPAddress)
 
         If StnInfo IsNot Nothing Then
+            StnInfo.LogTransaction("IN - SERVICE")
             RaiseEvent StationChanged(StationEventType.UPDATE_TAG_OBSERVATION, StnInfo)
         Else
             mUpdateStationList.Set()

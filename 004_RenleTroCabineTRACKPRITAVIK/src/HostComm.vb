@@ -57,8 +57,9 @@ Friend Class HostComm
         ' The channel is opened only after the session has started, 200 ms later.
         System.Threading.Thread.Sleep(200)
 
+        ' Nothing when the session went down meanwhile (a Core that refused the station).
         _channel = _session.StartChannel()
-        AddHandler _channel.MSGReceived, AddressOf MsgReceived
+        If (_channel IsNot Nothing) Then AddHandler _channel.MSGReceived, AddressOf MsgReceived
 
     End Sub
 

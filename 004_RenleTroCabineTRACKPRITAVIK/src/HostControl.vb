@@ -79,7 +79,7 @@ Partial Public Class HostControl
     Public Sub Restart(Host As String, Port As Integer, HostDbConnectionString As String)
         m_HostComm.Disconnect()
         m_HostComm = New HostComm(Host, Port)
-        m_RFIDRecordLookup.HostSqlConnectString = HostDbConnectionString
+        If m_RFIDRecordLookup IsNot Nothing Then m_RFIDRecordLookup.HostSqlConnectString = HostDbConnectionString
     End Sub
 
     Public ReadOnly Property IsConnected() As Boolean

@@ -273,7 +273,7 @@ Public Class TagObservation : Inherits HostMessage
 
     ''' <summary>
     ''' Fields are copied directly so the setters do not re-parse, and the clone shares the same
-    ''' TagId instance. RsnCode, RecordId and PostCode are not copied and keep their defaults.
+    ''' TagId instance. RecordId and PostCode are not copied and keep their defaults.
     ''' </summary>
     Public Function Clone() As TagObservation
         Return New TagObservation With { _
@@ -286,6 +286,7 @@ Public Class TagObservation : Inherits HostMessage
             .ObsType = Me.ObsType, _
             .RunNumber = Me.RunNumber, _
             .Warehouse = Me.Warehouse, _
+            .RsnCode = Me.RsnCode, _
             .UserId = Me.UserId}
     End Function
 

@@ -102,6 +102,7 @@ Partial Public Class StationTests
     <Fact>
     Public Sub ARefusedStationStoresItsObservationsAndStops()
         Dim ui As CoreUIClient = UIClient()
+        Dim link As HostControl = Nothing
         Db.Sql("UPDATE Stations SET IPAddress = '127.0.0.9' WHERE IPAddress = '127.0.0.1'")
         Try
             ui.UpdateStationList()
@@ -111,7 +112,7 @@ Partial Public Class StationTests
                 Threading.Thread.Sleep(300)
             Loop
             Dim events As New BlockingCollection(Of String)
-            Dim link As HostControl = Uplink(events)
+            link = Uplink(events)
             link.Start()
             link.LogTagObservation(LinkObservation("3109-2801B30A527105189E3C44D4", "R0020003"))
             CoreUIFixture.WaitFor(events, Function(e) e = "stored 1", 20)
@@ -119,6 +120,7 @@ Partial Public Class StationTests
             Assert.True(link.ShutdownWithWait(10000), "the link did not stop")
             Assert.Equal(1, link.TagObservationCount)
         Finally
+            If link IsNot Nothing Then link.Shutdown()
             Db.Sql("UPDATE Stations SET IPAddress = '127.0.0.1' WHERE IPAddress = '127.0.0.9'")
             ui.UpdateStationList()
             ui.Abort()

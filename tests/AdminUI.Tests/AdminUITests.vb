@@ -151,7 +151,7 @@ Public Class AdminUITests
                          Function(s) s(0) = "CabineTRACK Core - Talvonia Red" AndAlso s(1) = "CabineTRACK DB: OFF-LINE Red", 60, "off-line")
             fx.Service = ServiceTests.StartService(fx.Folder)
             fx.WaitUntil(Function() fx.Label(main, "tsslCoreServiceStatus"), Function(s) s.EndsWith("LimeGreen"), 60, "reconnected")
-            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Any(Function(s) s.StartsWith("Line 7|")), 10, "stations again")
+            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Any(Function(s) s.StartsWith("Line_7|")), 10, "stations again")
         Finally
             fx.Run(Sub() main.Close())
         End Try
@@ -165,7 +165,7 @@ Public Class AdminUITests
         Try
             Assert.Equal(ErrorCode.Success, Station().StationLogOn().ErrCode)
             Assert.Equal(ErrorCode.Success, Station().SetStationStatus(New StationStatus(TimeSpan.FromMinutes(5), True, False, True)).ErrCode)
-            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Contains("Line 7|Test station|127.0.0.1|LimeGreen LimeGreen Red LimeGreen"), 20, "Line 7")
+            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Contains("Line_7|Test station|127.0.0.1|LimeGreen LimeGreen Red LimeGreen"), 20, "Line_7")
             fx.Sql("INSERT INTO Stations (IPAddress, StationId, Name, Description) VALUES ('127.0.0.6', 6, 'Line 6', 'Sanding')")
             client.UpdateStationList()
             fx.WaitUntil(Function() fx.Rows(main), Function(r) r(0) = "Line 6|Sanding|127.0.0.6|Red LightGray LightGray LightGray", 20, "Line 6 added first")
@@ -221,7 +221,7 @@ Public Class AdminUITests
             Dim dlg As Form = fx.Dialog("frmEditStation")
             Fill(dlg, "txtName=Line_9", "txtDescription=Wrapping", "txtIPAddress=127.0.0.9", "txtStationId=1009")
             fx.Click(AdminUIFixture.Member(Of Button)(dlg, "btnOK"))
-            fx.WaitUntil(items, Function(i) i.SequenceEqual({"Line 7", "Line_9"}), 15, "added")
+            fx.WaitUntil(items, Function(i) i.SequenceEqual({"Line_7", "Line_9"}), 15, "added")
             Assert.Equal({"Wrapping"}, desc())
             pick()
             fx.Click(AdminUIFixture.Member(Of Button)(list, "btnEdit"))
@@ -232,21 +232,21 @@ Public Class AdminUITests
             fx.WaitUntil(items, Function(i) i.Length = 2, 5, "list read again")
             pick()
             fx.Run(Sub() AdminUIFixture.Member(Of Button)(list, "btnUp").PerformClick())
-            Assert.Equal({"Line_9", "Line 7"}, fx.Run(items))
+            Assert.Equal({"Line_9", "Line_7"}, fx.Run(items))
             fx.Click(AdminUIFixture.Member(Of Button)(list, "btnClose"))
             fx.WaitUntil(Function() fx.Rows(main).Select(Function(r) r.Substring(0, r.LastIndexOf("|"))).ToArray(),
-                         Function(r) r.SequenceEqual({"Line_9|Wrapping 2|127.0.0.9", "Line 7|Test station|127.0.0.1"}), 20, "grid")
+                         Function(r) r.SequenceEqual({"Line_9|Wrapping 2|127.0.0.9", "Line_7|Test station|127.0.0.1"}), 20, "grid")
 
             fx.Click(AdminUIFixture.Member(Of Object)(main, "mnuToolsEditStations"))
             list = fx.Dialog("frmEditStations")
-            Assert.Equal({"Line_9", "Line 7"}, fx.Run(items))
+            Assert.Equal({"Line_9", "Line_7"}, fx.Run(items))
             pick()
             fx.Click(AdminUIFixture.Member(Of Button)(list, "btnDelete"))
             fx.Answer(DialogResult.Yes)
-            fx.WaitUntil(items, Function(i) i.SequenceEqual({"Line 7"}), 15, "deleted")
+            fx.WaitUntil(items, Function(i) i.SequenceEqual({"Line_7"}), 15, "deleted")
             Assert.Empty(desc())
             fx.Click(AdminUIFixture.Member(Of Button)(list, "btnClose"))
-            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Length = 1 AndAlso r(0).StartsWith("Line 7|"), 20, "grid")
+            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Length = 1 AndAlso r(0).StartsWith("Line_7|"), 20, "grid")
         Finally
             fx.Run(Sub() main.Close())
         End Try
@@ -307,7 +307,7 @@ Public Class AdminUITests
             For Each e In {"StationEventEvent", "ServiceStateStateChangedEvent"}
                 Assert.Single(CType(GetType(CoreUICallbackHandler).GetField(e, BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), [Delegate]).GetInvocationList(), Function(d) d.Target Is main)
             Next
-            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Length = 1 AndAlso r(0).StartsWith("Line 7|"), 10, "grid")
+            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Length = 1 AndAlso r(0).StartsWith("Line_7|"), 10, "grid")
 
             fx.Click(AdminUIFixture.Member(Of Object)(main, "mnuHelpAbout"))
             Assert.Equal("About CabineTRACK Core - Talvonia", fx.Answer(DialogResult.OK))
@@ -325,7 +325,7 @@ Public Class AdminUITests
         Dim main As frmMain = fx.OpenMain()
         Dim grid As DataGridView = AdminUIFixture.Member(Of DataGridView)(main, "dgvStationStatus")
         Try
-            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Any(Function(s) s.StartsWith("Line 7|")), 10, "Line 7")
+            fx.WaitUntil(Function() fx.Rows(main), Function(r) r.Any(Function(s) s.StartsWith("Line_7|")), 10, "Line_7")
             ' Minimizing itself needs a window manager, which Xvfb alone does not have.
             fx.Run(Sub()
                        AdminUIFixture.Member(Of CheckBox)(main, "chkKeepWindowOnTop").Checked = True
@@ -334,7 +334,7 @@ Public Class AdminUITests
                    End Sub)
             Assert.Equal("True True", fx.Run(Function() $"{main.TopMost} {AdminUIFixture.Member(Of RenleTro.Windows.Forms.MinToSysTrayMgr)(main, "_mtstmMinToSysTrayMgr").Enabled}"))
             fx.Run(Sub()
-                       Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "Line 7")
+                       Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "Line_7")
                        grid.CurrentCell = row.Cells(2)
                        GetType(DataGridView).GetMethod("OnCellDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(grid, {New DataGridViewCellEventArgs(2, row.Index)})
                    End Sub)

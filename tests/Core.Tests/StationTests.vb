@@ -37,7 +37,7 @@ Public Class StationFixture
         Try
             StartStandIn()
             Sql(File.ReadAllText(Path.Combine(bin, "CabineTRACK.sql")))
-            Sql("INSERT INTO Stations (IPAddress, StationId, Name, Description, StationAlias) VALUES ('127.0.0.1', 7, 'Line 7', 'Test station', 'L7')")
+            Sql("INSERT INTO Stations (IPAddress, StationId, Name, Description, StationAlias) VALUES ('127.0.0.1', 7, 'Line_7', 'Test station', 'L7')")
             Service = ServiceTests.StartService(Folder)
             ServiceTests.WaitForStationVersion()
         Catch
@@ -101,7 +101,7 @@ Public Class StationTests
     Public Sub LogOnGivesTheStationsRecordAndLogOffAnswers()
         Dim r As CoreAuthResponse = Station().StationLogOn()
         Assert.Equal(ErrorCode.Success, r.ErrCode)
-        Assert.Equal({"Line 7", "Test station", "127.0.0.1", "L7", "7"}, {r.Name, r.Description, r.IPAddress, r.StationAlias, CStr(r.StationId)})
+        Assert.Equal({"Line_7", "Test station", "127.0.0.1", "L7", "7"}, {r.Name, r.Description, r.IPAddress, r.StationAlias, CStr(r.StationId)})
         Assert.True(Guid.TryParse(r.AuthToken, Nothing))
         Assert.Equal(ErrorCode.Success, Station().StationLogOff().ErrCode)
     End Sub

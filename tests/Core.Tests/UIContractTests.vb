@@ -126,7 +126,7 @@ Public Class UIContractTests
     Public Sub GetAllStationsListsTheLiveStationsWithTheirStatus()
         Dim sent As StationStatus = SendStatus()
         Dim live As StationInfo = fx.Control.GetAllStations().Single(Function(i) i.IPAddress = "127.0.0.1")
-        Assert.Equal("Line 7", live.Name)
+        Assert.Equal("Line_7", live.Name)
         Assert.Equal({True, sent.IsEnabled}, {live.StnStatus.IsRunning, live.StnStatus.IsEnabled})
     End Sub
 

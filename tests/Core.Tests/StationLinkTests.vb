@@ -66,6 +66,9 @@ Partial Public Class StationTests
         link.Start()
         Try
             link.SetStationStatus(False, True, False)
+            ' The run verification goes ahead of the observation to the RFID export, which may not be
+            ' set up: the Core goes on and stores the observation.
+            Assert.True(link.LogRunVerification(New RunVerification("P1", "R0020001", #3/1/2015 11:00:00 AM#, 1, 1, 0, 42)))
             Assert.True(link.LogTagObservation(LinkObservation("3109-2801B30A527105189E3C44D2", "R0020001")))
             CoreUIFixture.WaitFor(events, Function(e) e = "sent 0", 20)
             Assert.True(link.IsConnected)

@@ -40,12 +40,6 @@ Namespace CabineTRACK.Talvonia.Core
         Protected mCopyingTables As Boolean = False
         Protected mConsecutiveFailedAttempts As Integer = 0
 
-        ''' <summary>
-        ''' Success in GetTableSnapshots requires exactly this many tables copied in one pass, so
-        ''' the configured table list is expected to hold four names.
-        ''' </summary>
-        Private Const NumTablesToCopy As Integer = 4
-
         ''' <summary>The snapshot schedule: every hour; after a failure again in 5 minutes, up to 4 times.</summary>
         Private Const IniCopyTableOnHostDatabaseInterval As Integer = 3600
         Private Const IniRetryInterval As Integer = 5
@@ -355,10 +349,10 @@ Namespace CabineTRACK.Talvonia.Core
                     Next
                 End SyncLock
 
-                ' Success needs exactly NumTablesToCopy tables copied in this pass. For example,
-                ' with four names in mTableNames and three copied, this is False and the retry
+                ' Success needs every table of the list copied in this pass. For example, with
+                ' four names in mTableNames and three copied, this is False and the retry
                 ' schedule in ThreadMain applies.
-                bSuccess = (TablesCopied = NumTablesToCopy)
+                bSuccess = (TablesCopied = mTableNames.Count)
 
             Catch Exception As Exception
 

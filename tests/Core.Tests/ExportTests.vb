@@ -54,7 +54,7 @@ Public Class ExportTests
     End Function
 
     ''' <summary>Asks until the answer fits (30 s at most) and gives it.</summary>
-    Private Shared Function Poll(Of T)(ask As Func(Of T), fits As Func(Of T, Boolean), what As String) As T
+    Friend Shared Function Poll(Of T)(ask As Func(Of T), fits As Func(Of T, Boolean), what As String) As T
         Dim until As Date = Date.Now.AddSeconds(30)
         Do
             Dim answer As T = ask()
@@ -118,7 +118,7 @@ Public Class ExportTests
     End Sub
 
     ''' <summary>Stops or starts the export database's cluster as .ci/run starts it.</summary>
-    Private Shared Sub Postgres(action As String)
+    Friend Shared Sub Postgres(action As String)
         Dim script As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", ".ci", "postgres")
         Dim p As Process = Process.Start(New ProcessStartInfo("bash", $"""{script}"" {action}") With {.UseShellExecute = False})
         p.WaitForExit()

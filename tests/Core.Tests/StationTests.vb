@@ -11,7 +11,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The SQL Server stand-in (a copy in a test folder) with the CabineTRACK database made from the
-''' schema the Core ships and 127.0.0.1 registered as a station, and the Core started with the
+''' schema the Core ships and 127.0.0.1 registered as a station, the PRITAVIK_DB database made from
+''' its schema (the data snapshot's destination), and the Core started with the
 ''' settings it ships for the stand-in: started once for the station tests, stopped after them.
 ''' </summary>
 Public Class StationFixture
@@ -38,6 +39,7 @@ Public Class StationFixture
             StartStandIn()
             Sql(File.ReadAllText(Path.Combine(bin, "CabineTRACK.sql")))
             Sql("INSERT INTO Stations (IPAddress, StationId, Name, Description, StationAlias) VALUES ('127.0.0.1', 7, 'Line 7', 'Test station', 'L7')")
+            Sql(File.ReadAllText(Path.Combine(bin, "PRITAVIK_DB.sql")), "PRITAVIK_DB")
             Service = ServiceTests.StartService(Folder)
             ServiceTests.WaitForStationVersion()
         Catch
@@ -58,10 +60,10 @@ Public Class StationFixture
         StandIn = Nothing
     End Sub
 
-    ''' <summary>Runs T-SQL through SqlClient and gives the rows it returns.</summary>
-    Public Function Sql(text As String) As List(Of Dictionary(Of String, Object))
+    ''' <summary>Runs T-SQL through SqlClient (on the CabineTRACK database or another) and gives the rows it returns.</summary>
+    Public Function Sql(text As String, Optional database As String = "CabineTRACK") As List(Of Dictionary(Of String, Object))
         Dim rows As New List(Of Dictionary(Of String, Object))
-        Using conn As New SqlConnection(ConnectionString), cmd As New SqlCommand(text, conn)
+        Using conn As New SqlConnection(New SqlConnectionStringBuilder(ConnectionString) With {.InitialCatalog = database}.ToString()), cmd As New SqlCommand(text, conn)
             conn.Open()
             Using r = cmd.ExecuteReader()
                 While r.Read()

@@ -120,7 +120,7 @@ Public Class SnapshotTests
         RestartCore()
         ExportTests.Poll(AddressOf Runs, Function(r) r.StartsWith("00012345,00012346") AndAlso Not r.Contains("00099999"), "the source's rows did not replace the host table's")
         Assert.Equal(New Object() {DBNull.Value, #3/1/2015 10:45:00 AM#}, Host("SELECT LoadTimestamp FROM RFIDP1L1 WHERE R1RN11 < '00012347' ORDER BY R1RN11").Select(Function(r) r("LoadTimestamp")))
-        Dim ctl = Host("SELECT * FROM proctl").Single()
+        Dim ctl = ExportTests.Poll(Function() Host("SELECT * FROM proctl"), Function(r) r.Count > 0, "no proctl row was appended").Single()
         Assert.Equal({"00012345", Day(-2).ToString(), Day(0).ToString(), "DOOR"}, {"R1RN11", "R1CRDT", "R1LDDT", "R1COMP"}.Select(Function(c) ctl(c).ToString().Trim()))
         ' The pass copied every table: the next copy is an interval (an hour) ahead, no retry.
         Dim log As String = ExportTests.Poll(Function() ServiceTests.EventLogText(fx.Folder), Function(t) t.Contains("Next copy host table time"), "no pass logged")

@@ -1,4 +1,4 @@
--- A few rows for trying the example's lookups: run in PRITAVIK_DB after PRITAVIK_DB.sql.
+-- A few rows for trying the example's lookups: run in PRITAVIK_DB after the Core's first snapshot pass.
 -- Two runs of master run 00012300; the first is the item of the README's CALVENEX-96 tag.
 INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, [R1SEQ#], [R1RES#], R1ONLL, R1ONHL, R1CUST, R1COMP, R1MODL, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1PNWA, R1PNLA, R1DRWD, R1DRLN, R1JOB, R1CRDT, R1CRTM, R1PRCD, R1PRDP, R1UCDP, R1UCEL, LoadTimestamp, R1XRN)
 VALUES ('P1', '00012345', '00012300', 1, 'R001', 1001.000, 1001.999, 'C00042', 'DOOR', 'SHAKER', 'X012345678', 4, 23.5, 30, '23 1/2', '30', 23.25, 29.75, 4711, 20150301, 103000, '1', 0.25, 0.125, 0.5, '2015-03-01 10:30:00', '00098765');

@@ -104,7 +104,7 @@ Public Class ServiceTests
     End Function
 
     Private Shared Function UIVersion() As String
-        Dim client As New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), New NetTcpBinding(SecurityMode.None), New EndpointAddress(Address("ICoreUIService")))
+        Dim client As CoreUIClient = CoreUIFixture.Client()
         Try
             Return client.GetVersion()
         Finally

@@ -90,7 +90,7 @@ Public Class StationClientTests
             Assert.True(s.Client.LogRunVerification(New RunVerification("P1", "C1", Date.Now, 3, 2, 1, 42)))
             WaitUntil(Function() Sent("C1"), 20, "not at the Core")
             Assert.Equal("D", Db.Sql("SELECT RsnCode FROM TagObservations WHERE RunNumber = 'C1'").Single()("RsnCode").ToString())
-            Dim ui As New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+            Dim ui As CoreUIClient = CoreUIFixture.Client()
             Try
                 Dim status = ui.GetAllStations().Single(Function(i) i.StnMaster.IPAddress = "127.0.0.1").StnStatus
                 Assert.True(status.IsEnabled AndAlso status.IsRunning AndAlso Not status.ReaderIsOnLine)

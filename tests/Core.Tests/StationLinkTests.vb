@@ -26,7 +26,7 @@ Partial Public Class StationTests
     End Function
 
     Private Shared Function UIClient() As CoreUIClient
-        Return New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+        Return CoreUIFixture.Client()
     End Function
 
     ''' <summary>The live list's entry for 127.0.0.1, once it matches (20 s at most).</summary>

@@ -31,10 +31,8 @@ Public Class StationFixture
         Directory.CreateDirectory(Path.GetDirectoryName(ServiceTests.SettingsFile(Folder)))
         File.Copy(Path.Combine(bin, "CabineTRACK.Talvonia.Core.json"), ServiceTests.SettingsFile(Folder))
         Dim s = XDocument.Load(ServiceTests.SettingsFile(Folder)).Descendants("add").ToDictionary(Function(e) e.@key, Function(e) e.@value)
-        ' Not enlisted: once this process has called the Core over WCF, an enlisted connection here
-        ' leaves the stand-in's database locked against the Core's writes until the process ends.
         ConnectionString = New SqlConnectionStringBuilder With {.DataSource = s("SQLCabineTRACKDataSource"), .InitialCatalog = "CabineTRACK",
-            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False, .Enlist = False}.ToString()
+            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False}.ToString()
         Try
             StartStandIn()
             Sql(File.ReadAllText(Path.Combine(bin, "CabineTRACK.sql")))
@@ -110,7 +108,7 @@ Public Class StationTests
 
     <Fact>
     Public Sub StatusReachesTheStationManager()
-        Dim ui As New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+        Dim ui As CoreUIClient = CoreUIFixture.Client()
         Try
             Dim until As Date = Date.Now.AddSeconds(30)
             Do

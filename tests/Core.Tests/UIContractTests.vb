@@ -41,9 +41,16 @@ Public Class CoreUIFixture
         Return WaitFor(StationEvents, Function(e) e.Item1 = type AndAlso e.Item2.IPAddress = ip, 20).Item2
     End Function
 
-    ''' <summary>A client made per call, as the admin UI's DBManager makes it (default timeouts).</summary>
+    ''' <summary>
+    ''' A client made per call, as the admin UI's DBManager makes it (default timeouts). Mono's NetTcpBinding
+    ''' opens the channel factory in a transaction scope it never ends: the opening thread (the tests')
+    ''' would keep that ambient transaction, and later connections on it enlist and lock their database.
+    ''' </summary>
     Public Shared Function Client(Optional callback As Object = Nothing) As CoreUIClient
-        Return New CoreUIClient(New InstanceContext(If(callback, New CoreUICallbackHandler())), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+        Dim c As New CoreUIClient(New InstanceContext(If(callback, New CoreUICallbackHandler())), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+        c.ChannelFactory.Open()
+        Transactions.Transaction.Current = Nothing
+        Return c
     End Function
 
     Public Shadows Sub Dispose() Implements IDisposable.Dispose

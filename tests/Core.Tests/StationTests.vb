@@ -31,8 +31,10 @@ Public Class StationFixture
         Directory.CreateDirectory(Path.GetDirectoryName(ServiceTests.SettingsFile(Folder)))
         File.Copy(Path.Combine(bin, "CabineTRACK.Talvonia.Core.json"), ServiceTests.SettingsFile(Folder))
         Dim s = XDocument.Load(ServiceTests.SettingsFile(Folder)).Descendants("add").ToDictionary(Function(e) e.@key, Function(e) e.@value)
+        ' Not enlisted: the admin UI's clients leave on the test thread the ambient transaction that
+        ' CoreUIFixture.Client tells of, and an enlisted connection would lock the stand-in's database.
         ConnectionString = New SqlConnectionStringBuilder With {.DataSource = s("SQLCabineTRACKDataSource"), .InitialCatalog = "CabineTRACK",
-            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False}.ToString()
+            .UserID = s("SQLCabineTRACKUser"), .Password = s("SQLCabineTRACKPassword"), .Pooling = False, .Enlist = False}.ToString()
         Try
             StartStandIn()
             Sql(File.ReadAllText(Path.Combine(bin, "CabineTRACK.sql")))

@@ -18,9 +18,10 @@ Public Class StationClientFixture
     Public Sub New()
         Host = New SqlConnectionStringBuilder(ConnectionString) With {.InitialCatalog = "PRITAVIK_DB"}.ToString()
         Try
-            ' The Core's data snapshot replaces RFIDP1L1 once at its start: the rows go in after that pass.
+            ' The Core's data snapshot replaces RFIDP1L1 once at its start (with the source's rows that
+            ' SnapshotTests seeds, if it ran before): the rows go in after that pass, in place of its rows.
             ExportTests.Poll(Function() ServiceTests.EventLogText(Folder), Function(t) t.Contains("Next copy host table time"), "no snapshot pass logged")
-            Using conn As New SqlConnection(Host), cmd As New SqlCommand(
+            Using conn As New SqlConnection(Host), cmd As New SqlCommand("DELETE FROM RFIDP1L1;" &
                 "INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1XRN) VALUES ('P1', '00012345', '00012300', 'X0123456789012', 4, 23.5, 30, '00098765');" &
                 "INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1XRN) VALUES ('P1', '00012346', '00012300', 'X012345679', 2, 15.75, 6.5, '00098766');" &
                 "INSERT INTO RFIDP4L01 ([R4EMP#], R4NAME, R4STS, R4SHFT) VALUES (42, 'Pat Example', 'A', '1');", conn)

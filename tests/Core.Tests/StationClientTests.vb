@@ -18,8 +18,8 @@ Public Class StationClientFixture
     Public Sub New()
         Host = New SqlConnectionStringBuilder(ConnectionString) With {.InitialCatalog = "PRITAVIK_DB"}.ToString()
         Try
-            ' The Core's data snapshot replaces RFIDP1L1 with its source's rows at its start: these
-            ' rows take their place after that pass.
+            ' The Core's data snapshot replaces RFIDP1L1 once at its start (with the source's rows that
+            ' SnapshotTests seeds, if it ran before): the rows go in after that pass, in place of its rows.
             ExportTests.Poll(Function() ServiceTests.EventLogText(Folder), Function(t) t.Contains("Next copy host table time"), "no snapshot pass logged")
             Using conn As New SqlConnection(Host), cmd As New SqlCommand("DELETE FROM RFIDP1L1;" &
                 "INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1XRN) VALUES ('P1', '00012345', '00012300', 'X0123456789012', 4, 23.5, 30, '00098765');" &
@@ -91,7 +91,7 @@ Public Class StationClientTests
             Assert.True(s.Client.LogRunVerification(New RunVerification("P1", "C1", Date.Now, 3, 2, 1, 42)))
             WaitUntil(Function() Sent("C1"), 20, "not at the Core")
             Assert.Equal("D", Db.Sql("SELECT RsnCode FROM TagObservations WHERE RunNumber = 'C1'").Single()("RsnCode").ToString())
-            Dim ui As New CoreUIClient(New InstanceContext(New CoreUICallbackHandler()), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+            Dim ui As CoreUIClient = CoreUIFixture.Client()
             Try
                 Dim status = ui.GetAllStations().Single(Function(i) i.StnMaster.IPAddress = "127.0.0.1").StnStatus
                 Assert.True(status.IsEnabled AndAlso status.IsRunning AndAlso Not status.ReaderIsOnLine)

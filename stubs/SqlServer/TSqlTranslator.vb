@@ -218,7 +218,8 @@ Friend Module TSqlTranslator
     End Function
 
     ' In CREATE TABLE, "<name> <type> IDENTITY[(seed, step)] [NOT NULL] [PRIMARY KEY [CLUSTERED]]" becomes
-    ' "<name> INTEGER PRIMARY KEY AUTOINCREMENT [NOT NULL]", SQLite's form of a counting key.
+    ' "<name> INTEGER PRIMARY KEY AUTOINCREMENT [NOT NULL]", SQLite's form of a counting key, and a
+    ' char/varchar column gets COLLATE RTRIM.
     Private Function RewriteIdentity(t As List(Of Tok)) As List(Of Tok)
         If t.Count < 3 OrElse Not t(0).IsWord("CREATE") OrElse Not t(1).IsWord("TABLE") Then Return t
         Dim open = t.FindIndex(Function(k) k.IsOp("("))
@@ -238,6 +239,11 @@ Friend Module TSqlTranslator
                 Next
                 newDef.AddRange(def.Skip(rest).Where(Function(k) Not k.IsWord("PRIMARY", "KEY", "CLUSTERED", "NONCLUSTERED")))
                 def = newDef
+            End If
+            ' A text column compares as SQL Server compares it, trailing blanks aside.
+            If def.Count > 1 AndAlso def(1).Kind <> TokKind.Str AndAlso {"char", "nchar", "varchar", "nvarchar"}.Contains(def(1).Text.ToLowerInvariant()) Then
+                Dim after = If(def.Count > 2 AndAlso def(2).IsOp("("), MatchParen(def, 2) + 1, 2)
+                def.InsertRange(after, {New Tok(TokKind.Word, "COLLATE"), New Tok(TokKind.Word, "RTRIM")})
             End If
             If d > 0 Then result.Add(New Tok(TokKind.Op, ","))
             result.AddRange(def)

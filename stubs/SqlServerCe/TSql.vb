@@ -14,7 +14,8 @@ Namespace System.Data.SqlServerCe
         ''' SQLite text for T-SQL Text: SELECT TOP n (at the start) becomes LIMIT n; outside string literals
         ''' INFORMATION_SCHEMA.TABLES/COLUMNS become views of sqlite_master, CONVERT([type], x) becomes
         ''' CAST(x AS type), "int IDENTITY(1,1) PRIMARY KEY" becomes INTEGER PRIMARY KEY AUTOINCREMENT,
-        ''' bracketed type names lose their brackets, N'..' loses its N and "+ '..'" becomes "|| '..'".
+        ''' bracketed type names lose their brackets, N'..' loses its N and "+ '..'" becomes "|| '..'";
+        ''' in CREATE TABLE a char/varchar column gets COLLATE RTRIM.
         ''' </summary>
         Public Function ToSqlite(Text As String) As String
             Dim Limit As String = Nothing
@@ -45,6 +46,8 @@ Namespace System.Data.SqlServerCe
             Loop
             Dim Sql As String = Result.ToString()
             If Limit IsNot Nothing Then Sql = Sql.TrimEnd().TrimEnd(";"c) & " LIMIT " & Limit
+            ' A text column compares as SQL Server Compact compares it, trailing blanks aside.
+            If Regex.IsMatch(Sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then Sql = Regex.Replace(Sql, "\b(n?char|n?varchar)\s*\(\s*\d+\s*\)", "$0 COLLATE RTRIM", RegexOptions.IgnoreCase)
             Return Sql
         End Function
 

@@ -53,17 +53,6 @@ Public Class ExportTests
         End Using
     End Function
 
-    ''' <summary>Asks until the answer fits (30 s at most) and gives it.</summary>
-    Friend Shared Function Poll(Of T)(ask As Func(Of T), fits As Func(Of T, Boolean), what As String) As T
-        Dim until As Date = Date.Now.AddSeconds(30)
-        Do
-            Dim answer As T = ask()
-            If fits(answer) Then Return answer
-            Assert.True(Date.Now < until, what)
-            Threading.Thread.Sleep(500)
-        Loop
-    End Function
-
     Private Function PostCode() As String
         Return fx.Sql($"SELECT PostCode FROM TagObservations WHERE RunNumber = '{Run}'").Single()("PostCode").ToString()
     End Function
@@ -71,16 +60,16 @@ Public Class ExportTests
     <Fact>
     Public Sub CalvenexObservationBecomesAnExportRowAndIsMarkedPosted()
         Assert.Equal(ErrorCode.Success, Send(TagObservation.ObservationType.Visibility))
-        Dim row = Poll(Function() Rows("SELECT * FROM RFIDEXPORT WHERE Location = ?", Run), Function(r) r.Count > 0, "no RFIDEXPORT row").Single()
+        Dim row = ServiceTests.Poll(Function() Rows("SELECT * FROM RFIDEXPORT WHERE Location = ?", Run), Function(r) r.Count > 0, "no RFIDEXPORT row").Single()
         Assert.Equal({"X012345678", "3109-2801B30A527105189E3C44D2", "2015-03-01 10:30:00", "V", "D", Run, "P1"},
                      {"itemnumber", "rfidsn", "transactiondatetime", "statustype", "rfidmaskcode", "location", "warehouse"}.Select(Function(c) row(c)))
-        Poll(AddressOf PostCode, Function(p) p = "-1", "the observation was not marked posted")
+        ServiceTests.Poll(AddressOf PostCode, Function(p) p = "-1", "the observation was not marked posted")
     End Sub
 
     <Fact>
     Public Sub PalletItemScanBecomesAPalletItemRow()
         Assert.Equal(ErrorCode.Success, Send(TagObservation.ObservationType.PalletItemAdd))
-        Dim row = Poll(Function() Rows("SELECT * FROM RFIDPT_PALLETITEM WHERE SOURCEID = ?", Run.Substring(1)), Function(r) r.Count > 0, "no RFIDPT_PALLETITEM row").Single()
+        Dim row = ServiceTests.Poll(Function() Rows("SELECT * FROM RFIDPT_PALLETITEM WHERE SOURCEID = ?", Run.Substring(1)), Function(r) r.Count > 0, "no RFIDPT_PALLETITEM row").Single()
         Assert.Equal({"P1", "X012345678", "3109-2801B30A527105189E3C44D2", "2015-03-01 10:30:00", "L7", "P"},
                      {"warehouse", "itemnumber", "rfidsn", "transactiondatetime", "sourcetype", "statustype"}.Select(Function(c) row(c)))
         Assert.Empty(Rows("SELECT * FROM RFIDEXPORT WHERE Location = ?", Run))
@@ -90,10 +79,10 @@ Public Class ExportTests
     Public Sub RunVerificationBecomesARowThatASecondOneUpdates()
         Dim rows As Func(Of List(Of Dictionary(Of String, String))) = Function() Me.Rows("SELECT * FROM ORDTRACK_DB.ORDTRACK_RUNVERIFICATIONS WHERE RUNNUMBER = ?", Run)
         Assert.Equal(ErrorCode.Success, Station().SendRunVerification(New RunVerification("P1", Run, #3/1/2015 11:00:00 AM#, 10, 9, 1, 42)).ErrCode)
-        Dim row = Poll(rows, Function(r) r.Count > 0, "no run verification row").Single()
+        Dim row = ServiceTests.Poll(rows, Function(r) r.Count > 0, "no run verification row").Single()
         Assert.Equal({"P1", "2015-03-01 11:00:00", "10", "9", "1", "42"}, {"warehouse", "createdate", "qty", "qtygood", "qtybad", "createuser"}.Select(Function(c) row(c)))
         Assert.Equal(ErrorCode.Success, Station().SendRunVerification(New RunVerification("P1", Run, #3/1/2015 12:00:00 PM#, 12, 12, 0, 43)).ErrCode)
-        row = Poll(rows, Function(r) r.Single()("qty") = "12", "the run verification row was not updated").Single()
+        row = ServiceTests.Poll(rows, Function(r) r.Single()("qty") = "12", "the run verification row was not updated").Single()
         Assert.Equal({"2015-03-01 12:00:00", "12", "0", "43"}, {"createdate", "qtygood", "qtybad", "createuser"}.Select(Function(c) row(c)))
     End Sub
 
@@ -105,7 +94,7 @@ Public Class ExportTests
         Try
             Assert.Equal(ErrorCode.Success, Send(TagObservation.ObservationType.Visibility))
             ' The first try fails on the lost connection and counts 1; no more tries while it is closed.
-            Poll(AddressOf PostCode, Function(p) p = "1", "the failed try was not counted")
+            ServiceTests.Poll(AddressOf PostCode, Function(p) p = "1", "the failed try was not counted")
             Assert.Contains($"Run: {Run}", File.ReadAllText(failedWrites))
             CoreUIFixture.WaitFor(fx.States, Function(s) s.ServiceName = CoreUICallbackHandler.SVC_PRITAVIK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed, 30)
             Assert.Equal("1", PostCode())
@@ -113,7 +102,7 @@ Public Class ExportTests
             Postgres("start")
         End Try
         CoreUIFixture.WaitFor(fx.States, Function(s) s.ServiceName = CoreUICallbackHandler.SVC_PRITAVIK_DB AndAlso s.State = ServiceStatus.ServiceState.Open, 30)
-        Poll(AddressOf PostCode, Function(p) p = "-1", "the observation was not posted once the database was back")
+        ServiceTests.Poll(AddressOf PostCode, Function(p) p = "-1", "the observation was not posted once the database was back")
         Assert.Single(Rows("SELECT * FROM RFIDEXPORT WHERE Location = ?", Run))
     End Sub
 

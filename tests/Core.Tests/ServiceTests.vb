@@ -90,6 +90,17 @@ Public Class ServiceTests
         Return XDocument.Load(Exe & ".config").Descendants("endpoint").First(Function(e) e.Attribute("contract").Value.EndsWith("." & contract)).Attribute("address").Value
     End Function
 
+    ''' <summary>Asks until the answer fits (30 s at most, or the seconds given) and gives it.</summary>
+    Friend Shared Function Poll(Of T)(ask As Func(Of T), fits As Func(Of T, Boolean), what As String, Optional seconds As Integer = 30) As T
+        Dim until As Date = Date.Now.AddSeconds(seconds)
+        Do
+            Dim answer As T = ask()
+            If fits(answer) Then Return answer
+            Assert.True(Date.Now < until, what)
+            Threading.Thread.Sleep(500)
+        Loop
+    End Function
+
     ''' <summary>Asks the station contract for the version until the service answers (60 s at most).</summary>
     Friend Shared Function WaitForStationVersion() As String
         Dim factory As New ChannelFactory(Of ICoreService)(New BasicHttpBinding(), New EndpointAddress(Address("ICoreService")))

@@ -118,12 +118,12 @@ Public Class SnapshotTests
     <Fact>
     Public Sub AtStartTheSourceTableReplacesTheHostsAndRecentProctlRowsAreAppended()
         RestartCore()
-        ExportTests.Poll(AddressOf Runs, Function(r) r.StartsWith("00012345,00012346") AndAlso Not r.Contains("00099999"), "the source's rows did not replace the host table's")
+        ServiceTests.Poll(AddressOf Runs, Function(r) r.StartsWith("00012345,00012346") AndAlso Not r.Contains("00099999"), "the source's rows did not replace the host table's")
         Assert.Equal(New Object() {DBNull.Value, #3/1/2015 10:45:00 AM#}, Host("SELECT LoadTimestamp FROM RFIDP1L1 WHERE R1RN11 < '00012347' ORDER BY R1RN11").Select(Function(r) r("LoadTimestamp")))
-        Dim ctl = ExportTests.Poll(Function() Host("SELECT * FROM proctl"), Function(r) r.Count > 0, "no proctl row was appended").Single()
+        Dim ctl = ServiceTests.Poll(Function() Host("SELECT * FROM proctl"), Function(r) r.Count > 0, "no proctl row was appended").Single()
         Assert.Equal({"00012345", Day(-2).ToString(), Day(0).ToString(), "DOOR"}, {"R1RN11", "R1CRDT", "R1LDDT", "R1COMP"}.Select(Function(c) ctl(c).ToString().Trim()))
         ' The pass copied every table: the next copy is an interval (an hour) ahead, no retry.
-        Dim log As String = ExportTests.Poll(Function() ServiceTests.EventLogText(fx.Folder), Function(t) t.Contains("Next copy host table time"), "no pass logged")
+        Dim log As String = ServiceTests.Poll(Function() ServiceTests.EventLogText(fx.Folder), Function(t) t.Contains("Next copy host table time"), "no pass logged")
         Assert.InRange(NextCopyTimeIn(log), Date.Now.AddMinutes(55), Date.Now.AddMinutes(61))
     End Sub
 
@@ -131,7 +131,7 @@ Public Class SnapshotTests
     Public Sub ExpiredHostRowsAreRemoved()
         RestartCore()
         ' 00012347 (made 10 days ago) is copied with the others and removed as expired.
-        ExportTests.Poll(AddressOf Runs, Function(r) r = "00012345,00012346", "the expired row was not removed")
+        ServiceTests.Poll(AddressOf Runs, Function(r) r = "00012345,00012346", "the expired row was not removed")
     End Sub
 
     <Fact>
@@ -141,7 +141,7 @@ Public Class SnapshotTests
                 NextCopyTime()
                 Source("UPDATE rfidp1l1 SET r1qty = 9 WHERE r1rn11 = '00012346'")
                 SystemManager.ForceSnapshot()
-                ExportTests.Poll(AddressOf Qty, Function(q) q = "9", "the changed row did not arrive")
+                ServiceTests.Poll(AddressOf Qty, Function(q) q = "9", "the changed row did not arrive")
             End Sub)
     End Sub
 
@@ -172,7 +172,7 @@ Public Class SnapshotTests
                     fx.StartStandIn()
                 End Try
                 ' SqlClient opens no new connection for some seconds after one failed to open, so ask until a pass copies.
-                ExportTests.Poll(Function()
+                ServiceTests.Poll(Function()
                                      SystemManager.ForceSnapshot()
                                      NextCopyTime()
                                      Return Qty()

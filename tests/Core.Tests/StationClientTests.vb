@@ -20,7 +20,7 @@ Public Class StationClientFixture
         Try
             ' The Core's data snapshot replaces RFIDP1L1 once at its start (with the source's rows that
             ' SnapshotTests seeds, if it ran before): the rows go in after that pass, in place of its rows.
-            ExportTests.Poll(Function() ServiceTests.EventLogText(Folder), Function(t) t.Contains("Next copy host table time"), "no snapshot pass logged")
+            ServiceTests.Poll(Function() ServiceTests.EventLogText(Folder), Function(t) t.Contains("Next copy host table time"), "no snapshot pass logged")
             Using conn As New SqlConnection(Host), cmd As New SqlCommand("DELETE FROM RFIDP1L1;" &
                 "INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1XRN) VALUES ('P1', '00012345', '00012300', 'X0123456789012', 4, 23.5, 30, '00098765');" &
                 "INSERT INTO RFIDP1L1 (R1WH, R1RN11, R1MR11, R1BTPN, R1QTY, R1PNWD, R1PNLN, R1XRN) VALUES ('P1', '00012346', '00012300', 'X012345679', 2, 15.75, 6.5, '00098766');" &
@@ -47,14 +47,6 @@ Public Class StationClientTests
 
     Public Sub New(fixture As StationClientFixture)
         Db = fixture
-    End Sub
-
-    Private Shared Sub WaitUntil(condition As Func(Of Boolean), seconds As Integer, what As String)
-        Dim until As Date = Date.Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(Date.Now < until, what)
-            Threading.Thread.Sleep(200)
-        Loop
     End Sub
 
     ''' <summary>A started client; Connected follows its ConnectionStatusChanged.</summary>
@@ -85,11 +77,11 @@ Public Class StationClientTests
     <Fact>
     Public Sub SendsStatusObservationAndRunVerification()
         Using s As New Station()
-            WaitUntil(Function() s.Connected, 30, "not connected")
+            ServiceTests.Poll(Function() s.Connected, Function(done) done, "not connected", 30)
             s.Client.SetStationStatus(True, True, False)
             Assert.True(s.Client.LogTagObservation(Observation("C1")))
             Assert.True(s.Client.LogRunVerification(New RunVerification("P1", "C1", Date.Now, 3, 2, 1, 42)))
-            WaitUntil(Function() Sent("C1"), 20, "not at the Core")
+            ServiceTests.Poll(Function() Sent("C1"), Function(done) done, "not at the Core", 20)
             Assert.Equal("D", Db.Sql("SELECT RsnCode FROM TagObservations WHERE RunNumber = 'C1'").Single()("RsnCode").ToString())
             Dim ui As CoreUIClient = CoreUIFixture.Client()
             Try
@@ -105,18 +97,18 @@ Public Class StationClientTests
     <Fact>
     Public Sub StoresWhileTheCoreIsAwayAndForwardsWhenItIsBack()
         Using s As New Station()
-            WaitUntil(Function() s.Connected, 30, "not connected")
+            ServiceTests.Poll(Function() s.Connected, Function(done) done, "not connected", 30)
             ServiceTests.StopService(Db.Service)
             Try
                 s.Client.LogTagObservation(Observation("A1"))
                 s.Client.LogRunVerification(New RunVerification("P1", "A1", Date.Now, 3, 2, 1, 42))
-                WaitUntil(Function() s.Client.TagObservationCount >= 1 AndAlso s.Client.RunVerifyObservationCount >= 1, 20, "not stored")
+                ServiceTests.Poll(Function() s.Client.TagObservationCount >= 1 AndAlso s.Client.RunVerifyObservationCount >= 1, Function(done) done, "not stored", 20)
                 Assert.False(s.Connected)
             Finally
                 Db.Service = ServiceTests.StartService(Db.Folder)
             End Try
-            WaitUntil(Function() Sent("A1"), 60, "not forwarded")
-            WaitUntil(Function() s.Client.TagObservationCount = 0 AndAlso s.Client.RunVerifyObservationCount = 0, 10, "the stores are not empty")
+            ServiceTests.Poll(Function() Sent("A1"), Function(done) done, "not forwarded", 60)
+            ServiceTests.Poll(Function() s.Client.TagObservationCount = 0 AndAlso s.Client.RunVerifyObservationCount = 0, Function(done) done, "the stores are not empty", 10)
             Assert.True(s.Connected)
         End Using
     End Sub
@@ -126,9 +118,9 @@ Public Class StationClientTests
         Db.Sql("UPDATE Stations SET IPAddress = '127.0.0.9' WHERE IPAddress = '127.0.0.1'")
         Try
             Using s As New Station()
-                WaitUntil(Function() s.Client.LastErrorCode = ErrorCode.StationNotRegistered, 30, "no refused log-on")
+                ServiceTests.Poll(Function() s.Client.LastErrorCode = ErrorCode.StationNotRegistered, Function(done) done, "no refused log-on", 30)
                 s.Client.LogTagObservation(Observation("N1"))
-                WaitUntil(Function() s.Client.TagObservationCount >= 1, 10, "not stored")
+                ServiceTests.Poll(Function() s.Client.TagObservationCount >= 1, Function(done) done, "not stored", 10)
                 Assert.False(s.Connected)
                 Assert.Empty(Db.Sql("SELECT * FROM TagObservations WHERE RunNumber = 'N1'"))
                 ' The next log-on waits the back-off for a refused station (a minute).

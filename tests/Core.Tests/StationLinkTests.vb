@@ -25,34 +25,21 @@ Partial Public Class StationTests
         Return link
     End Function
 
-    Private Shared Function UIClient() As CoreUIClient
-        Return CoreUIFixture.Client()
-    End Function
-
     ''' <summary>The live list's entry for 127.0.0.1, once it matches (20 s at most).</summary>
     Private Shared Function Live(match As Func(Of StationInfo, Boolean)) As StationInfo
-        Dim until As Date = Date.Now.AddSeconds(20)
-        Do
-            Dim ui As CoreUIClient = UIClient()
-            Try
-                Dim found = ui.GetAllStations().FirstOrDefault(Function(i) i.StnMaster.IPAddress = "127.0.0.1")
-                If found IsNot Nothing AndAlso match(found) Then Return found
-            Finally
-                ui.Abort()
-            End Try
-            Assert.True(Date.Now < until, "the live station list did not show it")
-            Threading.Thread.Sleep(300)
-        Loop
+        Return ServiceTests.Poll(
+            Function()
+                Dim ui As CoreUIClient = CoreUIFixture.Client()
+                Try
+                    Return ui.GetAllStations().FirstOrDefault(Function(i) i.StnMaster.IPAddress = "127.0.0.1")
+                Finally
+                    ui.Abort()
+                End Try
+            End Function, Function(found) found IsNot Nothing AndAlso match(found), "the live station list did not show it", 20)
     End Function
 
     Private Function StoredRow(runNumber As String) As Dictionary(Of String, Object)
-        Dim until As Date = Date.Now.AddSeconds(20)
-        Do
-            Dim rows = Db.Sql("SELECT * FROM TagObservations WHERE RunNumber = '" & runNumber & "'")
-            If rows.Count > 0 Then Return rows.Single()
-            Assert.True(Date.Now < until, "no row for " & runNumber)
-            Threading.Thread.Sleep(300)
-        Loop
+        Return ServiceTests.Poll(Function() Db.Sql("SELECT * FROM TagObservations WHERE RunNumber = '" & runNumber & "'"), Function(rows) rows.Count > 0, "no row for " & runNumber, 20).Single()
     End Function
 
     Private Shared Function LinkObservation(epc As String, runNumber As String) As TagObservation
@@ -104,16 +91,12 @@ Partial Public Class StationTests
 
     <Fact>
     Public Sub ARefusedStationStoresItsObservationsAndStops()
-        Dim ui As CoreUIClient = UIClient()
+        Dim ui As CoreUIClient = CoreUIFixture.Client()
         Dim link As HostControl = Nothing
         Db.Sql("UPDATE Stations SET IPAddress = '127.0.0.9' WHERE IPAddress = '127.0.0.1'")
         Try
             ui.UpdateStationList()
-            Dim until As Date = Date.Now.AddSeconds(20)
-            Do While ui.GetAllStations().Any(Function(i) i.StnMaster.IPAddress = "127.0.0.1")
-                Assert.True(Date.Now < until, "the Core kept the station")
-                Threading.Thread.Sleep(300)
-            Loop
+            ServiceTests.Poll(Function() ui.GetAllStations().Any(Function(i) i.StnMaster.IPAddress = "127.0.0.1"), Function(kept) Not kept, "the Core kept the station", 20)
             Dim events As New BlockingCollection(Of String)
             link = Uplink(events)
             link.Start()
@@ -154,13 +137,7 @@ Partial Public Class StationTests
             Next
             Live(Function(i) i.StnStatus.IsOnLine AndAlso i.StnStatus.IsEnabled AndAlso Not i.StnStatus.IsRunning AndAlso Not i.StnStatus.ReaderIsOnLine)
             Assert.Equal("L7", StoredRow("R0020004")("StationName"))
-            Dim until As Date = Date.Now.AddSeconds(20)
-            Dim disarm As List(Of Dictionary(Of String, Object))
-            Do
-                disarm = Db.Sql("SELECT * FROM TagObservations WHERE TagData = '3109-2801B30A527105189E3C44D6'")
-                If disarm.Count > 0 OrElse Date.Now > until Then Exit Do
-                Threading.Thread.Sleep(300)
-            Loop
+            Dim disarm = ServiceTests.Poll(Function() Db.Sql("SELECT * FROM TagObservations WHERE TagData = '3109-2801B30A527105189E3C44D6'"), Function(rows) rows.Count > 0, "no disarm row", 20)
             Assert.Equal({"L7", "4", "1", "9", CStr(TagObservation.ObservationType.ArmDisarm)}, {"StationName", "ReaderId", "Antenna", "RsnCode", "ObsType"}.Select(Function(c) disarm.Single()(c).ToString()))
         End Using
     End Sub

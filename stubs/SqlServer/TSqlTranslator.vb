@@ -93,7 +93,7 @@ Friend Module TSqlTranslator
     ''' knows @@ROWCOUNT and @@TRANCOUNT); @name variables stay as SQLite parameters.
     ''' </summary>
     Public Function ToSqlite(source As List(Of Tok), sysVar As Func(Of String, String)) As String
-        Dim t = RewriteIdentity(source)
+        Dim t = RewriteColumns(source)
         Dim o As New List(Of String)
         Dim depth = 0
         Dim limits As New Dictionary(Of Integer, String)   ' paren depth -> LIMIT of the SELECT TOP at that depth
@@ -220,7 +220,7 @@ Friend Module TSqlTranslator
     ' In CREATE TABLE, "<name> <type> IDENTITY[(seed, step)] [NOT NULL] [PRIMARY KEY [CLUSTERED]]" becomes
     ' "<name> INTEGER PRIMARY KEY AUTOINCREMENT [NOT NULL]", SQLite's form of a counting key, and a
     ' char/varchar column gets COLLATE RTRIM.
-    Private Function RewriteIdentity(t As List(Of Tok)) As List(Of Tok)
+    Private Function RewriteColumns(t As List(Of Tok)) As List(Of Tok)
         If t.Count < 3 OrElse Not t(0).IsWord("CREATE") OrElse Not t(1).IsWord("TABLE") Then Return t
         Dim open = t.FindIndex(Function(k) k.IsOp("("))
         If open < 0 Then Return t

@@ -1108,11 +1108,14 @@ Public Class CabineTRACKCoreService
 
         ' The event fires only when the state flips between Open and Closed, so repeated
         ' failures raise it once. ErrMsg is still overwritten on every call, and with the shown
-        ' callers it becomes empty after a success.
-        If S.State <> ss Then
+        ' callers it becomes empty after a success. Concurrent calls read and set the state in
+        ' turn, so one flip raises the event once.
+        Dim Changed As Boolean
+        SyncLock S
+            Changed = (S.State <> ss)
             S.State = ss
-            RaiseEvent DBConnectionStateChange(S)
-        End If
+        End SyncLock
+        If Changed Then RaiseEvent DBConnectionStateChange(S)
 
     End Sub
 

@@ -374,6 +374,11 @@ namespace CabineTRACK.Talvonia.Core
                                 mNextRemoveExpiredHostRecordsTime = DateTime.Now.AddHours(24);
                             }
                         }
+                        // When every removal failed, the next try waits 5 minutes.
+                        if (DateTime.Compare(DateTime.Now, mNextRemoveExpiredHostRecordsTime) >= 0)
+                        {
+                            WaitHandle.WaitAny(WaitHandles, 300000);
+                        }
                     }
 
                     // If there's nothing else to do, wait for 60 seconds for one of the previous
@@ -662,8 +667,10 @@ namespace CabineTRACK.Talvonia.Core
                         Rows.Add(Row);
                     }
                 }
-                catch (Exception)
+                catch (Exception ex)
                 {
+                    AppLogger.LogMsg(LogLevel.Error, "Error while reading a row when performing DATA_SNAPSHOT: {0}", ex);
+                    return false;
                 }
                 finally
                 {

@@ -330,13 +330,15 @@ Namespace CabineTRACK.Talvonia.Core
                         DstConn.Open()
                     Catch Exception As Exception
                         Logger(LogLevel.Exception, "Could not connect to the host database: {0}", Exception)
+                        SrcConn.Close()
                         Return False
                     End Try
 
                     For Each TableName As String In mTableNames
                         If CopyTable(SrcConn, DstConn, TableName) Then
                             ' The "proctl" append runs once after every table that copies
-                            ' successfully, so with four tables it runs four times per pass. Its
+                            ' successfully, so with four tables it runs four times per pass; each
+                            ' run replaces the rows of its window, so none is appended twice. Its
                             ' result is ignored; only CopyTable decides whether a table counts as
                             ' copied.
                             If AppendTable(SrcConn, DstConn, "proctl") Then
@@ -541,28 +543,33 @@ Namespace CabineTRACK.Talvonia.Core
 
         ''' <summary>
         ''' Appends source rows whose R1CRDT is later than seven days before now into the
-        ''' destination table of the same name.
+        ''' destination table of the same name, in place of the rows of those days that an earlier
+        ''' call appended.
         ''' </summary>
         Public Function AppendTable(ByVal Source As IDbConnection,
                                   ByVal Destination As IDbConnection,
                                   ByVal TableName As String) As Boolean
+            Dim Window As String = "R1CRDT > " & NAAPDate.FromDate(DateAdd(DateInterval.Day, -7, Now), queryString:=True)
             Return AppendTable(Source,
-                             $"SELECT * FROM {TableName} WHERE R1CRDT > " & NAAPDate.FromDate(DateAdd(DateInterval.Day, -7, Now), queryString:=True),
+                             $"SELECT * FROM {TableName} WHERE {Window}",
                              Destination,
-                             TableName)
+                             TableName,
+                             Window)
         End Function
 
         ''' <summary>
-        ''' All source rows are loaded into memory and the reader is closed before any insert runs.
-        ''' The inserts are not wrapped in a transaction, and an insert error stops the remaining
-        ''' rows. Rows already inserted stay in the destination. bSuccess is set after the insert
-        ''' block whether or not it logged an error; it is False only when opening the connections
-        ''' or running the source query throws.
+        ''' All source rows are loaded into memory and the reader is closed before any insert runs;
+        ''' a row that can't be loaded is logged and nothing is appended. Then the destination's
+        ''' rows that DstReplaceWhere (if given) selects are deleted. The inserts are not wrapped in
+        ''' a transaction, and an insert error stops the remaining rows. Rows already inserted stay
+        ''' in the destination. bSuccess is set after the insert block whether or not it logged an
+        ''' error; it is False only when opening the connections or loading the source rows fails.
         ''' </summary>
         Public Function AppendTable(ByVal Source As IDbConnection,
                                   ByVal SourceSql As String,
                                   ByVal Destination As IDbConnection,
-                                  ByVal DstTableName As String) As Boolean
+                                  ByVal DstTableName As String,
+                                  Optional ByVal DstReplaceWhere As String = Nothing) As Boolean
 
             Dim bSuccess As Boolean = False
 
@@ -588,37 +595,37 @@ Namespace CabineTRACK.Talvonia.Core
 
                     While rdrSrc.Read
                         Dim TempRow As New DataSnapshotManager.RFIDP1Row
-                        ' Each value is cast to String and then converted implicitly to the
-                        ' property's Integer or Double type. A DBNull or non-numeric value throws
-                        ' here, which ends loading at that row.
-                        TempRow.R1WH = CType(rdrSrc!R1WH, String)
-                        TempRow.R1RN11 = CType(rdrSrc!R1RN11, String)
-                        TempRow.R1MR11 = CType(rdrSrc!R1MR11, String)
-                        TempRow.R1SEQNum = CType(rdrSrc!R1SEQNum, String)
-                        TempRow.R1RESNum = CType(rdrSrc!R1RESNum, String)
-                        TempRow.R1ONLL = CType(rdrSrc!R1ONLL, String)
-                        TempRow.R1ONHL = CType(rdrSrc!R1ONHL, String)
-                        TempRow.R1CUST = CType(rdrSrc!R1CUST, String)
-                        TempRow.R1COMP = CType(rdrSrc!R1COMP, String)
-                        TempRow.R1MODL = CType(rdrSrc!R1MODL, String)
-                        TempRow.R1BTPN = CType(rdrSrc!R1BTPN, String)
-                        TempRow.R1QTY = CType(rdrSrc!R1QTY, String)
-                        TempRow.R1PNWD = CType(rdrSrc!R1PNWD, String)
-                        TempRow.R1PNLN = CType(rdrSrc!R1PNLN, String)
-                        TempRow.R1PNWA = CType(rdrSrc!R1PNWA, String)
-                        TempRow.R1PNLA = CType(rdrSrc!R1PNLA, String)
-                        TempRow.R1DRWD = CType(rdrSrc!R1DRWD, String)
-                        TempRow.R1DRLN = CType(rdrSrc!R1DRLN, String)
-                        TempRow.R1JOB = CType(rdrSrc!R1JOB, String)
-                        TempRow.R1CRDT = CType(rdrSrc!R1CRDT, String)
-                        TempRow.R1CRTM = CType(rdrSrc!R1CRTM, String)
-                        TempRow.R1LDDT = CType(rdrSrc!R1LDDT, String)
-                        TempRow.R1LDTM = CType(rdrSrc!R1LDTM, String)
-                        TempRow.R1PRCD = CType(rdrSrc!R1PRCD, String)
-                        TempRow.R1PROF = CType(rdrSrc!R1PROF, String)
-                        TempRow.R1PRDP = CType(rdrSrc!R1PRDP, String)
-                        TempRow.R1UCDP = CType(rdrSrc!R1UCDP, String)
-                        TempRow.R1UCEL = CType(rdrSrc!R1UCEL, String)
+                        ' Each value is taken as String (Nothing for a NULL, which a number
+                        ' property takes as 0) and then converted implicitly to the property's
+                        ' Integer or Double type. A non-numeric value throws here.
+                        TempRow.R1WH = FieldText(rdrSrc!R1WH)
+                        TempRow.R1RN11 = FieldText(rdrSrc!R1RN11)
+                        TempRow.R1MR11 = FieldText(rdrSrc!R1MR11)
+                        TempRow.R1SEQNum = FieldText(rdrSrc!R1SEQNum)
+                        TempRow.R1RESNum = FieldText(rdrSrc!R1RESNum)
+                        TempRow.R1ONLL = FieldText(rdrSrc!R1ONLL)
+                        TempRow.R1ONHL = FieldText(rdrSrc!R1ONHL)
+                        TempRow.R1CUST = FieldText(rdrSrc!R1CUST)
+                        TempRow.R1COMP = FieldText(rdrSrc!R1COMP)
+                        TempRow.R1MODL = FieldText(rdrSrc!R1MODL)
+                        TempRow.R1BTPN = FieldText(rdrSrc!R1BTPN)
+                        TempRow.R1QTY = FieldText(rdrSrc!R1QTY)
+                        TempRow.R1PNWD = FieldText(rdrSrc!R1PNWD)
+                        TempRow.R1PNLN = FieldText(rdrSrc!R1PNLN)
+                        TempRow.R1PNWA = FieldText(rdrSrc!R1PNWA)
+                        TempRow.R1PNLA = FieldText(rdrSrc!R1PNLA)
+                        TempRow.R1DRWD = FieldText(rdrSrc!R1DRWD)
+                        TempRow.R1DRLN = FieldText(rdrSrc!R1DRLN)
+                        TempRow.R1JOB = FieldText(rdrSrc!R1JOB)
+                        TempRow.R1CRDT = FieldText(rdrSrc!R1CRDT)
+                        TempRow.R1CRTM = FieldText(rdrSrc!R1CRTM)
+                        TempRow.R1LDDT = FieldText(rdrSrc!R1LDDT)
+                        TempRow.R1LDTM = FieldText(rdrSrc!R1LDTM)
+                        TempRow.R1PRCD = FieldText(rdrSrc!R1PRCD)
+                        TempRow.R1PROF = FieldText(rdrSrc!R1PROF)
+                        TempRow.R1PRDP = FieldText(rdrSrc!R1PRDP)
+                        TempRow.R1UCDP = FieldText(rdrSrc!R1UCDP)
+                        TempRow.R1UCEL = FieldText(rdrSrc!R1UCEL)
 
                         ' Add this record to the list of rows to append
                         RFIDP1Rows.Add(TempRow)
@@ -626,7 +633,9 @@ Namespace CabineTRACK.Talvonia.Core
 
                 Catch ex As Exception
 
-                    ' Stop reading at the first record that cannot be loaded
+                    ' Stop at the first record that cannot be loaded: nothing is appended.
+                    Logger(LogLevel.Exception, "Could not load a row of the source table: {0}", ex)
+                    Return False
 
                 Finally
 
@@ -646,6 +655,11 @@ Namespace CabineTRACK.Talvonia.Core
                 Try
 
                     DstCmd.Connection = Destination
+
+                    If DstReplaceWhere IsNot Nothing Then
+                        DstCmd.CommandText = $"DELETE FROM {DstTableName} WHERE {DstReplaceWhere}"
+                        DstCmd.ExecuteNonQuery()
+                    End If
 
                     ' The load date stamped on every appended record
                     Dim LoadDate As Date = Now
@@ -719,6 +733,12 @@ Namespace CabineTRACK.Talvonia.Core
             End Try
 
             Return bSuccess
+        End Function
+
+        ''' <summary>A source value as the text that RFIDP1Row takes; Nothing for a NULL.</summary>
+        Private Shared Function FieldText(ByVal Value As Object) As String
+            If IsDBNull(Value) Then Return Nothing
+            Return CStr(Value)
         End Function
 
         Private Shared Sub AddParameter(ByVal Command As IDbCommand, ByVal ParamName As String, ByVal ParamValue As Object)

@@ -174,6 +174,7 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 else {
                     RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Warning, "SendMSG failed - Timeout waiting for reply");
+                    return false;
                 }
             }
             else

@@ -80,8 +80,8 @@ Public Class StationCommNAAPv2
     End Sub
 
     ''' <summary>
-    ''' False when the message could not be sent; a reply that did not come in 30 s is logged and
-    ''' leaves RPYPayload Nothing.
+    ''' False when the message could not be sent or no reply came in 30 s (logged; RPYPayload
+    ''' stays Nothing).
     ''' </summary>
     Protected Function SendMSG(ByVal MSGPayload As String, ByRef RPYPayload As String) As Boolean
         RPYPayload = Nothing
@@ -94,6 +94,7 @@ Public Class StationCommNAAPv2
             If RPYPayload Is Nothing Then RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Warning, "Waiting for reply - Timeout")
         Else
             RenleTro.Logger.AppLogger.LogMsg(RenleTro.Logger.LogLevel.Warning, "SendMSG failed - Timeout waiting for reply")
+            Return False
         End If
         Return True
     End Function

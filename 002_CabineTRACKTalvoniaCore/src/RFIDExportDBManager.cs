@@ -85,17 +85,15 @@ namespace CabineTRACK.Talvonia.Core
                         }
                         else
                         {
+                            // Reset the new observations event before the records are retrieved, so
+                            // one set while they load is kept
+                            mSetNewObservationsAvailEvent.Reset();
+
                             // Retrieve 100 unposted tag observations and post to SQL
                             Retrieve100UnpostedTagObservations();
 
                             //Retrieve 100 unposted run verificiations
                             Retrieve100UnpostedRunVerifyObservations();
-
-                            // Reset the new observations event if no records are left to process
-                            if (mUnpostedTagObservations.Count == 0 & mUnpostedRunVerifyObservations.Count == 0)
-                            {
-                                mSetNewObservationsAvailEvent.Reset();
-                            }
 
                             // Export 100 tag observations into SQL
                             foreach (TagObservation TagObs in mUnpostedTagObservations)
@@ -172,7 +170,7 @@ namespace CabineTRACK.Talvonia.Core
                             {
                                 TimeOut = 30000;
                             }
-                            else
+                            else if (TimeOut != 1000)   // after a failed export the next try waits a second
                             {
                                 TimeOut = 10;
                             }
@@ -770,7 +768,11 @@ namespace CabineTRACK.Talvonia.Core
                     AppLogger.LogMsg(LogLevel.Noisy,
                         bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21540), s.Message);
                 }
-                SetStatus(mDBConn, result, errMsg);
+                // Only the export connection's own open changes the shared status
+                if (conn == mDBConnection)
+                {
+                    SetStatus(mDBConn, result, errMsg);
+                }
 
                 return result;
             }

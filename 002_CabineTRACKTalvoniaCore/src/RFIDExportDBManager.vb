@@ -58,18 +58,11 @@ Public Class RFIDExportDBManager
                 Else
                     '--------------------
                     ' 1. call  code that populates the two record queues
+                    ' The new-observations signal is cleared before the rows are loaded, so a
+                    ' signal that comes while they load is kept and ends the wait below.
+                    mWaitForNewObservations.Reset()
                     Retrieve100UnpostedTagObservations()
-                    ' Both batches must be loaded before the empty check below. The
-                    ' new-observations signal is reset only when both are empty, so it keeps the
-                    ' loop awake while either queue still has rows.
                     Retrieve100UnpostedRunVerifyObservations()
-
-                    '--------------------
-                    ' 2. Nothing left to post
-                    If (mUnpostedTagObservations.Count = 0) And (mUnpostedRunVerifyObservations.Count = 0) Then
-                        ' clear the new observation signal event
-                        mWaitForNewObservations.Reset()
-                    End If
 
                     '--------------------
                     ' 3. Attempt to send observations from the unposted tag and run ver observation queues to the rfidexportqv and ordtrack_runverifications tables
@@ -141,9 +134,12 @@ Public Class RFIDExportDBManager
                     ' 5. Set up timout
                     If (mUnpostedTagObservations.Count = 0) And (mUnpostedRunVerifyObservations.Count = 0) Then
                         ' The wait is decided here on every pass, after both loops. It is 60 s
-                        ' when both batches came back empty and 7 s when anything was loaded,
-                        ' including batches that hit a failure.
+                        ' when both batches came back empty, none when rows were loaded and all
+                        ' of them went (more may wait), and 7 s after a failed write (the loops
+                        ' set 1).
                         NextDBFailedAttemptDelay = 60000
+                    ElseIf NextDBFailedAttemptDelay <> 1 Then
+                        NextDBFailedAttemptDelay = 0
                     Else
                         NextDBFailedAttemptDelay = 7000
                     End If
@@ -173,9 +169,9 @@ Public Class RFIDExportDBManager
 
     Protected Sub Retrieve100UnpostedTagObservations()
         Try
-            ' Cleared first so a failed load cannot leave the previous batch in place to be posted
-            ' again.
-            mUnpostedTagObservations = Nothing
+            ' Emptied first so a failed load cannot leave the previous batch in place to be posted
+            ' again, nor leave no list for the loop to count.
+            mUnpostedTagObservations = New List(Of TagObservation)
             CabineTRACKCoreService.LoadTagObservations(100, mUnpostedTagObservations)
         Catch ex As Exception
             Log(LogLevel.Error, "Issue retrieving unposted tag observations from local db", ex)
@@ -243,8 +239,8 @@ Public Class RFIDExportDBManager
 
     Protected Sub Retrieve100UnpostedRunVerifyObservations()
         Try
-            ' Cleared first for the same reason as the tag batch.
-            mUnpostedRunVerifyObservations = Nothing
+            ' Emptied first for the same reason as the tag batch.
+            mUnpostedRunVerifyObservations = New List(Of RunVerification)
             Dim result As Boolean = CabineTRACKCoreService.LoadRunVerifications(100, mUnpostedRunVerifyObservations)
         Catch ex As Exception
             Log(LogLevel.Error, "Issue retrieving unposted run verif observations from local db", ex)

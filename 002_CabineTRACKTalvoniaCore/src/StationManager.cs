@@ -92,7 +92,10 @@ namespace CabineTRACK.Talvonia.Core
 		{
 			List<StationInfo> retVal = new List<StationInfo>();
 
-			retVal.AddRange(mStnInfoList);
+			lock (mStnInfoList)
+			{
+				retVal.AddRange(mStnInfoList);
+			}
 
 			return retVal;
 		}
@@ -120,6 +123,12 @@ namespace CabineTRACK.Talvonia.Core
 				{
 					shutdown = true; // got shut down request while initializing. do so.
 				}
+			}
+
+			// Nothing was started when the stop came before the manager was up
+			if (shutdown)
+			{
+				return;
 			}
 
 			//Main loop of the station manager
@@ -233,6 +242,8 @@ namespace CabineTRACK.Talvonia.Core
 			CabineTRACKCoreService.ClientStatusUpdate -= new CabineTRACKCoreService.ClientStatusUpdatedDelegate(CabineTRACKCoreService_ClientStatusUpdate);
 			CabineTRACKCoreService.ClientTagObsReceived -= new CabineTRACKCoreService.ClientTagObsReceivedDelegate(CabineTRACKCoreService_ClientTagObsReceived);
 			CabineTRACKCoreService.ClientConnectionChanged -= new CabineTRACKCoreService.ClientConnectionChangeDelegate(CabineTRACKCoreService_ClientConnectionChanged);
+
+			mCheckForIdleStationsTimer.Dispose();
 
 			mNAAPListener.Stop();
 			mTcpListener.Stop();

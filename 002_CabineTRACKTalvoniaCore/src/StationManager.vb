@@ -78,12 +78,15 @@ Public Class StationManager
 
     ''' <summary>
     ''' Returns a new list, so callers can iterate it while stations are added or removed. The
-    ''' StationInfo objects themselves are shared.
+    ''' StationInfo objects themselves are shared. The copy is made under the list's lock, which
+    ''' ResetAllStations holds while it changes the list.
     ''' </summary>
     Public Function GetStationList() As List(Of StationInfo)
         Dim l As List(Of StationInfo) = New List(Of StationInfo)
 
-        l.AddRange(mStnInfoList)
+        SyncLock (mStnInfoList)
+            l.AddRange(mStnInfoList)
+        End SyncLock
 
         Return l
     End Function
@@ -227,6 +230,8 @@ Public Class StationManager
         RemoveHandler CabineTRACKCoreService.ClientStatusUpdate, AddressOf OnClientStatusUpdate
         RemoveHandler CabineTRACKCoreService.ClientTagObsReceived, AddressOf OnClientTagObsReceived
         RemoveHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf OnClientConnectionChange
+        ' The idle check's timer ends with the manager; InitManager makes a new one.
+        mCheckForIdleStationsTimer.Dispose()
 
         gApp.RemoveListener(mNAAPListener)
         gApp.RemoveListener(mTcpListener)

@@ -106,6 +106,20 @@ Public Class ExportTests
         Assert.Single(Rows("SELECT * FROM RFIDEXPORT WHERE Location = ?", Run))
     End Sub
 
+    <Fact>
+    Public Sub AWriteThatFailsWithTheDatabaseUpIsTriedAgainAfterAWaitAndPostedOnceItGoes()
+        Rows("ALTER TABLE rfidexport RENAME TO rfidexport_away")
+        Try
+            Assert.Equal(ErrorCode.Success, Send(TagObservation.ObservationType.Visibility))
+            ServiceTests.Poll(AddressOf PostCode, Function(p) p <> "0", "the failed try was not counted")
+            Threading.Thread.Sleep(3000)
+            Assert.Equal("1", PostCode())
+        Finally
+            Rows("ALTER TABLE rfidexport_away RENAME TO rfidexport")
+        End Try
+        ServiceTests.Poll(AddressOf PostCode, Function(p) p = "-1", "the observation was not posted once the table was back")
+    End Sub
+
     ''' <summary>Stops or starts the export database's cluster as .ci/run starts it.</summary>
     Friend Shared Sub Postgres(action As String)
         Dim script As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "..", ".ci", "postgres")

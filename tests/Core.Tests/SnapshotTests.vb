@@ -60,7 +60,7 @@ Public Class SnapshotTests
         Return CDec(Date.Today.AddDays(n).ToString("yyyyMMdd"))
     End Function
 
-    ''' <summary>Three runs in the source (one made 10 days ago) and two proctl rows (2 and 10 days old).</summary>
+    ''' <summary>Three runs in the source (one made 10 days ago) and three proctl rows (2 and 10 days old, and one of yesterday with NULLs).</summary>
     Private Sub Seed()
         Source("DELETE FROM rfidp1l1")
         Source("DELETE FROM proctl")
@@ -71,6 +71,7 @@ Public Class SnapshotTests
         Dim ctl = "INSERT INTO proctl VALUES ('P1', ?, '00012300', 1, 'R001', 1, 2, 'C00042', 'DOOR', 'SHAKER', 'X012345678', 4, 23.5, 30, '23 1/2', '30', 23.25, 29.75, 4711, ?, 103000, 20150101, 0, 1, 'PROF', 0.25, 0.125, 0.5)"
         Source(ctl, "00012345", Day(-2))
         Source(ctl, "00012347", Day(-10))
+        Source("INSERT INTO proctl (r1wh, r1rn11, r1crdt) VALUES ('P1', '00012348', ?)", Day(-1))
     End Sub
 
     Private Function Qty() As String
@@ -120,8 +121,9 @@ Public Class SnapshotTests
         RestartCore()
         ServiceTests.Poll(AddressOf Runs, Function(r) r.StartsWith("00012345,00012346") AndAlso Not r.Contains("00099999"), "the source's rows did not replace the host table's")
         Assert.Equal(New Object() {DBNull.Value, #3/1/2015 10:45:00 AM#}, Host("SELECT LoadTimestamp FROM RFIDP1L1 WHERE R1RN11 < '00012347' ORDER BY R1RN11").Select(Function(r) r("LoadTimestamp")))
-        Dim ctl = ServiceTests.Poll(Function() Host("SELECT * FROM proctl"), Function(r) r.Count > 0, "no proctl row was appended").Single()
-        Assert.Equal({"00012345", Day(-2).ToString(), Day(0).ToString(), "DOOR"}, {"R1RN11", "R1CRDT", "R1LDDT", "R1COMP"}.Select(Function(c) ctl(c).ToString().Trim()))
+        Dim ctl = ServiceTests.Poll(Function() Host("SELECT * FROM proctl ORDER BY R1RN11"), Function(r) r.Count > 1, "no proctl rows were appended")
+        Assert.Equal({"00012345", "00012348"}, ctl.Select(Function(r) r("R1RN11").ToString().Trim()))
+        Assert.Equal({"00012345", Day(-2).ToString(), Day(0).ToString(), "DOOR"}, {"R1RN11", "R1CRDT", "R1LDDT", "R1COMP"}.Select(Function(c) ctl(0)(c).ToString().Trim()))
         ' The pass copied every table: the next copy is an interval (an hour) ahead, no retry.
         Dim log As String = ServiceTests.Poll(Function() ServiceTests.EventLogText(fx.Folder), Function(t) t.Contains("Next copy host table time"), "no pass logged")
         Assert.InRange(NextCopyTimeIn(log), Date.Now.AddMinutes(55), Date.Now.AddMinutes(61))
@@ -142,6 +144,9 @@ Public Class SnapshotTests
                 Source("UPDATE rfidp1l1 SET r1qty = 9 WHERE r1rn11 = '00012346'")
                 SystemManager.ForceSnapshot()
                 ServiceTests.Poll(AddressOf Qty, Function(q) q = "9", "the changed row did not arrive")
+                ' The second pass's proctl rows replace the first's.
+                NextCopyTime()
+                Assert.Equal(2, Host("SELECT * FROM proctl").Count)
             End Sub)
     End Sub
 

@@ -290,6 +290,16 @@ Public Class AdminUITests
         Finally
             fx.Run(Sub() dlg.Dispose())
         End Try
+        ' Editing a station keeps its id and takes the changed alias.
+        Dim edit As frmEditStation = fx.Run(Function() New frmEditStation(New StationMaster("Line_1", "", "10.0.0.1") With {.StationId = 7, .StationAlias = "Old-1"}, others))
+        fx.Run(Sub() edit.Show())
+        Try
+            Fill(edit, "txtStationAliasName=New-1")
+            fx.Run(Sub() AdminUIFixture.Member(Of Button)(edit, "btnOK").PerformClick())
+            Assert.Equal("7 New-1", $"{edit.StnMaster.StationId} {edit.StnMaster.StationAlias}")
+        Finally
+            fx.Run(Sub() edit.Dispose())
+        End Try
     End Sub
 
     <Fact>

@@ -221,7 +221,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             {
                 EventHandler value2 = delegate (object p, EventArgs e)
                 {
-                    if (_formValidator.AllControlsAreValid() && IsStationUnique())
+                    if (_formValidator.AllControlsAreValid() && (_aliasValidator == null || _aliasValidator.AllControlsAreValid()) && IsStationUnique())
                     {
                         SaveStation();
                         DialogResult = DialogResult.OK;
@@ -363,10 +363,15 @@ namespace CabineTRACK.Talvonia.CoreUI
                 cbEnableStationAlias.Checked = false;
                 return;
             }
+            // Checking the box makes the alias validator from the box's text, so the alias goes there first
+            txtStationAliasName.Text = stationMaster.StationAlias;
             cbEnableStationAlias.Checked = true;
             pnlAliasName.Enabled = true;
-            _aliasValidator = new FormValidator();
-            _aliasValidator.AddCustomRegEx(txtStationAliasName, stationMaster.StationAlias, "^[A-Za-z][A-Za-z0-9_-]{0,19}$");
+            if (_aliasValidator == null)
+            {
+                _aliasValidator = new FormValidator();
+                _aliasValidator.AddCustomRegEx(txtStationAliasName, stationMaster.StationAlias, "^[A-Za-z][A-Za-z0-9_-]{0,19}$");
+            }
         }
         protected bool ValidateActivationKey(Control Ctrl)
         {
@@ -423,7 +428,7 @@ namespace CabineTRACK.Talvonia.CoreUI
                 {
                     if (Operators.CompareString(text, item2.Name, false) != 0 && Operators.CompareString(text2, item2.IPAddress, false) == 0)
                     {
-                        MessageBox.Show(string.Format("The new IP address '{0}' is already assigned to station '{1}'. Please use a different IP Address.", text2, text), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                        MessageBox.Show(string.Format("The new IP address '{0}' is already assigned to station '{1}'. Please use a different IP Address.", text2, item2.Name), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         return false;
                     }
                 }

@@ -38,9 +38,9 @@ Public Class frmEditStation
         End Sub
 
         Private Sub btnOK_Click(sender As Object, e As EventArgs) Handles btnOK.Click
-            ' The dialog stays open unless the form validates and no duplicate is found. StnMaster
-            ' is replaced only after both pass.
-            If mValidator.ValidateForm() Then
+            ' The dialog stays open unless the form (and the alias, while it is on) validates and no
+            ' duplicate is found. StnMaster is replaced only after both pass.
+            If mValidator.ValidateForm() AndAlso (mValidatorAliasName Is Nothing OrElse mValidatorAliasName.ValidateForm()) Then
                 If Not DuplicateStationFound() Then
                     WriteDataFromUI()
 
@@ -78,9 +78,9 @@ Public Class frmEditStation
 
             mValidator.AddControlToErrorProvider(Me.txtStationId, StnMasterObj.StationId, 0, 9999, False, False)
 
-            ' An id below 1000, including the 0 of a fresh record, is shown as an empty box.
+            ' An id below 1, the 0 of a fresh record, is shown as an empty box.
             ' WriteDataFromUI stores 0 when the box is left empty.
-            If StnMasterObj.StationId < 1000 Then
+            If StnMasterObj.StationId < 1 Then
                 Me.txtStationId.Text = ""
             End If
 
@@ -92,11 +92,16 @@ Public Class frmEditStation
                 Return
             End If
 
+            ' Checking the box makes the alias validator (cbEnableStationAlias_CheckedChanged) from
+            ' the box's text, so the alias goes there first.
+            Me.txtStationAliasName.Text = StnMasterObj.StationAlias
             cbEnableStationAlias.Checked = True
             pnlAliasName.Enabled = True
 
-            mValidatorAliasName = FormValidator.Create()
-            mValidatorAliasName.AddControlToErrorProvider(Me.txtStationAliasName, StnMasterObj.StationAlias, REGEX_VALIDATOR, True)
+            If mValidatorAliasName Is Nothing Then
+                mValidatorAliasName = FormValidator.Create()
+                mValidatorAliasName.AddControlToErrorProvider(Me.txtStationAliasName, StnMasterObj.StationAlias, REGEX_VALIDATOR, True)
+            End If
 
         End Sub
 

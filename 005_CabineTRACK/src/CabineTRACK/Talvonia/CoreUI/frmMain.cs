@@ -496,7 +496,8 @@ namespace CabineTRACK.Talvonia.CoreUI {
             using (var frmOpt = new frmOptions()) {
                 frmOpt.ShowDialog();
 
-                //Start/Restart Application
+                //Stop the running client, then Start/Restart Application
+                AppShutdown();
                 AppRestart();
             }
         }
@@ -549,7 +550,8 @@ namespace CabineTRACK.Talvonia.CoreUI {
                         break;
                 }
             }
-            catch (Exception) {
+            catch (Exception ex) {
+                AppLogger.LogMsg(LogLevel.Error, "Error handling a station event: {0}", ex);
             }
         }
 
@@ -780,7 +782,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
         private int getStationRow(string stnName) {
             int ndx = -1;
             for (int i = 0, loopTo = dgvStationStatus.Rows.Count - 1; i <= loopTo; i++) {
-                if (dgvStationStatus.Rows[i].Cells[0].Value.ToString().Trim() == stnName.Trim()) {
+                if (Convert.ToString(dgvStationStatus.Rows[i].Cells[0].Value).Trim() == stnName.Trim()) {
                     ndx = i;
                     break;
                 }
@@ -791,7 +793,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
 
         private DataGridViewRow GetStationRow(string stnIP) {
             foreach (DataGridViewRow row in dgvStationStatus.Rows) {
-                if (row.Cells[2].Value.ToString() == stnIP) {
+                if (Convert.ToString(row.Cells[2].Value) == stnIP) {
                     return row;
                 }
             }
@@ -801,7 +803,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
 
         private DataGridViewRow GetStationRowFromName(string stnName) {
             foreach (DataGridViewRow row in dgvStationStatus.Rows) {
-                if (row.Cells[0].Value.ToString() == stnName) {
+                if (Convert.ToString(row.Cells[0].Value) == stnName) {
                     return row;
                 }
             }

@@ -323,6 +323,7 @@ Public Class frmMain
             End If
 
         Catch ex As Exception
+            App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
         End Try
 
     End Sub
@@ -744,7 +745,7 @@ Public Class frmMain
     Private Function FindStationRowIndex(Name As String) As Integer
 
         For i As Integer = 0 To dgvStationStatus.Rows.Count - 1
-            If dgvStationStatus.Rows(i).Cells(NAME_COL_IDX).Value.ToString().ToUpper() = Name.ToUpper() Then
+            If Convert.ToString(dgvStationStatus.Rows(i).Cells(NAME_COL_IDX).Value).ToUpper() = Name.ToUpper() Then
                 Return i
             End If
         Next
@@ -757,8 +758,8 @@ Public Class frmMain
 
         For Each row As DataGridViewRow In dgvStationStatus.Rows
             ' Rows are matched on the name cell's exact text, which DisplayStationDefs sets from
-            ' master.Name.
-            If row.Cells(NAME_COL_IDX).Value.ToString() = stationName Then
+            ' master.Name; a row whose name cell was never set matches none.
+            If Convert.ToString(row.Cells(NAME_COL_IDX).Value) = stationName Then
                 Return row
             End If
         Next
@@ -770,7 +771,7 @@ Public Class frmMain
     Private Function GetStationRowByName(Name As String) As DataGridViewRow
 
         For Each row As DataGridViewRow In dgvStationStatus.Rows
-            If row.Cells(NAME_COL_IDX).Value.ToString() = Name Then
+            If Convert.ToString(row.Cells(NAME_COL_IDX).Value) = Name Then
                 Return row
             End If
         Next

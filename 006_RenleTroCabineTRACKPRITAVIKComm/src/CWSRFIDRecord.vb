@@ -62,11 +62,12 @@ Public Class CWSRFIDRecord
 
   ''' <summary>
   ''' Comma-separated values in field declaration order. Numbers and LoadTimestamp use
-  ''' current-culture formatting.
+  ''' current-culture formatting. A Nothing warehouse is written as empty text, since Join gives
+  ''' nothing at all when its first value is Nothing.
   ''' </summary>
   Public Overrides Function ToString() As String
     Return String.Join(", ",
-                       WareHouse, RunNumber, MasterRunNumber, SequenceNumber,
+                       If(WareHouse, ""), RunNumber, MasterRunNumber, SequenceNumber,
                        ResourceNumber, ItemNumber, Quantity, PanelWidth, PanelLength,
                        PanelWidthASCII, PanelLengthASCII, OrderNumberLow, OrderNumberHigh,
                        Customer, Component, Model, DoorWidth, DoorLength, JobNumber,

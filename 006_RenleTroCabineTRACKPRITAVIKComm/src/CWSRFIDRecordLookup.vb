@@ -201,8 +201,12 @@ Public Class CWSRFIDRecordLookup
                     ' every cache hit, whichever table answered.
                     mSqlCeTimestamp = DateTime.Now
                     bAll = bAll And bRet
+                Else
+                    bAll = False
                 End If
             Next
+
+            Return bAll
 
         Catch ex As System.Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred attempttin to copy the RFID Lookup host table to the local cache.", ex)
@@ -244,6 +248,7 @@ Public Class CWSRFIDRecordLookup
 
                 If bRet = False Then
                     AppLogger.LogMsg(LogLevel.Warning, "Table copy failed for table ""{0}""", cur.TableName)
+                    bAll = False
                 Else
                     mSqlCeTimestamp = DateTime.Now
                     bAll = bAll And bRet

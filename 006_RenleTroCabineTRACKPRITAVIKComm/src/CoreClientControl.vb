@@ -575,21 +575,21 @@ Public Class CoreClientControl
 
   Private Function Dequeue_TagobservationsIn(ByVal MaxItem As Integer) As Integer
     Dim counter = 0
-    If (Not Me.TagObservationsIn.IsEmpty) AndAlso (counter <= MaxItem) Then
+    While (Not Me.TagObservationsIn.IsEmpty) AndAlso (counter <= MaxItem)
       counter += 1
       mTagObservationStore.Append(Me.TagObservationsIn.Dequeue)
       RaiseEvent TagObservationStored(Me, mTagObservationStore.TagObservationCount)
-    End If
+    End While
     Return counter
   End Function
 
   Private Function Dequeue_RunVerOut(ByVal MaxItem As Integer) As Integer
     Dim counter = 0
-    If (Not Me.RunVerOut.IsEmpty) AndAlso (counter <= MaxItem) Then
+    While (Not Me.RunVerOut.IsEmpty) AndAlso (counter <= MaxItem)
       counter += 1
       mRunVerTagObservationStore.Append(Me.RunVerOut.Dequeue)
       RaiseEvent RunVerifyObservationStored(Me, mRunVerTagObservationStore.ObservationCount)
-    End If
+    End While
     Return counter
   End Function
 

@@ -273,7 +273,7 @@ Public Class TagObservation : Inherits HostMessage
 
     ''' <summary>
     ''' Fields are copied directly so the setters do not re-parse, and the clone shares the same
-    ''' TagId instance. RecordId and PostCode are not copied and keep their defaults.
+    ''' TagId instance.
     ''' </summary>
     Public Function Clone() As TagObservation
         Return New TagObservation With { _
@@ -287,7 +287,9 @@ Public Class TagObservation : Inherits HostMessage
             .RunNumber = Me.RunNumber, _
             .Warehouse = Me.Warehouse, _
             .UserId = Me.UserId, _
-            .RsnCode = Me.RsnCode}
+            .RsnCode = Me.RsnCode, _
+            .RecordId = Me.RecordId, _
+            .PostCode = Me.PostCode}
     End Function
 
     Public Overrides Function XmlSerialize() As String

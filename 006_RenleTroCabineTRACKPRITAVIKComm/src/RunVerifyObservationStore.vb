@@ -222,19 +222,22 @@ Public Class RunVerifyObservationStore
     ''' Append a runverification observation to the store.
     ''' </summary>
     Public Sub Append(RunVer As RunVerification)
-        If (mDBManager.InsertObservation(RunVer)) Then
-            ' Going from zero to one here sets the wait handle and wakes a blocked reader.
-            NumberOfObservations = NumberOfObservations + 1
-        Else
-            ' If the append fails (e.g., DB full, DB problem, e.t.c.)
-            ' then force a refresh of the actual number of observations
-            ' in the store by querying the number of records in the DB.
-            AppLogger.LogMsg(LogLevel.Error, My.Resources.MSG_RVOS_APPEND_FAILED,
-                mFacilityId, RunVer)
-            ' After a failed insert the cached count may no longer match the table, so it is
-            ' re-read from the database instead of being left unchanged.
-            NumberOfObservations = mDBManager.QueryObservationCount()
-        End If
+        ' Writers and the reader take turns on the connection and the count.
+        SyncLock mDBManager
+            If (mDBManager.InsertObservation(RunVer)) Then
+                ' Going from zero to one here sets the wait handle and wakes a blocked reader.
+                NumberOfObservations = NumberOfObservations + 1
+            Else
+                ' If the append fails (e.g., DB full, DB problem, e.t.c.)
+                ' then force a refresh of the actual number of observations
+                ' in the store by querying the number of records in the DB.
+                AppLogger.LogMsg(LogLevel.Error, My.Resources.MSG_RVOS_APPEND_FAILED,
+                    mFacilityId, RunVer)
+                ' After a failed insert the cached count may no longer match the table, so it is
+                ' re-read from the database instead of being left unchanged.
+                NumberOfObservations = mDBManager.QueryObservationCount()
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -248,7 +251,9 @@ Public Class RunVerifyObservationStore
     Public Function GetOldest(ByRef Identity As Integer, ByRef RunVer As RunVerification) As Boolean
         ' The row is only read, not removed. The caller must pass the returned Identity to
         ' DeleteObservation after a successful upload, or the same record is returned again.
-        Return mDBManager.ReadOldest(Identity, RunVer)
+        SyncLock mDBManager
+            Return mDBManager.ReadOldest(Identity, RunVer)
+        End SyncLock
     End Function
 
     ''' <summary>
@@ -258,18 +263,20 @@ Public Class RunVerifyObservationStore
     ''' <param name="Identity"></param>
     Public Sub DeleteObservation(Identity As Integer)
 
-        If mDBManager.DeleteObservationRow(Identity) Then
-            ' Reaching zero here resets the wait handle, so the reader blocks until the next
-            ' Append.
-            NumberOfObservations = NumberOfObservations - 1
-        Else
-            AppLogger.LogMsg(LogLevel.Error, My.Resources.MSG_RVOS_DELETE_FAILED,
-                mFacilityId, Identity)
-            ' Failure to delete may indicate some DB problem (e.g., full).
-            ' As a precaution, and force an update of the cached number
-            ' of observations.
-            NumberOfObservations = mDBManager.QueryObservationCount()
-        End If
+        SyncLock mDBManager
+            If mDBManager.DeleteObservationRow(Identity) Then
+                ' Reaching zero here resets the wait handle, so the reader blocks until the next
+                ' Append.
+                NumberOfObservations = NumberOfObservations - 1
+            Else
+                AppLogger.LogMsg(LogLevel.Error, My.Resources.MSG_RVOS_DELETE_FAILED,
+                    mFacilityId, Identity)
+                ' Failure to delete may indicate some DB problem (e.g., full).
+                ' As a precaution, and force an update of the cached number
+                ' of observations.
+                NumberOfObservations = mDBManager.QueryObservationCount()
+            End If
+        End SyncLock
 
     End Sub
 
@@ -304,12 +311,13 @@ Public Class RunVerifyObservationStore
             TableList = Nothing
             Try
                 TableList = New List(Of String)
-                Dim rdr As System.Data.IDataReader = ExecuteQuery(
+                Using rdr As System.Data.IDataReader = ExecuteQuery(
                     "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES " +
                     "WHERE TABLE_NAME <> '__SysManLogTable__'")
-                Do While (rdr.Read)
-                    TableList.Add(GetStringValue(rdr.Item("TABLE_NAME"), "", True))
-                Loop
+                    Do While (rdr.Read)
+                        TableList.Add(GetStringValue(rdr.Item("TABLE_NAME"), "", True))
+                    Loop
+                End Using
                 Return True
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error, My.Resources.MSG_DB_LIST_TABLES_FAILED,
@@ -364,6 +372,7 @@ Public Class RunVerifyObservationStore
             ' Create any table that is missing from the database.
             Dim tableList As List(Of String) = Nothing
             If (GetTableNames(tableList)) Then
+                result = True
                 ' Only tables absent from the database are created; an existing table is not
                 ' checked against its schema.
                 For Each item As KeyValuePair(Of String, TABLE_SCHEMA) In TABLE_LIST
@@ -402,16 +411,18 @@ Public Class RunVerifyObservationStore
                 End If
 
                 ' Create empty database file
-                Dim SqlEng As New SqlCeEngine(ConnectionString)
-                ' This creates the file; the tables are added below through a separate
-                ' connection that is closed before the manager opens its own.
-                SqlEng.CreateDatabase()
+                Using SqlEng As New SqlCeEngine(ConnectionString)
+                    ' This creates the file; the tables are added below through a separate
+                    ' connection that is closed before the manager opens its own.
+                    SqlEng.CreateDatabase()
+                End Using
 
                 ' Initialize the tables and indices used by the app
-                Dim mConnection As New SqlCeConnection(ConnectionString)
-                mConnection.Open()
-                CreateDatabaseTables(mConnection)
-                mConnection.Close()
+                Using mConnection As New SqlCeConnection(ConnectionString)
+                    mConnection.Open()
+                    CreateDatabaseTables(mConnection)
+                    mConnection.Close()
+                End Using
 
                 Return True
 

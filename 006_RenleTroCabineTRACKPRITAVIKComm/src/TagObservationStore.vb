@@ -68,8 +68,8 @@ Public Class TagObservationStore
     ' outdated database ({0} = its version), beside the version file.
     Private Const DbVersMin As String = "1.0"
     Private Const _CurrentRunStoreDir As String = "CurrentRunStore.{0}.sdf"
-    ' Name column of the sqlite_master listing; column list of one table ({0} = its name as a literal).
-    Private Const _NameCol As String = "name"
+    ' Name column of the INFORMATION_SCHEMA.TABLES listing; column list of one table ({0} = its name as a literal).
+    Private Const _NameCol As String = "TABLE_NAME"
     Private Const _SQL_ColName_Fmt As String = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = {0}"
     Private Const _ColumnCol As String = "COLUMN_NAME"
     ' {0}..{8}: the values of the columns listed, as SQL literals.
@@ -362,18 +362,19 @@ Public Class TagObservationStore
             ' check the return value.
             TableList = Nothing
 
-            Const entity_type As String = "table"
-            Dim sql As String = "select name from sqlite_master where " & _
-                "type = '" & entity_type & "' and " & _
-                "name NOT LIKE '__sys%'"
+            Const entity_type As String = "TABLE"
+            Dim sql As String = "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE " & _
+                "TABLE_TYPE = '" & entity_type & "' AND " & _
+                "TABLE_NAME NOT LIKE '__sys%'"
 
             Try
                 TableList = New List(Of String)
 
-                Dim rdr As IDataReader = ExecuteQuery(sql)
-                While rdr.Read
-                    TableList.Add(SqlConnectionManager.GetStringValue(rdr(_NameCol), "", True))
-                End While
+                Using rdr As IDataReader = ExecuteQuery(sql)
+                    While rdr.Read
+                        TableList.Add(SqlConnectionManager.GetStringValue(rdr(_NameCol), "", True))
+                    End While
+                End Using
 
                 Return True
 

@@ -10,6 +10,8 @@ Imports Mono.Data.Sqlite
 Namespace System.Data.SqlServerCe
 
     Public Class SqlCeEngine
+        Implements IDisposable
+
         Private ReadOnly mConnectionString As String
 
         Public Sub New(ConnectionString As String)
@@ -21,6 +23,10 @@ Namespace System.Data.SqlServerCe
             Dim FilePath As String = SqlCeConnection.FilePath(mConnectionString)
             If File.Exists(FilePath) Then Throw New IOException("The database file already exists: " & FilePath)
             SqliteConnection.CreateFile(FilePath)
+        End Sub
+
+        ''' <summary>Nothing to release: the engine keeps no file open.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 

@@ -7,7 +7,7 @@ Namespace System.Data.SqlServerCe
 
     Public Module TSql
 
-        Private ReadOnly Tables As String = "(SELECT name AS TABLE_NAME FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%')"
+        Private ReadOnly Tables As String = "(SELECT name AS TABLE_NAME, 'TABLE' AS TABLE_TYPE FROM sqlite_master WHERE type = 'table' AND name NOT LIKE 'sqlite%')"
         Private ReadOnly Columns As String = "(SELECT m.name AS TABLE_NAME, p.name AS COLUMN_NAME FROM sqlite_master m JOIN pragma_table_info(m.name) p WHERE m.type = 'table')"
 
         ''' <summary>

@@ -144,6 +144,8 @@ Public Class StationClientTests
         Assert.True(New CWSRFIDRecordLookup(Db.Host, Path.Combine(CoreClientControl.GetCommonAppDataPath(), "PRITAVIK_Comm"), Nothing).CopyHostTableBulk())
         client.Restart("CoreClientEndpoint", New SqlConnectionStringBuilder(Db.Host) With {.DataSource = "127.0.0.1,1"}.ToString())
         Assert.Equal({True, True, True, True, True, True}, Lookups(client, False))
+        ' A database without the host tables gives a copy that failed.
+        Assert.False(New CWSRFIDRecordLookup(Db.ConnectionString, Path.Combine(CoreClientControl.GetCommonAppDataPath(), "PRITAVIK_Comm"), Nothing).CopyHostTableBulk())
     End Sub
 
     ''' <summary>Each lookup's result, checking the record it gives and where it came from.</summary>

@@ -232,22 +232,23 @@ Public Class CoreUIClientControl
                 Return m_Client.GetAllStations()
             End If
         Catch ex As Exception
-
+            AppLogger.LogMsg(LogLevel.Error, "GetAllStations: {0}", ex)
         End Try
-        ' Being disconnected and a failed call both give an empty list, so callers cannot tell
-        ' either apart from a service with no stations.
+        ' Being disconnected and a failed call (logged) both give an empty list.
         Return New List(Of StationInfo)
     End Function
 
-    Public Sub UpdateStationList()
+    ''' <summary>True when the Core took the request; False when not connected or the call failed (logged).</summary>
+    Public Function UpdateStationList() As Boolean
         Try
             If (IsConnected) Then
-                m_Client.UpdateStationList()
+                Return m_Client.UpdateStationList()
             End If
         Catch ex As Exception
-
+            AppLogger.LogMsg(LogLevel.Error, "UpdateStationList: {0}", ex)
         End Try
-    End Sub
+        Return False
+    End Function
 
     Public Function GetServiceStatuses() As List(Of ServiceStatus)
         Try
@@ -255,7 +256,7 @@ Public Class CoreUIClientControl
                 Return m_Client.GetServiceStatuses()
             End If
         Catch ex As Exception
-
+            AppLogger.LogMsg(LogLevel.Error, "GetServiceStatuses: {0}", ex)
         End Try
         ' Unlike GetAllStations, this returns Nothing when not connected or when the call
         ' fails, so callers must check for Nothing.

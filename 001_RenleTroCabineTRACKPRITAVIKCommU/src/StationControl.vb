@@ -222,8 +222,11 @@ Public Class StationControl
         ' build a simulated station offline status
         Dim StnStatus As New StationStatus
         ' The current status is copied so that only IsOnLine differs. The resulting event then
-        ' reports the loss of communication and not spurious changes to the other flags.
-        StnStatus.Copy(mStnStatus)
+        ' reports the loss of communication and not spurious changes to the other flags. The
+        ' copy takes the status's lock, as the worker thread does when it changes it.
+        SyncLock mStnStatus
+            StnStatus.Copy(mStnStatus)
+        End SyncLock
         StnStatus.IsOnLine = False
         OnStationStatusUpdate(StnStatus)
 
@@ -344,9 +347,12 @@ Public Class StationControl
 
             ' The event is constructed before the copy below, while mStnStatus still holds the
             ' previous status. Copying first would leave nothing to compare against.
-            Dim StnStatusEvent As New StationStatusEvent(mStnMaster, mStnStatus, NewStnStatus)
-            ' update the current status
-            mStnStatus.Copy(NewStnStatus)      ' done here to ensure the thread sees this new status
+            Dim StnStatusEvent As StationStatusEvent
+            SyncLock mStnStatus
+                StnStatusEvent = New StationStatusEvent(mStnMaster, mStnStatus, NewStnStatus)
+                ' update the current status
+                mStnStatus.Copy(NewStnStatus)      ' done here to ensure the thread sees this new status
+            End SyncLock
             ' stations status changed?
             If StnStatusEvent.AnyStateChanges Then OnStationStatusChanged(StnStatusEvent)
 
@@ -498,12 +504,12 @@ Public Class StationControl
             ' try to find the time delta between the current control station and the 
             ' remote station's message
             Dim ElementNode = XmlDoc.SelectSingleNode(CoreMessage.TagObsTimeDelta)
-            ' The delta is in seconds and is read by CDbl using the current culture. Example:
+            ' The delta is in seconds, written with a decimal point whatever the culture. Example:
             ' arrival 10:00:05.0 with delta 2.5 gives 10:00:02.5. A negative delta moves the
             ' time forward.
             If ElementNode IsNot Nothing Then
                 ' get the time delta
-                Dim dtime As Double = CDbl(ElementNode.InnerText)
+                Dim dtime As Double = Double.Parse(ElementNode.InnerText, Globalization.CultureInfo.InvariantCulture)
                 ' push back the transmission time off the message time 
                 TagObs.Timestamp = Timestamp.AddSeconds(-dtime)
             Else

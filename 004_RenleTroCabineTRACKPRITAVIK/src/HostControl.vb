@@ -277,6 +277,7 @@ Partial Public Class HostControl
                 Else
                     i = 0
                     Do While Not m_TagObsQueue.IsEmpty AndAlso i < 10
+                        i += 1
                         m_TagObsStore.Append(m_TagObsQueue.Dequeue)
                         RaiseEvent TagObservationStored(Me, m_TagObsStore.TagObservationCount)
                     Loop

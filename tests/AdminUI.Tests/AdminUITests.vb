@@ -189,10 +189,14 @@ Public Class AdminUITests
             fx.WaitUntil(labels, Function(s) s.SequenceEqual({"CabineTRACK DB: ON-LINE LimeGreen", "PRITAVIK ODBC: ON-LINE LimeGreen"}), 10, "statuses")
             fx.StopStandIn()
             Try
-                ' A pooled connection fails at its query; the next one fails to open, and the Core pushes the closed database.
-                Assert.Null(DBManager.GetStationList())
-                Assert.Null(DBManager.GetStationList())
-                fx.WaitUntil(labels, Function(s) s(0) = "CabineTRACK DB: OFF-LINE Red", 10, "database off-line")
+                ' Each connection the Core's pool holds fails at its query; once none is left, the next
+                ' fails to open, and the Core pushes the closed database.
+                Dim offUntil As Date = Date.Now.AddSeconds(20)
+                Do
+                    Assert.Null(DBManager.GetStationList())
+                    Assert.True(Date.Now < offUntil, "database off-line: " & String.Join(" / ", labels()))
+                    Thread.Sleep(500)
+                Loop Until labels()(0) = "CabineTRACK DB: OFF-LINE Red"
             Finally
                 fx.StartStandIn()
             End Try

@@ -180,10 +180,14 @@ Public Class UIContractTests
         Dim c As CoreUIClient = CoreUIFixture.Client()
         fx.StopStandIn()
         Try
-            ' A pooled connection fails at its query; the next one fails to open, and that sets the status.
-            Assert.Null(c.GetStationList())
-            Assert.Null(c.GetStationList())
-            CoreUIFixture.WaitFor(fx.States, Function(s) s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed, 10)
+            ' Each connection the Core's pool holds fails at its query; once none is left, the next
+            ' fails to open, and that sets the status.
+            Dim offUntil As Date = Date.Now.AddSeconds(20)
+            Do
+                Assert.Null(c.GetStationList())
+                Assert.True(Date.Now < offUntil, "the closed database was not pushed")
+                Threading.Thread.Sleep(500)
+            Loop Until fx.States.ToArray().Any(Function(s) s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed)
         Finally
             fx.StartStandIn()
         End Try

@@ -191,12 +191,10 @@ Public Class AdminUITests
             Try
                 ' Each connection the Core's pool holds fails at its query; once none is left, the next
                 ' fails to open, and the Core pushes the closed database.
-                Dim offUntil As Date = Date.Now.AddSeconds(20)
-                Do
-                    Assert.Null(DBManager.GetStationList())
-                    Assert.True(Date.Now < offUntil, "database off-line: " & String.Join(" / ", labels()))
-                    Thread.Sleep(500)
-                Loop Until labels()(0) = "CabineTRACK DB: OFF-LINE Red"
+                ServiceTests.Poll(Function()
+                                      Assert.Null(DBManager.GetStationList())
+                                      Return labels()
+                                  End Function, Function(s) s(0) = "CabineTRACK DB: OFF-LINE Red", "database off-line", 20)
             Finally
                 fx.StartStandIn()
             End Try

@@ -141,11 +141,12 @@ Public Class StationClientTests
         Dim client As New CoreClientControl("CoreClientEndpoint")
         client.Restart("CoreClientEndpoint", Db.Host)
         Assert.Equal({True, True, True, True, True, True}, Lookups(client, True))
-        Assert.True(New CWSRFIDRecordLookup(Db.Host, Path.Combine(CoreClientControl.GetCommonAppDataPath(), "PRITAVIK_Comm"), Nothing).CopyHostTableBulk())
+        Dim cache As String = Path.Combine(CoreClientControl.GetCommonAppDataPath(), "PRITAVIK_Comm")
+        Assert.True(New CWSRFIDRecordLookup(Db.Host, cache, Nothing).CopyHostTableBulk())
         client.Restart("CoreClientEndpoint", New SqlConnectionStringBuilder(Db.Host) With {.DataSource = "127.0.0.1,1"}.ToString())
         Assert.Equal({True, True, True, True, True, True}, Lookups(client, False))
         ' A database without the host tables gives a copy that failed.
-        Assert.False(New CWSRFIDRecordLookup(Db.ConnectionString, Path.Combine(CoreClientControl.GetCommonAppDataPath(), "PRITAVIK_Comm"), Nothing).CopyHostTableBulk())
+        Assert.False(New CWSRFIDRecordLookup(Db.ConnectionString, cache, Nothing).CopyHostTableBulk())
     End Sub
 
     ''' <summary>Each lookup's result, checking the record it gives and where it came from.</summary>

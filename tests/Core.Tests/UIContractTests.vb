@@ -182,12 +182,11 @@ Public Class UIContractTests
         Try
             ' Each connection the Core's pool holds fails at its query; once none is left, the next
             ' fails to open, and that sets the status.
-            Dim offUntil As Date = Date.Now.AddSeconds(20)
-            Do
-                Assert.Null(c.GetStationList())
-                Assert.True(Date.Now < offUntil, "the closed database was not pushed")
-                Threading.Thread.Sleep(500)
-            Loop Until fx.States.ToArray().Any(Function(s) s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed)
+            ServiceTests.Poll(Function()
+                                  Assert.Null(c.GetStationList())
+                                  Return fx.States.ToArray()
+                              End Function, Function(states) states.Any(Function(s) s.ServiceName = CoreUICallbackHandler.SVC_CABINETRACK_DB AndAlso s.State = ServiceStatus.ServiceState.Closed),
+                              "the closed database was not pushed", 20)
         Finally
             fx.StartStandIn()
         End Try

@@ -233,8 +233,10 @@ Public Class CoreUIClientControl
             End If
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetAllStations: {0}", ex)
+            ' A failed call (logged) gives Nothing, so callers can tell it from a Core with no
+            ' stations; being disconnected gives an empty list.
+            Return Nothing
         End Try
-        ' Being disconnected and a failed call (logged) both give an empty list.
         Return New List(Of StationInfo)
     End Function
 
@@ -258,8 +260,8 @@ Public Class CoreUIClientControl
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Error, "GetServiceStatuses: {0}", ex)
         End Try
-        ' Unlike GetAllStations, this returns Nothing when not connected or when the call
-        ' fails, so callers must check for Nothing.
+        ' This returns Nothing when not connected or when the call fails (GetAllStations only
+        ' when the call fails), so callers must check for Nothing.
         Return Nothing
     End Function
 

@@ -223,12 +223,13 @@ Public Class StationControl
         Dim StnStatus As New StationStatus
         ' The current status is copied so that only IsOnLine differs. The resulting event then
         ' reports the loss of communication and not spurious changes to the other flags. The
-        ' copy takes the status's lock, as the worker thread does when it changes it.
+        ' copy and the update hold the status's lock as one step, so a status the worker thread
+        ' applies meanwhile is not overwritten with the older flags.
         SyncLock mStnStatus
             StnStatus.Copy(mStnStatus)
+            StnStatus.IsOnLine = False
+            OnStationStatusUpdate(StnStatus)
         End SyncLock
-        StnStatus.IsOnLine = False
-        OnStationStatusUpdate(StnStatus)
 
     End Sub
 
@@ -276,9 +277,11 @@ Public Class StationControl
                     Case CoreMessage.TagName & StationStatus.TagOffline
 
                         Dim StnStatus As New StationStatus
-                        StnStatus.Copy(mStnStatus)
-                        StnStatus.IsOnLine = False
-                        OnStationStatusUpdate(StnStatus)
+                        SyncLock mStnStatus
+                            StnStatus.Copy(mStnStatus)
+                            StnStatus.IsOnLine = False
+                            OnStationStatusUpdate(StnStatus)
+                        End SyncLock
 
                     Case CoreMessage.TagName & StationStatus.TagName
 

@@ -232,6 +232,9 @@ Public Class UIContractTests
     <Fact>
     Public Sub CoreDownAndBackReconnects()
         ServiceTests.StopService(fx.Service)
+        ' Until its ping fails the control counts itself connected: a call that fails gives
+        ' Nothing, not the empty list of a Core with no stations.
+        If fx.Control.IsConnected Then Assert.Null(fx.Control.GetAllStations())
         CoreUIFixture.WaitFor(fx.Connected, Function(c) Not c, 60)
         ' Each failed try reports the connection down again: after a drop the tries are the retry
         ' interval (5 s) apart, not the 15 s wait between pings.

@@ -485,8 +485,10 @@ namespace CabineTRACK.Talvonia.CoreUI {
 
                     //Sync Internal List and UI Stations with Core
                     var stnList = mCoreUIClient.GetAllStations();
-                    foreach (var s in stnList) {
-                        StationMasterChanged(s);
+                    if (stnList != null) {
+                        foreach (var s in stnList) {
+                            StationMasterChanged(s);
+                        }
                     }
                 }
             }
@@ -918,8 +920,10 @@ namespace CabineTRACK.Talvonia.CoreUI {
 
                 //Update Station Views
                 var stnsList = mCoreUIClient.GetAllStations();
-                foreach (var s in stnsList) {
-                    StationMasterChanged(s);
+                if (stnsList != null) {
+                    foreach (var s in stnsList) {
+                        StationMasterChanged(s);
+                    }
                 }
             }
             else {

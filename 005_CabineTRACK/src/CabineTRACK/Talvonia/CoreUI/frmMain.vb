@@ -170,12 +170,16 @@ Public Class frmMain
             If ces.StationCOntrolAdded Then
 
                 _cucCoreUIClientCOntrol.UpdateStationList()
-                ' Refreshing every station adds rows for any new ones and redraws the rest.
-                For Each sci As StationInfo In _cucCoreUIClientCOntrol.GetAllStations()
+                ' Refreshing every station adds rows for any new ones and redraws the rest. A
+                ' failed call gives Nothing, and then no row is refreshed.
+                Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
+                If stations IsNot Nothing Then
+                    For Each sci As StationInfo In stations
 
-                    RefreshDisplayedStationFromSource(sci)
+                        RefreshDisplayedStationFromSource(sci)
 
-                Next
+                    Next
+                End If
 
             End If
 
@@ -409,9 +413,12 @@ Public Class frmMain
 
             'show the current stations...
             Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
-            For Each sci As StationInfo In stations
-                RefreshDisplayedStationFromSource(sci)
-            Next
+            ' Nothing when the call failed, as for the services.
+            If stations IsNot Nothing Then
+                For Each sci As StationInfo In stations
+                    RefreshDisplayedStationFromSource(sci)
+                Next
+            End If
 
         Else
 

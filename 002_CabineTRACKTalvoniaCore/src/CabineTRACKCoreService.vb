@@ -1099,7 +1099,6 @@ Public Class CabineTRACKCoreService
     ''' </summary>
     Private Shared Sub SetServiceStatus(ByVal S As ServiceStatus, ByVal Connected As Boolean, ByVal Message As String)
         Dim ss As ServiceStatus.ServiceState = ServiceStatus.ServiceState.Closed
-        S.ErrMsg = Message
         If Connected Then
             ss = ServiceStatus.ServiceState.Open
         Else
@@ -1108,14 +1107,16 @@ Public Class CabineTRACKCoreService
 
         ' The event fires only when the state flips between Open and Closed, so repeated
         ' failures raise it once. ErrMsg is still overwritten on every call, and with the shown
-        ' callers it becomes empty after a success. Concurrent calls read and set the state in
-        ' turn, so one flip raises the event once.
+        ' callers it becomes empty after a success. Concurrent calls set the message and the
+        ' state and raise the event in turn, so one flip raises the event once, with its own
+        ' message.
         Dim Changed As Boolean
         SyncLock S
+            S.ErrMsg = Message
             Changed = (S.State <> ss)
             S.State = ss
+            If Changed Then RaiseEvent DBConnectionStateChange(S)
         End SyncLock
-        If Changed Then RaiseEvent DBConnectionStateChange(S)
 
     End Sub
 

@@ -46,6 +46,7 @@ namespace CabineTRACK.Talvonia.Core
 		}
 
 		private static bool lastKnownSqlState;
+		private static readonly object sqlStateLock = new object();
 
 		internal static bool VerifyConnection(SqlConnection sqlConnection, [Optional, DefaultParameterValue("")] ref string ErrMsg)
 		{
@@ -73,14 +74,18 @@ namespace CabineTRACK.Talvonia.Core
 
 		private static void SqlConnectionStateChanged(bool IsOpen, string ErrMsg)
 		{
-			if (DBManager.lastKnownSqlState != IsOpen)
+			// Concurrent calls compare, notify and set the state in turn, so one flip notifies once.
+			lock (sqlStateLock)
 			{
-				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-				if (SqlConnectionStateChangeDelegate != null)
+				if (DBManager.lastKnownSqlState != IsOpen)
 				{
-					SqlConnectionStateChangeDelegate(IsOpen, ErrMsg);
+					SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
+					if (SqlConnectionStateChangeDelegate != null)
+					{
+						SqlConnectionStateChangeDelegate(IsOpen, ErrMsg);
+					}
+					DBManager.lastKnownSqlState = IsOpen;
 				}
-				DBManager.lastKnownSqlState = IsOpen;
 			}
 		}
 

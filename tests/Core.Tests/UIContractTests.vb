@@ -233,8 +233,10 @@ Public Class UIContractTests
     Public Sub CoreDownAndBackReconnects()
         ServiceTests.StopService(fx.Service)
         ' Until its ping fails the control counts itself connected: a call that fails gives
-        ' Nothing, not the empty list of a Core with no stations.
+        ' Nothing, not the empty list of a Core with no stations. The call can wait out its send
+        ' timeout while the control reports the drop; those reports are left out of the tries.
         If fx.Control.IsConnected Then Assert.Null(fx.Control.GetAllStations())
+        While fx.Connected.TryTake(Nothing) : End While
         CoreUIFixture.WaitFor(fx.Connected, Function(c) Not c, 60)
         ' Each failed try reports the connection down again: after a drop the tries are the retry
         ' interval (5 s) apart, not the 15 s wait between pings.

@@ -276,12 +276,7 @@ Public Class StationControl
                     ' connection.
                     Case CoreMessage.TagName & StationStatus.TagOffline
 
-                        Dim StnStatus As New StationStatus
-                        SyncLock mStnStatus
-                            StnStatus.Copy(mStnStatus)
-                            StnStatus.IsOnLine = False
-                            OnStationStatusUpdate(StnStatus)
-                        End SyncLock
+                        mStnComm_ConnectionClosed(Nothing)
 
                     Case CoreMessage.TagName & StationStatus.TagName
 

@@ -98,7 +98,7 @@ Public Class StationInfo
     ''' Timestamps that were never set print as DateTime.MinValue.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Dim Msg As String = String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}",
+        Return String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}",
                                           Name,
                                           IPAddress,
                                           IsOnLine.ToString,
@@ -106,7 +106,6 @@ Public Class StationInfo
                                           LastTransaction,
                                           LoggedOn.ToString,
                                           LoggedOff.ToString)
-        ToString = Msg
     End Function
 
 End Class

@@ -129,8 +129,7 @@ Public Class StationMaster
     ''' This method compares two station master objects for equality.
     ''' </summary>
     Public Overloads Function CompareTo(StnConfig As StationMaster) As Boolean
-        Dim Result As Boolean = StationMaster.Compare(Me, StnConfig)
-        Return Result
+        Return StationMaster.Compare(Me, StnConfig)
     End Function
 
     ''' <summary>

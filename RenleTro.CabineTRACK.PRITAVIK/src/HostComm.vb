@@ -150,10 +150,10 @@ Friend Class HostComm
             Return False
         End If
 
-        Dim str As String = Nothing
+        Dim reply As String = Nothing
 
-        ProcessRequest(xml, str)
-        Return (str IsNot Nothing)
+        ProcessRequest(xml, reply)
+        Return (reply IsNot Nothing)
 
     End Function
 

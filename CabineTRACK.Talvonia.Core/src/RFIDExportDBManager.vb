@@ -412,15 +412,15 @@ Public Class RFIDExportDBManager
                     End If
 
                     Using InsertRFIDPalltItmCmd As Odbc.OdbcCommand = New Odbc.OdbcCommand("INSERT INTO RFIDPT_PALLETITEM(WAREHOUSE, ITEMNUMBER, RFIDSN, TRANSACTIONDATETIME, SOURCETYPE, SOURCEID, STATUSTYPE) VALUES (?, ?, ?, ?, ?, ?, ?)", mLocalDBConn)
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", CType(RFIDRec, RFIDPalletItemRecord).CurWarehouse))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", CType(RFIDRec, RFIDPalletItemRecord).CurrentLocation))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", CType(RFIDRec, RFIDPalletItemRecord).PalletId))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", RFIDRec.CurWarehouse))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", RFIDRec.CurrentLocation))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", RFIDRec.PalletId))
 
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", CType(RFIDRec, RFIDPalletItemRecord).TimeStamp.ToString()))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", RFIDRec.TimeStamp.ToString()))
 
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETYPE", CType(RFIDRec, RFIDPalletItemRecord).SourceType))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETID", CType(RFIDRec, RFIDPalletItemRecord).SourceId))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@STATUSTYPE", CType(RFIDRec, RFIDPalletItemRecord).LocReadType))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETYPE", RFIDRec.SourceType))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETID", RFIDRec.SourceId))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@STATUSTYPE", RFIDRec.LocReadType))
 
                         If Open() Then
                             Success = (InsertRFIDPalltItmCmd.ExecuteNonQuery() = 1)

@@ -134,17 +134,17 @@ Namespace CabineTRACK.Talvonia.Core
             Dim ThreadHasStopped As Boolean = False
 
             ' Set up the next update time for each interval
-            mNextCopyHostTableTime = Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval))
+            mNextCopyHostTableTime = Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval)
             ' Both schedule times start one interval in the past, so the first pass takes a
             ' snapshot immediately and the expiry removal is due as soon as no snapshot is
             ' pending. For example, an interval of 3600 sets both to an hour ago.
-            mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval))
+            mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval)
 
             ' Remove the expired records from each table
             For Each TableName As String In mTableNames
                 ' Startup removal uses a cutoff of one copy interval before now; its results are
                 ' not checked.
-                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval)), TableName)
+                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval), TableName)
             Next
 
             mConsecutiveFailedAttempts = 0
@@ -170,7 +170,7 @@ Namespace CabineTRACK.Talvonia.Core
                         ' tables are being copied stays signalled and causes another snapshot on
                         ' the next pass instead of being lost.
                         If GetTableSnapshots() Then
-                            mNextCopyHostTableTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
+                            mNextCopyHostTableTime = Now.AddSeconds(IniCopyTableOnHostDatabaseInterval)
                             mConsecutiveFailedAttempts = 0
                         Else
                             ' Only reset the copy host table time if the configured number of attempts fails in a row.
@@ -181,12 +181,12 @@ Namespace CabineTRACK.Talvonia.Core
                             ' failures 1 to 3 retry five minutes later. Failure 4 schedules the
                             ' next attempt one full interval ahead and clears the counter. The
                             ' retry interval is in minutes, while the copy interval is in seconds.
-                            If mConsecutiveFailedAttempts > CInt(IniRetryFailures) Then
-                                mNextCopyHostTableTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
+                            If mConsecutiveFailedAttempts > IniRetryFailures Then
+                                mNextCopyHostTableTime = Now.AddSeconds(IniCopyTableOnHostDatabaseInterval)
                                 Logger(LogLevel.Warning, "Ignoring the last {0} failed attempts to copy tables; resetting next copy host table time to {1:dd-MMM-yyyy HH:mm:ss}...", mConsecutiveFailedAttempts, mNextCopyHostTableTime)
                                 mConsecutiveFailedAttempts = 0
                             Else
-                                mNextCopyHostTableTime = Now.AddMinutes(CInt(IniRetryInterval))
+                                mNextCopyHostTableTime = Now.AddMinutes(IniRetryInterval)
                             End If
                         End If
                         Logger(LogLevel.Information, "Next copy host table time is {0:dd-MMM-yyyy HH:mm:ss}", mNextCopyHostTableTime)
@@ -199,12 +199,12 @@ Namespace CabineTRACK.Talvonia.Core
                                 ' The next removal time moves forward when any table's delete
                                 ' succeeds. If every delete fails, it stays in the past and
                                 ' removal is attempted again after the retry interval (below).
-                                If RemoveExpiredRecords(Now.AddSeconds(-CInt(IniCopyTableOnHostDatabaseInterval)), TableName) Then
-                                    mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(CInt(IniCopyTableOnHostDatabaseInterval))
+                                If RemoveExpiredRecords(Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval), TableName) Then
+                                    mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(IniCopyTableOnHostDatabaseInterval)
                                 End If
 
                             Next
-                            If (Now - mNextRemoveExpiredHostRecordsTime).TotalSeconds >= 0 Then WaitHandle.WaitAny(WaitHandles, CInt(IniRetryInterval) * 60000, True)
+                            If (Now - mNextRemoveExpiredHostRecordsTime).TotalSeconds >= 0 Then WaitHandle.WaitAny(WaitHandles, IniRetryInterval * 60000, True)
 
                         Else
 

@@ -647,7 +647,7 @@ Namespace CabineTRACK.Talvonia.Core
                 Dim DstCmd As IDbCommand = Destination.CreateCommand
 
                 ' Start the insert statement
-                Dim DstTrans As String = "Insert Into " + DstTableName + " (R1WH,R1RN11,R1MR11,R1SEQNum,R1RESNum,R1ONLL,R1ONHL,R1CUST,R1COMP,R1MODL,R1BTPN,R1QTY,R1PNWD,R1PNLN,R1PNWA,R1PNLA,R1DRWD,R1DRLN,R1JOB,R1CRDT,R1CRTM,R1LDDT,R1LDTM,R1PRCD,R1PROF,R1PRDP,R1UCDP,R1UCEL) "
+                Dim DstInsert As String = "Insert Into " + DstTableName + " (R1WH,R1RN11,R1MR11,R1SEQNum,R1RESNum,R1ONLL,R1ONHL,R1CUST,R1COMP,R1MODL,R1BTPN,R1QTY,R1PNWD,R1PNLN,R1PNWA,R1PNLA,R1DRWD,R1DRLN,R1JOB,R1CRDT,R1CRTM,R1LDDT,R1LDTM,R1PRCD,R1PROF,R1PRDP,R1UCDP,R1UCEL) "
 
                 ' Start the values clause
                 Dim DstValues As String = " VALUES "
@@ -671,7 +671,7 @@ Namespace CabineTRACK.Talvonia.Core
                         ' The command text is rebuilt for every row with LoadDate written as a
                         ' literal in the R1LDDT position, so every row in one call gets the same
                         ' load date. The R1LDDT value read from the source is never sent.
-                        DstCmd.CommandText = DstTrans _
+                        DstCmd.CommandText = DstInsert _
                                     + DstValues + " ( @R1WH, @R1RN11, @R1MR11, @R1SEQNum, @R1RESNum, @R1ONLL, @R1ONHL, " _
                                       + "@R1CUST, @R1COMP, @R1MODL, @R1BTPN, @R1QTY, @R1PNWD, @R1PNLN, " _
                                       + "@R1PNWA, @R1PNLA, @R1DRWD, @R1DRLN, @R1JOB, @R1CRDT, @R1CRTM, " + NAAPDate.FromDate(LoadDate, , True) + ", @R1LDTM, @R1PRCD, " _
@@ -709,7 +709,7 @@ Namespace CabineTRACK.Talvonia.Core
                         AddParameter(DstCmd, "@R1UCEL", TableRow.R1UCEL)
 
                         ' Add the record into the host database
-                        Dim afffectedRows As Integer = DstCmd.ExecuteNonQuery()
+                        Dim RowsInserted As Integer = DstCmd.ExecuteNonQuery()
                     Next
 
                 Catch Exception As Exception

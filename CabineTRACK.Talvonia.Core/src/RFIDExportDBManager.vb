@@ -319,7 +319,7 @@ Public Class RFIDExportDBManager
         ''' </summary>
         Private Shared mDBConnectionState As ServiceStatus = New ServiceStatus() With {.ServiceName = CoreUICallbackHandler.SVC_PRITAVIK_DB, .ErrMsg = "TEST LOG"}
 
-        Private Shared mWriteVerboseLogFiles As Boolean = True
+        Private Shared mPreviouslyConnected As Boolean = True
 
         Private Shared mLocalDBConn As Odbc.OdbcConnection
 
@@ -567,15 +567,15 @@ Public Class RFIDExportDBManager
         ''' </summary>
         Private Shared Function Open() As Boolean
             If Not IsOpen Then
-                If mWriteVerboseLogFiles Then
+                If mPreviouslyConnected Then
                     Log(LogLevel.Warning, "The database connection is being reestablished!")
                     SetConnectionState(mDBConnectionState, False, Nothing)
                 End If
-                mWriteVerboseLogFiles = False
+                mPreviouslyConnected = False
             Else
-                mWriteVerboseLogFiles = True
+                mPreviouslyConnected = True
             End If
-            Return mWriteVerboseLogFiles
+            Return mPreviouslyConnected
         End Function
 
         Private Shared Sub LogOtherEvent(RFIDExport As RFIDExportRecord)

@@ -183,7 +183,7 @@ Public Class RFIDExportDBManager
     Protected Function RetrieveNextUnpostedTagObservation() As TagObservation
         Try
             Dim tempObj As TagObservation = Nothing
-            Dim rrrVal As Boolean = CabineTRACKCoreService.TryLoadFirstTagObservation(tempObj)
+            Dim Found As Boolean = CabineTRACKCoreService.TryLoadFirstTagObservation(tempObj)
             Return tempObj
         Catch ex As Exception
             Log(LogLevel.Error, "Issue retrieving next unposted tag observation from local db", ex)

@@ -201,7 +201,7 @@ Public Class StationManager
         mTcpListener = New TcpListener(IPAddress.Any, App.Configuration.ListenPort + 1)
         gApp.AddListener(mTcpListener)
 
-        Dim inxt As IAsyncResult = mTcpListener.BeginAcceptSocket(AddressOf mTcpListener_AsyncCallback, mTcpListener)
+        Dim iasyncTcp As IAsyncResult = mTcpListener.BeginAcceptSocket(AddressOf mTcpListener_AsyncCallback, mTcpListener)
 
         AddHandler CabineTRACKCoreService.ClientStatusUpdate, AddressOf OnClientStatusUpdate
         AddHandler CabineTRACKCoreService.ClientTagObsReceived, AddressOf OnClientTagObsReceived

@@ -305,12 +305,12 @@ Public Class StationManager
     ''' </summary>
     Protected Sub NewStationControl(ByVal StnComm As StationComm)
         Try
-            Dim connectionName As String = StnComm.RemoteIPAddress
-            Dim StnInfo As StationInfo = LookupStationByIPAddress(connectionName)
+            Dim IPAdrs As String = StnComm.RemoteIPAddress
+            Dim StnInfo As StationInfo = LookupStationByIPAddress(IPAdrs)
 
             If StnInfo IsNot Nothing Then
 
-                gApp.Log.Log(LogLevel.PROGRESS, "Adding Station {0} to {1}", StnInfo.StnMaster.Name, connectionName)
+                gApp.Log.Log(LogLevel.PROGRESS, "Adding Station {0} to {1}", StnInfo.StnMaster.Name, IPAdrs)
 
                 If StnInfo.StnCtrl IsNot Nothing Then
                     Select Case True
@@ -371,7 +371,7 @@ Public Class StationManager
 
             SyncLock (mStnInfoList)
                 Dim StnList As List(Of StationMaster) = CoreService.GetStationList()
-                Dim FoundStations As List(Of StationInfo) = New List(Of StationInfo)
+                Dim StationsToRemove As List(Of StationInfo) = New List(Of StationInfo)
                 Dim CurStnInfo As StationInfo
                 Dim Found As Boolean
 
@@ -412,11 +412,11 @@ Public Class StationManager
                     If Not Found Then
                         ' Entries to remove are gathered first, because the list cannot be changed
                         ' inside its own For Each.
-                        FoundStations.Add(StnInfo)
+                        StationsToRemove.Add(StnInfo)
                     End If
                 Next
 
-                For Each StnInfo As StationInfo In FoundStations
+                For Each StnInfo As StationInfo In StationsToRemove
                     If StnInfo.StnCtrl IsNot Nothing Then
                         gApp.RemoveStationControl(StnInfo.StnCtrl)
                         StnInfo.StnCtrl = Nothing

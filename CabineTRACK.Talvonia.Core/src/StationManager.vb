@@ -208,7 +208,7 @@ Public Class StationManager
         AddHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf OnClientConnectionChange
         ' 1000 * 60 * 3 = 180000 ms, three minutes, repeating because AutoReset is True. The
         ' handler only sets an event; the check itself runs on the manager thread.
-        mCheckForIdleStationsTimer = New Timer(1000 * 60 * 3)
+        mCheckForIdleStationsTimer = New Timer(MsPerSecs * SecsPerMinute * 3)
         mCheckForIdleStationsTimer.AutoReset = True
         mCheckForIdleStationsTimer.Enabled = True
         AddHandler mCheckForIdleStationsTimer.Elapsed, New ElapsedEventHandler(AddressOf OnCheckForIdleStationsElapsed)

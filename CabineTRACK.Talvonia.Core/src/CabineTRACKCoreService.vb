@@ -481,7 +481,7 @@ Public Class CabineTRACKCoreService
     ''' ascending, whatever order the procedure uses. Returns True only when at least one row was
     ''' read. TagObsRet is a new list on every path and stays empty on failure.
     ''' </summary>
-    Friend Shared Function LoadTagObservations(ByVal TimeoutSec As Integer, ByRef TagObsRet As List(Of TagObservation)) As Boolean
+    Friend Shared Function LoadTagObservations(ByVal MaxRows As Integer, ByRef TagObsRet As List(Of TagObservation)) As Boolean
 
         TagObsRet = New List(Of TagObservation)()
 
@@ -497,7 +497,7 @@ Public Class CabineTRACKCoreService
 
                     Using Cmd As New SqlCommand(My.Resources.SQL.CORE_PKG_GETTAG, Conn)
 
-                        Cmd.Parameters.AddWithValue(My.Resources.SQL.PARAM_TIMEOUT_MS, TimeoutSec)
+                        Cmd.Parameters.AddWithValue(My.Resources.SQL.PARAM_TIMEOUT_MS, MaxRows)
 
                         Using Reader As SqlDataReader = Cmd.ExecuteReader()
 
@@ -721,7 +721,7 @@ Public Class CabineTRACKCoreService
     ''' Same contract as LoadTagObservations, for run verifications: columns matched by name, sorted
     ''' by RecordId, True only with at least one row.
     ''' </summary>
-    Friend Shared Function LoadRunVerifications(ByVal TimeoutSec As Integer, ByRef RVerRet As List(Of RunVerification)) As Boolean
+    Friend Shared Function LoadRunVerifications(ByVal MaxRows As Integer, ByRef RVerRet As List(Of RunVerification)) As Boolean
 
         RVerRet = New List(Of RunVerification)
 
@@ -737,7 +737,7 @@ Public Class CabineTRACKCoreService
 
                     Using Cmd As New SqlCommand(My.Resources.SQL.CORE_PKG_GETRUNVERIFY, Conn)
 
-                        Cmd.Parameters.AddWithValue(My.Resources.SQL.PARAM_TIMEOUT_MS, TimeoutSec)
+                        Cmd.Parameters.AddWithValue(My.Resources.SQL.PARAM_TIMEOUT_MS, MaxRows)
 
                         Using Reader As SqlDataReader = Cmd.ExecuteReader()
 

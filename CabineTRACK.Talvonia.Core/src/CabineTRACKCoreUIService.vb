@@ -39,7 +39,7 @@ Public Class CabineTRACKCoreUIService
     Private Shared Sub OnStationChanged(StationEvent As StationEventType, Station As StationInfo)
         ' Failed clients are collected here and removed after the loop, because removing from
         ' _clients during the For Each would throw.
-        Dim cpy As New List(Of ICoreUIServiceEvents)
+        Dim FaultedClients As New List(Of ICoreUIServiceEvents)
         SyncLock _clients
             For Each client In _clients
                 ' Any failure drops the client; communication faults are logged as Error,
@@ -47,45 +47,45 @@ Public Class CabineTRACKCoreUIService
                 Try
                     client.StationChanged(StationEvent, Station)
                 Catch ce As CommunicationException
-                    cpy.Add(client)
+                    FaultedClients.Add(client)
                     Logger.Log(ce, LogLevel.Error)
                 Catch ex As Exception
-                    cpy.Add(client)
+                    FaultedClients.Add(client)
                     Logger.Log(ex, LogLevel.Warn)
                 End Try
             Next
         End SyncLock
-        RejectInvalidClients(cpy)
+        RejectInvalidClients(FaultedClients)
     End Sub
     Private Shared Sub OnServiceStateChanged(ServiceStatus As ServiceStatus)
-        Dim cpy As New List(Of ICoreUIServiceEvents)
+        Dim FaultedClients As New List(Of ICoreUIServiceEvents)
         SyncLock _clients
             For Each client In _clients
                 Try
                     client.ServiceStateChanged(ServiceStatus)
                 Catch ce As CommunicationException
-                    cpy.Add(client)
+                    FaultedClients.Add(client)
                     Logger.Log(ce, LogLevel.Error)
                 Catch ex As Exception
-                    cpy.Add(client)
+                    FaultedClients.Add(client)
                     Logger.Log(ex, LogLevel.Warn)
                 End Try
             Next
         End SyncLock
-        RejectInvalidClients(cpy)
+        RejectInvalidClients(FaultedClients)
     End Sub
     ''' <summary>
     ''' Errors are swallowed per client so one failed removal does not stop the rest.
     ''' </summary>
-    Private Shared Sub RejectInvalidClients(cpy As List(Of ICoreUIServiceEvents))
-        If cpy.Count > 0 Then
-            For Each client In cpy
+    Private Shared Sub RejectInvalidClients(FaultedClients As List(Of ICoreUIServiceEvents))
+        If FaultedClients.Count > 0 Then
+            For Each client In FaultedClients
                 Try
                     Unsubscribe(client)
                 Catch ex As Exception
                 End Try
             Next
-            cpy.Clear()
+            FaultedClients.Clear()
         End If
     End Sub
     Private Sub Subscribe(callback As ICoreUIServiceEvents)

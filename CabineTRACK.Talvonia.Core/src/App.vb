@@ -64,10 +64,7 @@ Public Class AppConfig
     Public Property ODBCRFIDExportPassword As String
 #End Region
 
-    ''' <summary>
-    ''' This constant supplies SQLSnapshotDstDataSource despite its shorter name.
-    ''' </summary>
-    Private Const cDefaultSQLSnapshotDst As String = ".\SQLExpress"
+    Private Const cDefaultSQLSnapshotDstDataSource As String = ".\SQLExpress"
     Public Property SQLSnapshotDstDataSource As String
 
     Private Const cDefaultSnapshotTableName As String = "PRITAVIKSnapshot"
@@ -132,7 +129,7 @@ Public Class AppConfig
         ODBCRFIDExportUser = cDefaultODBCRFIDExportUser
         ODBCRFIDExportPassword = cDefaultODBCRFIDExportPassword
 
-        SQLSnapshotDstDataSource = cDefaultSQLSnapshotDst
+        SQLSnapshotDstDataSource = cDefaultSQLSnapshotDstDataSource
         SQLSnapshotDstInitialCatalog = cDefaultSQLSnapshotDstInitialCatalog
         SQLSnapshotDstIntegratedSecurity = cDefaultSQLSnapshotDstIntegratedSecurity
         SQLSnapshotDstUser = cDefaultSQLSnapshotDstUser

@@ -59,12 +59,11 @@ namespace CabineTRACK.Talvonia.Core
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
 				Retval = false;
-				ErrMsg = ex2.Message;
+				ErrMsg = ex.Message;
                 AppLogger.LogMsg(LogLevel.Error, "*** Database connection error: {0}", new object[]
 				{
-					ex2.Message
+					ex.Message
 				});
 				ProjectData.ClearProjectError();
 			}
@@ -120,10 +119,9 @@ namespace CabineTRACK.Talvonia.Core
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
 				AppLogger.LogMsg(LogLevel.Info, "Getting Scale List failed. See error. {0}", new object[]
 				{
-					ex2
+					ex
 				});
 				ProjectData.ClearProjectError();
 			}
@@ -153,10 +151,9 @@ namespace CabineTRACK.Talvonia.Core
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 AppLogger.LogMsg(LogLevel.Info, "Error writing log message to table: {0}", new object[]
                 {
-                    ex2
+                    ex
                 });
                 ProjectData.ClearProjectError();
             }

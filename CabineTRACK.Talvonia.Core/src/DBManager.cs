@@ -21,27 +21,27 @@ namespace CabineTRACK.Talvonia.Core
 		{
 			add
 			{
-				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				SqlConnectionStateChangeDelegate origEvent = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate modEvent;
 				do
 				{
-					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
-					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Combine(sqlConnectionStateChangeDelegate, value);
-					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+					modEvent = origEvent;
+					SqlConnectionStateChangeDelegate tmpDelegate = (SqlConnectionStateChangeDelegate)Delegate.Combine(modEvent, value);
+					origEvent = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, tmpDelegate, modEvent);
 				}
-				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+				while (origEvent != modEvent);
 			}
 			remove
 			{
-				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				SqlConnectionStateChangeDelegate origEvent = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate modEvent;
 				do
 				{
-					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
-					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Remove(sqlConnectionStateChangeDelegate, value);
-					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+					modEvent = origEvent;
+					SqlConnectionStateChangeDelegate tmpDelegate = (SqlConnectionStateChangeDelegate)Delegate.Remove(modEvent, value);
+					origEvent = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, tmpDelegate, modEvent);
 				}
-				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+				while (origEvent != modEvent);
 			}
 		}
 
@@ -78,10 +78,10 @@ namespace CabineTRACK.Talvonia.Core
 			{
 				if (DBManager.lastKnownSqlState != IsOpen)
 				{
-					SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-					if (SqlConnectionStateChangeDelegate != null)
+					SqlConnectionStateChangeDelegate handler = SqlConnectionStateChangeEvent;
+					if (handler != null)
 					{
-						SqlConnectionStateChangeDelegate(IsOpen, ErrMsg);
+						handler(IsOpen, ErrMsg);
 					}
 					DBManager.lastKnownSqlState = IsOpen;
 				}

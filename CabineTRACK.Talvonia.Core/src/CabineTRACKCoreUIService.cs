@@ -29,7 +29,7 @@ namespace CabineTRACK.Talvonia.Core
         {
         }
 
-        private static void StationChanged(StationEventType s, StationInfo w)
+        private static void StationChanged(StationEventType EventType, StationInfo StnInfo)
         {
 
             if (!CabineTRACKCoreService.ServiceRunning) return;
@@ -43,17 +43,17 @@ namespace CabineTRACK.Talvonia.Core
 
                     try
                     {
-                        cb.StationChanged(s, w);
+                        cb.StationChanged(EventType, StnInfo);
                     }
                     catch (CommunicationException cex)
                     {
                         FaultedClients.Add(cb);
                         AppLogger.LogMsg(LogLevel.LOG_WARN, "A WCF communication error in the UI service: " + cex.Message + cex.StackTrace);
                     }
-                    catch (Exception eex)
+                    catch (Exception ex)
                     {
                         FaultedClients.Add(cb);
-                        AppLogger.LogMsg(LogLevel.LOG_ERROR, "A general failure in the OPC UI service callback. {0}", eex.ToString());
+                        AppLogger.LogMsg(LogLevel.LOG_ERROR, "A general failure in the OPC UI service callback. {0}", ex.ToString());
                     }
                 }
             }
@@ -65,7 +65,7 @@ namespace CabineTRACK.Talvonia.Core
 
         }
 
-        private static void DatabaseConnectionStateChanged(ServiceStatus s)
+        private static void DatabaseConnectionStateChanged(ServiceStatus Status)
         {
 
 
@@ -79,17 +79,17 @@ namespace CabineTRACK.Talvonia.Core
 
                         try
                         {
-                            cb.ServiceStateChanged(s);
+                            cb.ServiceStateChanged(Status);
                         }
                         catch (CommunicationException cex)
                         {
                             FaultedClients.Add(cb);
                             AppLogger.LogMsg(LogLevel.LOG_WARN, "A WCF communication error in the UI service: {0}. {1}", cex.Message, cex.StackTrace);
                         }
-                        catch (Exception eex)
+                        catch (Exception ex)
                         {
                             FaultedClients.Add(cb);
-                            AppLogger.LogMsg(LogLevel.LOG_ERROR, "A general failure in the UI service callback. {0}", eex.ToString());
+                            AppLogger.LogMsg(LogLevel.LOG_ERROR, "A general failure in the UI service callback. {0}", ex.ToString());
                         }
 
                     }
@@ -161,22 +161,22 @@ namespace CabineTRACK.Talvonia.Core
 
         #region Callback list
 
-        private void AddListener(ICoreUIServiceEvents s)
+        private void AddListener(ICoreUIServiceEvents callback)
         {
             lock (Callbacks)
             {
-                if (s is object)
-                    Callbacks.Add(s);
+                if (callback is object)
+                    Callbacks.Add(callback);
             }
         }
 
-        private static void RemoveListener(ICoreUIServiceEvents s)
+        private static void RemoveListener(ICoreUIServiceEvents callback)
         {
             lock (Callbacks)
             {
                 try
                 {
-                    Callbacks.Remove(s);
+                    Callbacks.Remove(callback);
                 }
                 catch (Exception ex)
                 {
@@ -184,12 +184,12 @@ namespace CabineTRACK.Talvonia.Core
             }
         }
 
-        private static void RemoveFaultedClients(List<ICoreUIServiceEvents> s)
+        private static void RemoveFaultedClients(List<ICoreUIServiceEvents> FaultedClients)
         {
 
-            if (s.Count > 0)
+            if (FaultedClients.Count > 0)
             {
-                foreach (ICoreUIServiceEvents cb in s)
+                foreach (ICoreUIServiceEvents cb in FaultedClients)
                 {
                     try
                     {
@@ -199,7 +199,7 @@ namespace CabineTRACK.Talvonia.Core
                     {
                     }
                 }
-                s.Clear();
+                FaultedClients.Clear();
             }
         }
 

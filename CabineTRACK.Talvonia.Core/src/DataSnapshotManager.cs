@@ -281,10 +281,10 @@ namespace CabineTRACK.Talvonia.Core
                 {
                     foreach (string Name in TableNames)
                     {
-                        var _tn = Name.Trim();
-                        if (!mTableNames.Contains(_tn))
+                        var TableName = Name.Trim();
+                        if (!mTableNames.Contains(TableName))
                         {
-                            mTableNames.Add(_tn);
+                            mTableNames.Add(TableName);
                         }
                     }
                 }

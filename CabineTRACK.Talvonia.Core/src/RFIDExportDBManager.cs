@@ -209,9 +209,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.Retrieve100UnpostedTagObservations Exception {0}", s);
+                    "RFIDExportDBManager.Retrieve100UnpostedTagObservations Exception {0}", ex);
                 mUnpostedTagObservations = new List<TagObservation>();
             }
         }
@@ -228,9 +227,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.RetrieveNextUnpostedTagObservation Exception {0}", s);
+                    "RFIDExportDBManager.RetrieveNextUnpostedTagObservation Exception {0}", ex);
                 return null;
             }
 
@@ -253,9 +251,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.TryConvertTagObservationToRFIDExportRecord Exception {0}", s);
+                    "RFIDExportDBManager.TryConvertTagObservationToRFIDExportRecord Exception {0}", ex);
                 return null;
             }
         }
@@ -275,9 +272,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.LogRFIDExportRecord Exception {0}", s);
+                    "RFIDExportDBManager.LogRFIDExportRecord Exception {0}", ex);
                 return false;
             }
         }
@@ -296,9 +292,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    $"RFIDExportDBManager.LogRFIDPalletItem Exception {s}");
+                    $"RFIDExportDBManager.LogRFIDPalletItem Exception {ex}");
                 return false;
             }
         }
@@ -314,9 +309,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.Retrieve100UnpostedRunVerifyObservations Exception {0}", s);
+                    "RFIDExportDBManager.Retrieve100UnpostedRunVerifyObservations Exception {0}", ex);
                 mUnpostedRunVerifyObservations = new List<RunVerification>();
             }
         }
@@ -342,9 +336,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.LogRunVerifyObservation Exception {0}", s);
+                    "RFIDExportDBManager.LogRunVerifyObservation Exception {0}", ex);
                 return false;
             }
         }
@@ -437,9 +430,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19366), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19366), ex);
                 }
 
                 if (!Result)
@@ -504,9 +496,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        $"Exception in RFIDExportDBManager.InsertRFIDPalletItemRecord\n{s}");
+                        $"Exception in RFIDExportDBManager.InsertRFIDPalletItemRecord\n{ex}");
                 }
 
                 if (!Result)
@@ -563,10 +554,9 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20452), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20452), ex);
                 }
 
                 if (!Result)
@@ -623,10 +613,9 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20842), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20842), ex);
                 }
 
                 if (!Result)
@@ -679,10 +668,9 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s=ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21100), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21100), ex);
                 }
 
                 return Result;
@@ -742,9 +730,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Noisy,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21446) + s.Message);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21446) + ex.Message);
                 }
             }
             #endregion
@@ -762,11 +749,10 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     result = false;
-                    errMsg = s.Message;
+                    errMsg = ex.Message;
                     AppLogger.LogMsg(LogLevel.Noisy,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21540), s.Message);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21540), ex.Message);
                 }
                 // Only the export connection's own open changes the shared status
                 if (conn == mDBConnection)

@@ -350,7 +350,7 @@ namespace CabineTRACK.Talvonia.Core
 
             public static event ServiceStateChangedDelegate DBConnectionStateChange;
 
-            private static ServiceStatus mDBConn = new ServiceStatus("Talvonia DB");
+            private static ServiceStatus mDBConnectionState = new ServiceStatus("Talvonia DB");
             #endregion
             #region DB Connection Fields
 
@@ -685,7 +685,7 @@ namespace CabineTRACK.Talvonia.Core
                     if (PreviouslyConnected)
                     {
                         AppLogger.LogMsg(LogLevel.Alert, bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21238));
-                        SetStatus(mDBConn, false, null);
+                        SetStatus(mDBConnectionState, false, null);
                     }
 
                     PreviouslyConnected = false;
@@ -757,7 +757,7 @@ namespace CabineTRACK.Talvonia.Core
                 // Only the export connection's own open changes the shared status
                 if (conn == mDBConnection)
                 {
-                    SetStatus(mDBConn, result, errMsg);
+                    SetStatus(mDBConnectionState, result, errMsg);
                 }
 
                 return result;

@@ -537,18 +537,18 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Write the record to the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20084),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20084),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
-                            Result = (PalletItemCmd.ExecuteNonQuery() == 1);
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
+                            Result = (RunVerCmd.ExecuteNonQuery() == 1);
                         }
                     }
                 }
@@ -596,18 +596,18 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Update the record in the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20598),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20598),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
-                            Result = (PalletItemCmd.ExecuteNonQuery() == 1);
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
+                            Result = (RunVerCmd.ExecuteNonQuery() == 1);
                         }
                     }
                 }
@@ -655,14 +655,14 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Check whether the record exists in the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20958),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20958),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), 
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), 
                                 RunVer.Warehouse, 2, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326),
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326),
                                 RunVer.RunNumber, 11, false));
-                            Result = Operators.ConditionalCompareObjectGreaterEqual(PalletItemCmd.ExecuteScalar(), 1, false);
+                            Result = Operators.ConditionalCompareObjectGreaterEqual(RunVerCmd.ExecuteScalar(), 1, false);
                         }
                     }
                 }

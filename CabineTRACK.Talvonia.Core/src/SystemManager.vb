@@ -44,7 +44,7 @@ Public Class SystemManager
     ''' the CabineTRACK database (CabineTRACKCoreService) and the RFID export's ODBC database (DBManager2).
     ''' </summary>
     Private Shared mDbStat As New NAS.ServiceStatus(NAS.CoreUICallbackHandler.SVC_CABINETRACK_DB, NAS.ServiceStatus.ServiceState.Unknown, "")
-    Private Shared mSnapshotStat As New NAS.ServiceStatus(NAS.CoreUICallbackHandler.SVC_PRITAVIK_DB, NAS.ServiceStatus.ServiceState.Unknown, "")
+    Private Shared mRFIDExportDbStat As New NAS.ServiceStatus(NAS.CoreUICallbackHandler.SVC_PRITAVIK_DB, NAS.ServiceStatus.ServiceState.Unknown, "")
 
 #End Region ' SHARED
 
@@ -123,8 +123,8 @@ Public Class SystemManager
         ' to see if their status ls is relevant..
         If stat.ServiceName = mDbStat.ServiceName Then
             mDbStat.SetState(stat.State, stat.ErrMsg)
-        ElseIf stat.ServiceName = mSnapshotStat.ServiceName Then
-            mSnapshotStat.SetState(stat.State, stat.ErrMsg)
+        ElseIf stat.ServiceName = mRFIDExportDbStat.ServiceName Then
+            mRFIDExportDbStat.SetState(stat.State, stat.ErrMsg)
         End If
 
 
@@ -175,7 +175,7 @@ Public Class SystemManager
 
     Public Shared Function GetDatabaseStatus() As Generic.List(Of NAS.ServiceStatus)
         ' Always two entries, the CabineTRACK database first, then the ODBC database.
-        Return New Generic.List(Of NAS.ServiceStatus)({mDbStat, mSnapshotStat})
+        Return New Generic.List(Of NAS.ServiceStatus)({mDbStat, mRFIDExportDbStat})
     End Function
 
 #End Region ' SHARED UI SVC INTERFACE

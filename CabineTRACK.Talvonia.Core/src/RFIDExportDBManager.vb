@@ -267,12 +267,12 @@ Public Class RFIDExportDBManager
         End If
     End Function
 
-    Private Function ConfirmConnStatusAndTryToReconnectIfItsClosed(DBType As String, DBConnMngr As RenleTro.Data.ODBCConnectionManager, ConnStr As String, ByRef ConnStatusStateMachineIsInErrorFlag As Boolean, ByRef LastErrorTimestamp As Date) As Boolean
+    Private Function ConfirmConnStatusAndTryToReconnectIfItsClosed(DBType As String, DBConnMngr As RenleTro.Data.ODBCConnectionManager, ConnStr As String, ByRef WasConnected As Boolean, ByRef LastErrorTimestamp As Date) As Boolean
         If DBConnMngr.ISConnected() = False Then
             ' This flag is set True after a connected check, so these warnings are written only on
             ' the first failed check after a good one. Later failures stay quiet until the link
             ' returns.
-            If ConnStatusStateMachineIsInErrorFlag = True Then
+            If WasConnected = True Then
                 Log(LogLevel.Warning, "The database connection to {0} is not open!", DBType)
             End If
 
@@ -285,19 +285,19 @@ Public Class RFIDExportDBManager
 
                 ' check for a successful connection t to the DB tyou tried to talk to
                 Dim ConnectionStatus As Boolean = DBConnMngr.ISConnected()
-                If (ConnStatusStateMachineIsInErrorFlag = True) Then
+                If (WasConnected = True) Then
                     If (ConnectionStatus = True) Then
                         Log(LogLevel.Information, "The database connection to {0} has been reestablished!", DBType)
                     Else
                         Log(LogLevel.Warning, "The database connection to {0} is still not open!", DBType)
                     End If
                 End If
-                ConnStatusStateMachineIsInErrorFlag = ConnectionStatus
+                WasConnected = ConnectionStatus
                 LastErrorTimestamp = Date.Now
             End If
         Else
             ' the current or latest attpmt to connect has been successfive
-            ConnStatusStateMachineIsInErrorFlag = True
+            WasConnected = True
         End If
 
         ' Reports the state after any reconnect attempt, so a throttled call returns False without

@@ -21,27 +21,27 @@ namespace CabineTRACK.Talvonia.Core
 		{
 			add
 			{
-				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				SqlConnectionStateChangeDelegate origEvent = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate modEvent;
 				do
 				{
-					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
-					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Combine(sqlConnectionStateChangeDelegate, value);
-					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+					modEvent = origEvent;
+					SqlConnectionStateChangeDelegate tmpDelegate = (SqlConnectionStateChangeDelegate)Delegate.Combine(modEvent, value);
+					origEvent = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, tmpDelegate, modEvent);
 				}
-				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+				while (origEvent != modEvent);
 			}
 			remove
 			{
-				SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-				SqlConnectionStateChangeDelegate sqlConnectionStateChangeDelegate;
+				SqlConnectionStateChangeDelegate origEvent = SqlConnectionStateChangeEvent;
+				SqlConnectionStateChangeDelegate modEvent;
 				do
 				{
-					sqlConnectionStateChangeDelegate = SqlConnectionStateChangeDelegate;
-					SqlConnectionStateChangeDelegate value2 = (SqlConnectionStateChangeDelegate)Delegate.Remove(sqlConnectionStateChangeDelegate, value);
-					SqlConnectionStateChangeDelegate = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, value2, sqlConnectionStateChangeDelegate);
+					modEvent = origEvent;
+					SqlConnectionStateChangeDelegate tmpDelegate = (SqlConnectionStateChangeDelegate)Delegate.Remove(modEvent, value);
+					origEvent = Interlocked.CompareExchange(ref SqlConnectionStateChangeEvent, tmpDelegate, modEvent);
 				}
-				while (SqlConnectionStateChangeDelegate != sqlConnectionStateChangeDelegate);
+				while (origEvent != modEvent);
 			}
 		}
 
@@ -59,12 +59,11 @@ namespace CabineTRACK.Talvonia.Core
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
 				Retval = false;
-				ErrMsg = ex2.Message;
+				ErrMsg = ex.Message;
                 AppLogger.LogMsg(LogLevel.Error, "*** Database connection error: {0}", new object[]
 				{
-					ex2.Message
+					ex.Message
 				});
 				ProjectData.ClearProjectError();
 			}
@@ -79,10 +78,10 @@ namespace CabineTRACK.Talvonia.Core
 			{
 				if (DBManager.lastKnownSqlState != IsOpen)
 				{
-					SqlConnectionStateChangeDelegate SqlConnectionStateChangeDelegate = SqlConnectionStateChangeEvent;
-					if (SqlConnectionStateChangeDelegate != null)
+					SqlConnectionStateChangeDelegate handler = SqlConnectionStateChangeEvent;
+					if (handler != null)
 					{
-						SqlConnectionStateChangeDelegate(IsOpen, ErrMsg);
+						handler(IsOpen, ErrMsg);
 					}
 					DBManager.lastKnownSqlState = IsOpen;
 				}
@@ -120,10 +119,9 @@ namespace CabineTRACK.Talvonia.Core
 			catch (Exception ex)
 			{
 				ProjectData.SetProjectError(ex);
-				Exception ex2 = ex;
 				AppLogger.LogMsg(LogLevel.Info, "Getting Scale List failed. See error. {0}", new object[]
 				{
-					ex2
+					ex
 				});
 				ProjectData.ClearProjectError();
 			}
@@ -153,10 +151,9 @@ namespace CabineTRACK.Talvonia.Core
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 AppLogger.LogMsg(LogLevel.Info, "Error writing log message to table: {0}", new object[]
                 {
-                    ex2
+                    ex
                 });
                 ProjectData.ClearProjectError();
             }

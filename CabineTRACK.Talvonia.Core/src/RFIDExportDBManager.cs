@@ -209,9 +209,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.Retrieve100UnpostedTagObservations Exception {0}", s);
+                    "RFIDExportDBManager.Retrieve100UnpostedTagObservations Exception {0}", ex);
                 mUnpostedTagObservations = new List<TagObservation>();
             }
         }
@@ -228,9 +227,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.RetrieveNextUnpostedTagObservation Exception {0}", s);
+                    "RFIDExportDBManager.RetrieveNextUnpostedTagObservation Exception {0}", ex);
                 return null;
             }
 
@@ -253,9 +251,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.TryConvertTagObservationToRFIDExportRecord Exception {0}", s);
+                    "RFIDExportDBManager.TryConvertTagObservationToRFIDExportRecord Exception {0}", ex);
                 return null;
             }
         }
@@ -275,9 +272,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.LogRFIDExportRecord Exception {0}", s);
+                    "RFIDExportDBManager.LogRFIDExportRecord Exception {0}", ex);
                 return false;
             }
         }
@@ -296,9 +292,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    $"RFIDExportDBManager.LogRFIDPalletItem Exception {s}");
+                    $"RFIDExportDBManager.LogRFIDPalletItem Exception {ex}");
                 return false;
             }
         }
@@ -314,9 +309,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.Retrieve100UnpostedRunVerifyObservations Exception {0}", s);
+                    "RFIDExportDBManager.Retrieve100UnpostedRunVerifyObservations Exception {0}", ex);
                 mUnpostedRunVerifyObservations = new List<RunVerification>();
             }
         }
@@ -342,9 +336,8 @@ namespace CabineTRACK.Talvonia.Core
             }
             catch (Exception ex)
             {
-                var s = ex;
                 AppLogger.LogMsg(LogLevel.Alert,
-                    "RFIDExportDBManager.LogRunVerifyObservation Exception {0}", s);
+                    "RFIDExportDBManager.LogRunVerifyObservation Exception {0}", ex);
                 return false;
             }
         }
@@ -357,7 +350,7 @@ namespace CabineTRACK.Talvonia.Core
 
             public static event ServiceStateChangedDelegate DBConnectionStateChange;
 
-            private static ServiceStatus mDBConn = new ServiceStatus("Talvonia DB");
+            private static ServiceStatus mDBConnectionState = new ServiceStatus("Talvonia DB");
             #endregion
             #region DB Connection Fields
 
@@ -437,9 +430,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19366), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19366), ex);
                 }
 
                 if (!Result)
@@ -504,9 +496,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        $"Exception in RFIDExportDBManager.InsertRFIDPalletItemRecord\n{s}");
+                        $"Exception in RFIDExportDBManager.InsertRFIDPalletItemRecord\n{ex}");
                 }
 
                 if (!Result)
@@ -546,27 +537,26 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Write the record to the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20084),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20084),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
-                            Result = (PalletItemCmd.ExecuteNonQuery() == 1);
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
+                            Result = (RunVerCmd.ExecuteNonQuery() == 1);
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20452), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20452), ex);
                 }
 
                 if (!Result)
@@ -606,27 +596,26 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Update the record in the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20598),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20598),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
-                            Result = (PalletItemCmd.ExecuteNonQuery() == 1);
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20344), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12706)), 8, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20362), RunVer.CreateDate.ToString(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(12726)), 6, false));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20380), RunVer.RunQty));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20398), RunVer.NumberGood));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20416), RunVer.NumberBad));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20434), RunVer.CreateUser));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), RunVer.Warehouse, 2, true));
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326), RunVer.RunNumber, 11, false));
+                            Result = (RunVerCmd.ExecuteNonQuery() == 1);
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20842), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20842), ex);
                 }
 
                 if (!Result)
@@ -666,23 +655,22 @@ namespace CabineTRACK.Talvonia.Core
                     {
                         // Check whether the record exists in the database
                         using (
-                            var PalletItemCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20958),
+                            var RunVerCmd = new Odbc.OdbcCommand(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20958),
                                 mDBConnection))
                         {
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), 
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(19812), 
                                 RunVer.Warehouse, 2, false));
-                            PalletItemCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326),
+                            RunVerCmd.Parameters.Add(Data.ODBCConnectionManager.AsOdbcParameter(bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(20326),
                                 RunVer.RunNumber, 11, false));
-                            Result = Operators.ConditionalCompareObjectGreaterEqual(PalletItemCmd.ExecuteScalar(), 1, false);
+                            Result = Operators.ConditionalCompareObjectGreaterEqual(RunVerCmd.ExecuteScalar(), 1, false);
                         }
                     }
                 }
                 catch (Exception ex)
                 {
-                    var s=ex;
                     Result = false;
                     AppLogger.LogMsg(LogLevel.Alert,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21100), s);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21100), ex);
                 }
 
                 return Result;
@@ -697,7 +685,7 @@ namespace CabineTRACK.Talvonia.Core
                     if (PreviouslyConnected)
                     {
                         AppLogger.LogMsg(LogLevel.Alert, bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21238));
-                        SetStatus(mDBConn, false, null);
+                        SetStatus(mDBConnectionState, false, null);
                     }
 
                     PreviouslyConnected = false;
@@ -742,9 +730,8 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     AppLogger.LogMsg(LogLevel.Noisy,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21446) + s.Message);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21446) + ex.Message);
                 }
             }
             #endregion
@@ -762,16 +749,15 @@ namespace CabineTRACK.Talvonia.Core
                 }
                 catch (Exception ex)
                 {
-                    var s = ex;
                     result = false;
-                    errMsg = s.Message;
+                    errMsg = ex.Message;
                     AppLogger.LogMsg(LogLevel.Noisy,
-                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21540), s.Message);
+                        bqPHZg8UgLTUTA2vnh.rGEd1ajW6vdv2b6RNi.iU3pTr0RFS(21540), ex.Message);
                 }
                 // Only the export connection's own open changes the shared status
                 if (conn == mDBConnection)
                 {
-                    SetStatus(mDBConn, result, errMsg);
+                    SetStatus(mDBConnectionState, result, errMsg);
                 }
 
                 return result;

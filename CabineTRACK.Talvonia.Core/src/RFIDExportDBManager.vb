@@ -183,7 +183,7 @@ Public Class RFIDExportDBManager
     Protected Function RetrieveNextUnpostedTagObservation() As TagObservation
         Try
             Dim tempObj As TagObservation = Nothing
-            Dim rrrVal As Boolean = CabineTRACKCoreService.TryLoadFirstTagObservation(tempObj)
+            Dim Found As Boolean = CabineTRACKCoreService.TryLoadFirstTagObservation(tempObj)
             Return tempObj
         Catch ex As Exception
             Log(LogLevel.Error, "Issue retrieving next unposted tag observation from local db", ex)
@@ -267,12 +267,12 @@ Public Class RFIDExportDBManager
         End If
     End Function
 
-    Private Function ConfirmConnStatusAndTryToReconnectIfItsClosed(DBType As String, DBConnMngr As RenleTro.Data.ODBCConnectionManager, ConnStr As String, ByRef ConnStatusStateMachineIsInErrorFlag As Boolean, ByRef LastErrorTimestamp As Date) As Boolean
+    Private Function ConfirmConnStatusAndTryToReconnectIfItsClosed(DBType As String, DBConnMngr As RenleTro.Data.ODBCConnectionManager, ConnStr As String, ByRef WasConnected As Boolean, ByRef LastErrorTimestamp As Date) As Boolean
         If DBConnMngr.ISConnected() = False Then
             ' This flag is set True after a connected check, so these warnings are written only on
             ' the first failed check after a good one. Later failures stay quiet until the link
             ' returns.
-            If ConnStatusStateMachineIsInErrorFlag = True Then
+            If WasConnected = True Then
                 Log(LogLevel.Warning, "The database connection to {0} is not open!", DBType)
             End If
 
@@ -285,19 +285,19 @@ Public Class RFIDExportDBManager
 
                 ' check for a successful connection t to the DB tyou tried to talk to
                 Dim ConnectionStatus As Boolean = DBConnMngr.ISConnected()
-                If (ConnStatusStateMachineIsInErrorFlag = True) Then
+                If (WasConnected = True) Then
                     If (ConnectionStatus = True) Then
                         Log(LogLevel.Information, "The database connection to {0} has been reestablished!", DBType)
                     Else
                         Log(LogLevel.Warning, "The database connection to {0} is still not open!", DBType)
                     End If
                 End If
-                ConnStatusStateMachineIsInErrorFlag = ConnectionStatus
+                WasConnected = ConnectionStatus
                 LastErrorTimestamp = Date.Now
             End If
         Else
             ' the current or latest attpmt to connect has been successfive
-            ConnStatusStateMachineIsInErrorFlag = True
+            WasConnected = True
         End If
 
         ' Reports the state after any reconnect attempt, so a throttled call returns False without
@@ -319,7 +319,7 @@ Public Class RFIDExportDBManager
         ''' </summary>
         Private Shared mDBConnectionState As ServiceStatus = New ServiceStatus() With {.ServiceName = CoreUICallbackHandler.SVC_PRITAVIK_DB, .ErrMsg = "TEST LOG"}
 
-        Private Shared mWriteVerboseLogFiles As Boolean = True
+        Private Shared mPreviouslyConnected As Boolean = True
 
         Private Shared mLocalDBConn As Odbc.OdbcConnection
 
@@ -412,15 +412,15 @@ Public Class RFIDExportDBManager
                     End If
 
                     Using InsertRFIDPalltItmCmd As Odbc.OdbcCommand = New Odbc.OdbcCommand("INSERT INTO RFIDPT_PALLETITEM(WAREHOUSE, ITEMNUMBER, RFIDSN, TRANSACTIONDATETIME, SOURCETYPE, SOURCEID, STATUSTYPE) VALUES (?, ?, ?, ?, ?, ?, ?)", mLocalDBConn)
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", CType(RFIDRec, RFIDPalletItemRecord).CurWarehouse))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", CType(RFIDRec, RFIDPalletItemRecord).CurrentLocation))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", CType(RFIDRec, RFIDPalletItemRecord).PalletId))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@WAREHOUSE", RFIDRec.CurWarehouse))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@ITEMNUMBER", RFIDRec.CurrentLocation))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@RFIDSN", RFIDRec.PalletId))
 
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", CType(RFIDRec, RFIDPalletItemRecord).TimeStamp.ToString()))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@TRANSACTIONDATETIME", RFIDRec.TimeStamp.ToString()))
 
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETYPE", CType(RFIDRec, RFIDPalletItemRecord).SourceType))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETID", CType(RFIDRec, RFIDPalletItemRecord).SourceId))
-                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@STATUSTYPE", CType(RFIDRec, RFIDPalletItemRecord).LocReadType))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETYPE", RFIDRec.SourceType))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("SOURCETID", RFIDRec.SourceId))
+                        InsertRFIDPalltItmCmd.Parameters.Add(New Odbc.OdbcParameter("@STATUSTYPE", RFIDRec.LocReadType))
 
                         If Open() Then
                             Success = (InsertRFIDPalltItmCmd.ExecuteNonQuery() = 1)
@@ -567,15 +567,15 @@ Public Class RFIDExportDBManager
         ''' </summary>
         Private Shared Function Open() As Boolean
             If Not IsOpen Then
-                If mWriteVerboseLogFiles Then
+                If mPreviouslyConnected Then
                     Log(LogLevel.Warning, "The database connection is being reestablished!")
                     SetConnectionState(mDBConnectionState, False, Nothing)
                 End If
-                mWriteVerboseLogFiles = False
+                mPreviouslyConnected = False
             Else
-                mWriteVerboseLogFiles = True
+                mPreviouslyConnected = True
             End If
-            Return mWriteVerboseLogFiles
+            Return mPreviouslyConnected
         End Function
 
         Private Shared Sub LogOtherEvent(RFIDExport As RFIDExportRecord)

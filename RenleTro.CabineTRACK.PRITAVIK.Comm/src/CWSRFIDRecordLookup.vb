@@ -75,7 +75,7 @@ Public Class CWSRFIDRecordLookup
     Private mHostCacheConnectString As String
     Private mDBVersionFilename As String
 
-    Private mLocalCacheConnectStringSqlCe As String
+    Private mLocalCacheFilePath As String
     ''' <summary>
     ''' This flag is per instance. While True, the copy methods skip SetupSqlCeTables. It is set
     ''' when CreateSqlCeDatabase finishes and after a SetupSqlCeTables pass with no failed
@@ -95,8 +95,8 @@ Public Class CWSRFIDRecordLookup
     Public Sub New(ByVal HostSqlConnectString As String, ByVal StoragePath As String, ByVal ProviderName As String)
         Me.HostSqlConnectString = HostSqlConnectString
         mHostTableName = TableNameSqlCe
-        mLocalCacheConnectStringSqlCe = IO.Path.Combine(StoragePath, mHostCacheFilename)
-        mHostCacheConnectString = "Data Source=" & mLocalCacheConnectStringSqlCe
+        mLocalCacheFilePath = IO.Path.Combine(StoragePath, mHostCacheFilename)
+        mHostCacheConnectString = "Data Source=" & mLocalCacheFilePath
         mDBVersionFilename = IO.Path.Combine(StoragePath, mDBVersionHostCache_NAME)
         mTableList = New SortedList(Of String, SQLTableInfo)
         mTableList.Add("RFIDP1L1", New SQLTableInfo("RFIDP1L1", mSqlCreateTableRFIDP1L1, String.Format(mSqlSelectTableRFIDP1L1, mHostTableName)))
@@ -107,9 +107,9 @@ Public Class CWSRFIDRecordLookup
     Private Sub CopyDatabaseFile()
         Dim bNewFile As Boolean = False
         Dim sDBVer As String = ""
-        ' mLocalCacheConnectStringSqlCe is used as a file path throughout this class, with
+        ' mLocalCacheFilePath is used as a file path throughout this class, with
         ' GetDirectoryName, File.Exists, File.Copy and File.Delete.
-        Dim sDir As String = System.IO.Path.GetDirectoryName(mLocalCacheConnectStringSqlCe)
+        Dim sDir As String = System.IO.Path.GetDirectoryName(mLocalCacheFilePath)
         If System.IO.Directory.Exists(sDir) = False Then
             System.IO.Directory.CreateDirectory(sDir)
         End If
@@ -136,15 +136,15 @@ Public Class CWSRFIDRecordLookup
             ' version file. For example, version "1.2" becomes "1.2.old", and a missing
             ' version file gives "None.old". An archive of the same name is overwritten.
             Dim sDestFileName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(mDBVersionFilename), String.Format("{0}.old", sDBVer))
-            If System.IO.File.Exists(mLocalCacheConnectStringSqlCe) Then
-                System.IO.File.Copy(mLocalCacheConnectStringSqlCe, sDestFileName, True)
+            If System.IO.File.Exists(mLocalCacheFilePath) Then
+                System.IO.File.Copy(mLocalCacheFilePath, sDestFileName, True)
             End If
 
             ' The old file is deleted before the new version is written. If the copy or the
             ' delete throws, the version file still holds the old value, and the next call
             ' tries the replacement again. File.Delete does not throw when the file is absent,
             ' which covers the case where no cache existed yet.
-            System.IO.File.Delete(mLocalCacheConnectStringSqlCe)
+            System.IO.File.Delete(mLocalCacheFilePath)
 
             Using swr As New IO.StreamWriter(mDBVersionFilename, False, System.Text.Encoding.UTF8)
                 swr.WriteLine(mDBVersionHostCache_VAL)
@@ -176,11 +176,11 @@ Public Class CWSRFIDRecordLookup
 
         Dim bAll As Boolean = True
 
-        ' The existence check uses mLocalCacheConnectStringSqlCe as a path, while creation and
+        ' The existence check uses mLocalCacheFilePath as a path, while creation and
         ' every later open use mHostCacheConnectString. Both have to name the same .sdf file
         ' for this check to guard the database that is actually opened.
-        If IO.File.Exists(mLocalCacheConnectStringSqlCe) = False Then
-            CreateSqlCeDatabase(mLocalCacheConnectStringSqlCe, mHostCacheConnectString)
+        If IO.File.Exists(mLocalCacheFilePath) = False Then
+            CreateSqlCeDatabase(mLocalCacheFilePath, mHostCacheConnectString)
         End If
 
         Try
@@ -224,8 +224,8 @@ Public Class CWSRFIDRecordLookup
         Dim bRet As Boolean = True
         Dim bAll As Boolean = True
 
-        If System.IO.File.Exists(mLocalCacheConnectStringSqlCe) = False Then
-            CreateSqlCeDatabase(mLocalCacheConnectStringSqlCe, mHostCacheConnectString)
+        If System.IO.File.Exists(mLocalCacheFilePath) = False Then
+            CreateSqlCeDatabase(mLocalCacheFilePath, mHostCacheConnectString)
         End If
 
         Try
@@ -289,10 +289,10 @@ Public Class CWSRFIDRecordLookup
     Public Function LookupCWSRFIDRecord(ByVal RunNumber As String, ByRef RFIDRecord As CWSRFIDRecord, ByRef RetrievedFromHost As Boolean, _
         ByRef LocalCopyTimestamp As DateTime) As Boolean
         Try
-            Dim SqlConnection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
             ' Each helper opens a closed connection itself and closes only what it opened, so
             ' these fresh connections are opened and closed within that single call.
-            If GetCWSRFIDRecordSql(SqlConnection1, RunNumber, mHostTableName, RFIDRecord) Then
+            If GetCWSRFIDRecordSql(HostConnection, RunNumber, mHostTableName, RFIDRecord) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -324,8 +324,8 @@ Public Class CWSRFIDRecordLookup
         ByRef LocalCopyTimestamp As DateTime) As Boolean
 
         Try
-            Dim SqlConnection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
-            If GetMultipleCWSRFIDRecordSql(SqlConnection1, RunNumber, mHostTableName, Items) Then
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            If GetMultipleCWSRFIDRecordSql(HostConnection, RunNumber, mHostTableName, Items) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -348,8 +348,8 @@ Public Class CWSRFIDRecordLookup
 
     Public Function LookupCWSRFIDRecordByMasterRunNumber(ByVal MasterRunNumber As String, ByRef RFIDRecord As CWSRFIDRecord, ByRef RetrievedFromHost As Boolean, ByRef LocalCopyTimestamp As DateTime) As Boolean
         Try
-            Dim SqlConnection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
-            If GetCWSRFIDRecordByMasterRunNumberSql(SqlConnection1, MasterRunNumber, mHostTableName, RFIDRecord) Then
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            If GetCWSRFIDRecordByMasterRunNumberSql(HostConnection, MasterRunNumber, mHostTableName, RFIDRecord) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -372,8 +372,8 @@ Public Class CWSRFIDRecordLookup
 
     Public Function LookupCWSRFIDRecordByManufacturingNumber(ByVal ManufacturingNumber As String, ByRef RFIDRecord As CWSRFIDRecord, ByRef RetrievedFromHost As Boolean, ByRef LocalCopyTimestamp As DateTime) As Boolean
         Try
-            Dim Connection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
-            If GetCWSRFIDRecordByManufacturingNumberSql(Connection1, ManufacturingNumber, mHostTableName, RFIDRecord) Then
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            If GetCWSRFIDRecordByManufacturingNumberSql(HostConnection, ManufacturingNumber, mHostTableName, RFIDRecord) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -396,8 +396,8 @@ Public Class CWSRFIDRecordLookup
 
     Public Function LookupCWSRFIDRecordByXRefNumber(ByVal XRefNumber As String, ByRef RFIDRecord As CWSRFIDRecord, ByRef RetrievedFromHost As Boolean, ByRef LocalCopyTimestamp As DateTime) As Boolean
         Try
-            Dim Connection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
-            If GetCWSRFIDRecordByXRefNumberSql(Connection1, XRefNumber, mHostTableName, RFIDRecord) Then
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            If GetCWSRFIDRecordByXRefNumberSql(HostConnection, XRefNumber, mHostTableName, RFIDRecord) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -433,18 +433,18 @@ Public Class CWSRFIDRecordLookup
             Return False
         End If
 
-        Dim SqlCommand = String.Format("SELECT [R4EMP#],[R4NAME],[R4STS],[R4SHFT],[R4KRCD],[R4DATE],[R4TIME] FROM [RFIDP4L01] WHERE [R4EMP#] = {0};", lEmployeeNumber.ToString(Globalization.CultureInfo.InvariantCulture))
+        Dim sql = String.Format("SELECT [R4EMP#],[R4NAME],[R4STS],[R4SHFT],[R4KRCD],[R4DATE],[R4TIME] FROM [RFIDP4L01] WHERE [R4EMP#] = {0};", lEmployeeNumber.ToString(Globalization.CultureInfo.InvariantCulture))
 
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Dim cmd As IDbCommand = con.CreateCommand
-            cmd.CommandText = SqlCommand
+            cmd.CommandText = sql
             Dim sdr As IDataReader = (cmd.ExecuteReader)
 
             If sdr.Read Then
@@ -462,7 +462,7 @@ Public Class CWSRFIDRecordLookup
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred in GetPRITAVIKUserSql", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -478,8 +478,8 @@ Public Class CWSRFIDRecordLookup
         Try
             'get RFID record from host
             'create SQL connection
-            Dim SqlConnection1 As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
-            If GetPRITAVIKUserSql(SqlConnection1, EmployeeNumber, User) Then
+            Dim HostConnection As New System.Data.SqlClient.SqlConnection(mHostSqlConnectString)
+            If GetPRITAVIKUserSql(HostConnection, EmployeeNumber, User) Then
                 RetrievedFromHost = True
                 LocalCopyTimestamp = DateTime.Now
                 Return True
@@ -508,24 +508,24 @@ Public Class CWSRFIDRecordLookup
     ''' </summary>
     Private Function GetCWSRFIDRecordSql(ByVal con As IDbConnection, ByVal RunNumber As String, ByVal TableName As String, ByRef RFIDRecord As CWSRFIDRecord) As Boolean
         RFIDRecord = Nothing
-        Dim SqlCommand As String
+        Dim sql As String
 
         ' TableName is placed in the SQL text, so it has to be a usable table reference as
         ' written. The run number itself goes in as a parameter.
-        SqlCommand = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE [R1RN11] = @r1rn11 OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @r1rn11r2));", TableName)
+        sql = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE [R1RN11] = @r1rn11 OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @r1rn11r2));", TableName)
 
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
-            ' Existing is set only when this method opened the connection. Finally therefore
+            ' CloseConnection is set only when this method opened the connection. Finally therefore
             ' closes only in that case and leaves a connection the caller opened still open.
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Using cmd As IDbCommand = con.CreateCommand
-                cmd.CommandText = SqlCommand
+                cmd.CommandText = sql
 
                 If TypeOf con Is SqlClient.SqlConnection Then
                     ' The 11 matches the nchar(11) width of R1RN11 in the cache schema. Only
@@ -598,7 +598,7 @@ Public Class CWSRFIDRecordLookup
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred attempting to look up RFID record for run number ""{0}"".", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -615,23 +615,23 @@ Public Class CWSRFIDRecordLookup
         Dim bRet As Boolean = False
         Items = New List(Of CWSRFIDRecord)
 
-        Dim SqlCommand As String
+        Dim sql As String
 
         ' R1RN11 LIKE (@runnumber + '%') is a prefix match. A RunNumber of "00123" returns
         ' every row whose run number begins with "00123". Any % or _ in RunNumber acts as a
         ' LIKE wildcard.
-        SqlCommand = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE (R1RN11 LIKE (@runnumber + '%' ))  OR (CONVERT([bigint], [R1RN11]) LIKE CONVERT([bigint], @runnumberreal)) OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @composite1)) OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @composite2));", TableName)
+        sql = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE (R1RN11 LIKE (@runnumber + '%' ))  OR (CONVERT([bigint], [R1RN11]) LIKE CONVERT([bigint], @runnumberreal)) OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @composite1)) OR (CONVERT([bigint], [R1RN11]) = CONVERT([bigint], @composite2));", TableName)
 
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Using cmd As IDbCommand = con.CreateCommand
-                cmd.CommandText = SqlCommand
+                cmd.CommandText = sql
 
                 If TypeOf con Is SqlClient.SqlConnection Then
                     cmd.Parameters.Add(RenleTro.Data.SqlConnectionManager.AsSqlParameter("@runnumber", RunNumber, 11, False))
@@ -694,7 +694,7 @@ Public Class CWSRFIDRecordLookup
 
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred in GetMultipleCWSRFIDRecordSql: {0} ", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -712,12 +712,12 @@ Public Class CWSRFIDRecordLookup
 
         sql = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE [R1MR11] = @r1mr11 OR (CONVERT([bigint], [R1MR11]) = CONVERT([bigint], @r1mr11r2));", TableName)
 
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Using cmd As IDbCommand = con.CreateCommand
@@ -772,7 +772,7 @@ Public Class CWSRFIDRecordLookup
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred attempting to look up RFID record for master run number ""{0}"".", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -788,12 +788,12 @@ Public Class CWSRFIDRecordLookup
         ' the run number queries. In the cache schema R1BTPN is nchar(15).
         sql = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE [R1BTPN] = @r1btpn" _
          , TableName)
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Using cmd As IDbCommand = con.CreateCommand
@@ -845,7 +845,7 @@ Public Class CWSRFIDRecordLookup
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred attempting to look up RFID record for manufacturing number ""{0}"".", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -864,12 +864,12 @@ Public Class CWSRFIDRecordLookup
         sql = String.Format("SELECT [R1WH],[R1RN11],[R1MR11],[R1SEQ#],[R1RES#],[R1ONLL],[R1ONHL],[R1CUST],[R1COMP],[R1MODL],[R1BTPN],[R1QTY],[R1PNWD],[R1PNLN],[R1PNWA],[R1PNLA],[R1DRWD],[R1DRLN],[R1JOB],[R1CRDT],[R1CRTM],[R1PRCD],[R1PRDP],[R1UCDP],[R1UCEL],[LoadTimestamp] FROM {0} WHERE [R1XRN] = @r1xrn OR (CONVERT([bigint], [R1XRN]) = CONVERT([bigint], @r1xrnr2))" _
             , TableName)
 
-        Dim Existing As Boolean = False
+        Dim CloseConnection As Boolean = False
 
         Try
             If con.State = ConnectionState.Closed Then
                 con.Open()
-                Existing = True
+                CloseConnection = True
             End If
 
             Using cmd As IDbCommand = con.CreateCommand
@@ -924,7 +924,7 @@ Public Class CWSRFIDRecordLookup
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Exception, "An error occurred attempting to look up RFID record for crossreference number ""{0}"".", ex)
         Finally
-            If Existing Then
+            If CloseConnection Then
                 con.Close()
             End If
         End Try
@@ -1056,8 +1056,8 @@ Public Class CWSRFIDRecordLookup
 
             ' The folder is created first so the database file has a directory to be written
             ' into.
-            Dim snshotEng As New System.Data.SqlServerCe.SqlCeEngine(sConnString)
-            snshotEng.CreateDatabase()
+            Dim ceEngine As New System.Data.SqlServerCe.SqlCeEngine(sConnString)
+            ceEngine.CreateDatabase()
 
             Dim cn As New System.Data.SqlServerCe.SqlCeConnection(sConnString)
             cn.Open()

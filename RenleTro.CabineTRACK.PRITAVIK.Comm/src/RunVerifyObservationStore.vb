@@ -16,7 +16,7 @@ Public Class RunVerifyObservationStore
     Private Const OBSV_STORE_DB_NAME_PRITAVIK As String = "RunVerifyObservationStorePRITAVIK.sdf"
 
     Private Const DB_VERSION As String = "1.0"
-    Private Const DB_NAME As String = "DBRVOSCWSVersion"
+    Private Const DB_VERSION_FILE_NAME As String = "DBRVOSCWSVersion"
 
     ''' <summary>
     ''' IdentKey is assigned by the database and is the key used to delete a record after
@@ -82,7 +82,7 @@ Public Class RunVerifyObservationStore
     Public Sub New(ByVal StoragePath As String)
         mFacilityId = My.Resources.FACILITY_ID_DEFAULT
         mDbPath = Path.Combine(StoragePath, OBSV_STORE_DB_NAME_PRITAVIK)
-        mDbVersionFilePath = Path.Combine(StoragePath, DB_NAME)
+        mDbVersionFilePath = Path.Combine(StoragePath, DB_VERSION_FILE_NAME)
         mConnectionString = "Data Source=" & mDbPath
         mDBManager = New DBManager
         mObservationsAvailable = New ManualResetEvent(False)
@@ -134,7 +134,7 @@ Public Class RunVerifyObservationStore
         ' This will create a blank database if it does not
         ' already exist
         If (Not mDBManager.DatabaseExists(mDbPath)) Then
-            mDBManager.CreateDatabase2(mDbPath, mConnectionString)
+            mDBManager.CreateDatabase(mDbPath, mConnectionString)
         End If
         mDBManager.OpenDatabase(mConnectionString)
         If mDBManager.IsOpen Then
@@ -402,7 +402,7 @@ Public Class RunVerifyObservationStore
         ''' <param name="DatabasePath"></param>
         ''' <param name="ConnectionString"></param>
         ''' <returns></returns>
-        Public Function CreateDatabase2(DatabasePath As String, ConnectionString As String) As Boolean
+        Public Function CreateDatabase(DatabasePath As String, ConnectionString As String) As Boolean
 
             Try
                 Dim dbDirectory As String = Path.GetDirectoryName(DatabasePath)
@@ -418,10 +418,10 @@ Public Class RunVerifyObservationStore
                 End Using
 
                 ' Initialize the tables and indices used by the app
-                Using mConnection As New SqlCeConnection(ConnectionString)
-                    mConnection.Open()
-                    CreateDatabaseTables(mConnection)
-                    mConnection.Close()
+                Using connection As New SqlCeConnection(ConnectionString)
+                    connection.Open()
+                    CreateDatabaseTables(connection)
+                    connection.Close()
                 End Using
 
                 Return True

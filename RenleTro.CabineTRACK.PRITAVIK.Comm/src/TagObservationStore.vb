@@ -67,7 +67,7 @@ Public Class TagObservationStore
     ' Version recorded for a database found without a version file, and the backup file of an
     ' outdated database ({0} = its version), beside the version file.
     Private Const DbVersMin As String = "1.0"
-    Private Const _CurrentRunStoreDir As String = "CurrentRunStore.{0}.sdf"
+    Private Const _CurrentRunStoreFile As String = "CurrentRunStore.{0}.sdf"
     ' Name column of the INFORMATION_SCHEMA.TABLES listing; column list of one table ({0} = its name as a literal).
     Private Const _NameCol As String = "TABLE_NAME"
     Private Const _SQL_ColName_Fmt As String = "SELECT COLUMN_NAME FROM INFORMATION_SCHEMA.COLUMNS WHERE TABLE_NAME = {0}"
@@ -129,7 +129,7 @@ Public Class TagObservationStore
     Private m_DBFilename As String ' fully qualified pathname to database file
     Private m_DBVersFilename As String ' fully qualified pathname to the dbversion file
     Private m_CeConnStr As String  ' required by SQL Ce ADO
-    Private m_CorruptDBsaved As Boolean = False
+    Private m_TableChecked As Boolean = False
     Private m_DBManager As New DBManager
     ''' <summary>
     ''' Signalled whenever the cached count is above zero, so waiters stay released until the
@@ -218,7 +218,7 @@ Public Class TagObservationStore
         ValidateDBVersion()
 
         If Not m_DBManager.DatabaseFileExists(m_DBFilename) Then
-            m_DBManager.CreateDatabase3(m_DBFilename, m_CeConnStr)
+            m_DBManager.CreateDatabase(m_DBFilename, m_CeConnStr)
         End If
 
         m_DBManager.OpenDatabase(m_CeConnStr)
@@ -226,8 +226,8 @@ Public Class TagObservationStore
         If m_DBManager.IsOpen Then
             ' The table check is skipped once it has returned True. Close clears the flag, so
             ' the next Open checks again.
-            If Not m_CorruptDBsaved Then
-                m_CorruptDBsaved = m_DBManager.EnsureTableExists()
+            If Not m_TableChecked Then
+                m_TableChecked = m_DBManager.EnsureTableExists()
             End If
             TagObsCount = m_DBManager.GetObservationCount
         Else
@@ -242,7 +242,7 @@ Public Class TagObservationStore
 
         m_DBManager.CloseDatabase()
         ' Clearing this makes the next Open repeat the table check.
-        m_CorruptDBsaved = False
+        m_TableChecked = False
 
     End Sub
 
@@ -279,7 +279,7 @@ Public Class TagObservationStore
                 oldver, PRITAVIK_DB_VERS)
 
             ' Backup the DB which can be used as CurrentRunStore db
-            Dim destpath As String = IO.Path.Combine(IO.Path.GetDirectoryName(m_DBVersFilename), String.Format(_CurrentRunStoreDir, oldver))
+            Dim destpath As String = IO.Path.Combine(IO.Path.GetDirectoryName(m_DBVersFilename), String.Format(_CurrentRunStoreFile, oldver))
             ' The backup is overwritten if it already exists. If the copy throws, the delete
             ' and the version write below are skipped, and the next Open tries the upgrade
             ' again.
@@ -461,7 +461,7 @@ Public Class TagObservationStore
 
         End Function
 
-        Public Function CreateDatabase3(ByVal DBFilename As String, ByVal CeConnStr As String) As Boolean
+        Public Function CreateDatabase(ByVal DBFilename As String, ByVal CeConnStr As String) As Boolean
 
             Try
                 ' Make sure shell directory exists

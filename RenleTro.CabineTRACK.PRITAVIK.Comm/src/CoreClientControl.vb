@@ -63,7 +63,7 @@ Public Class CoreClientControl
   Public Event RunVerifyObservationSent As TagObservationSentDelegate
   Public Event RunVerifyObservationStored As TagObservationStoredDelegate
 
-  Private Const MAXWAIT_RECONNECTION = 1000          'In milliseconds
+  Private Const QUEUE_CAPACITY = 1000
   Private Const MAXWAIT_SEND_OBSERVATION = 15000      'In milliseconds
   Private Const MAXWAIT_COREDOWN = 5000
   Private Const MAXWAIT_INVALID_CREDENTIALS = 60000
@@ -112,7 +112,7 @@ Public Class CoreClientControl
   Private RunVerOut As BlockingQueue(Of RunVerification)
 
   Private mTagObservationStore As TagObservationStore
-  Private mRunVerTagObservationStore As RunVerifyObservationStore
+  Private mRunVerifyObservationStore As RunVerifyObservationStore
   Private mPRITAVIKRfidRecordLookupManager As CWSRFIDRecordLookup
 
   Protected mConsecutiveFailedAttempts As Integer
@@ -141,8 +141,8 @@ Public Class CoreClientControl
   Private Sub InitComponents(ByVal OrmDBConnectString As String,
                              ByVal OrmProviderName As String)
     'Create BlockingQueues
-    TagObservationsIn = New BlockingQueue(Of TagObservation)(MAXWAIT_RECONNECTION)
-    RunVerOut = New BlockingQueue(Of RunVerification)(MAXWAIT_RECONNECTION)
+    TagObservationsIn = New BlockingQueue(Of TagObservation)(QUEUE_CAPACITY)
+    RunVerOut = New BlockingQueue(Of RunVerification)(QUEUE_CAPACITY)
 
     'Create TagObservationStore database working dir
     mStoragePath = Path.GetFullPath(Path.Combine(GetCommonAppDataPath(), "PRITAVIK_Comm"))
@@ -152,7 +152,7 @@ Public Class CoreClientControl
 
     ' Both stores share the PRITAVIK_Comm folder, so the directory must exist before they are created.
     mTagObservationStore = New TagObservationStore(mStoragePath)
-    mRunVerTagObservationStore = New RunVerifyObservationStore(mStoragePath)
+    mRunVerifyObservationStore = New RunVerifyObservationStore(mStoragePath)
 
     'Create the PRITAVIK RFID Record Lookup Manager
     If OrmDBConnectString IsNot Nothing Then
@@ -200,7 +200,7 @@ Public Class CoreClientControl
 
   Public ReadOnly Property RunVerifyObservationCount() As Integer
     Get
-      Return mRunVerTagObservationStore.ObservationCount
+      Return mRunVerifyObservationStore.ObservationCount
     End Get
   End Property
 
@@ -330,7 +330,7 @@ Public Class CoreClientControl
     LastUseDateTime = DateTime.Now.Subtract(New TimeSpan(0, 0, 10))
     'Init and open the store
     mTagObservationStore.Open()
-    mRunVerTagObservationStore.Open()
+    mRunVerifyObservationStore.Open()
 
     'Create an array of WaitHandles
     ObservationCountSent = 0
@@ -462,18 +462,18 @@ Public Class CoreClientControl
               End While
             End If
 
-            If Not (mRunVerTagObservationStore.IsEmpty) Then
+            If Not (mRunVerifyObservationStore.IsEmpty) Then
               'Send the old runverification record
               Me.Dequeue_RunVerOut(25)
               Dim ObsIndex As Integer = 0
               Dim ObsRecord As RunVerification = Nothing
               Dim i = 0
-              While Not mRunVerTagObservationStore.IsEmpty AndAlso i <= 25
+              While Not mRunVerifyObservationStore.IsEmpty AndAlso i <= 25
                 i += 1
-                If mRunVerTagObservationStore.GetOldest(ObsIndex, ObsRecord) Then
+                If mRunVerifyObservationStore.GetOldest(ObsIndex, ObsRecord) Then
                   If Not mCoreClient.SendRunVerification(ObsRecord).IsError Then
-                    mRunVerTagObservationStore.DeleteObservation(ObsIndex)
-                    RaiseEvent RunVerifyObservationSent(Me, mRunVerTagObservationStore.ObservationCount)
+                    mRunVerifyObservationStore.DeleteObservation(ObsIndex)
+                    RaiseEvent RunVerifyObservationSent(Me, mRunVerifyObservationStore.ObservationCount)
                   End If
                 End If
               End While
@@ -483,7 +483,7 @@ Public Class CoreClientControl
                 i += 1
                 If Not mCoreClient.SendRunVerification(RunVerOut.Peek).IsError Then
                   RunVerOut.Dequeue()
-                  RaiseEvent RunVerifyObservationSent(Me, mRunVerTagObservationStore.ObservationCount)
+                  RaiseEvent RunVerifyObservationSent(Me, mRunVerifyObservationStore.ObservationCount)
                 End If
               End While
             End If
@@ -587,8 +587,8 @@ Public Class CoreClientControl
     Dim counter = 0
     While (Not Me.RunVerOut.IsEmpty) AndAlso (counter <= MaxItem)
       counter += 1
-      mRunVerTagObservationStore.Append(Me.RunVerOut.Dequeue)
-      RaiseEvent RunVerifyObservationStored(Me, mRunVerTagObservationStore.ObservationCount)
+      mRunVerifyObservationStore.Append(Me.RunVerOut.Dequeue)
+      RaiseEvent RunVerifyObservationStored(Me, mRunVerifyObservationStore.ObservationCount)
     End While
     Return counter
   End Function
@@ -599,12 +599,12 @@ Public Class CoreClientControl
   ''' </summary>
   Private Function Login() As Boolean
     Dim Result As Boolean
-    Dim mLastStationStatus As ErrorCode
+    Dim PreviousErrorCode As ErrorCode
 
     Result = False
 
     Try
-      mLastStationStatus = AuthResponse.ErrCode
+      PreviousErrorCode = AuthResponse.ErrCode
       SyncLock AuthResponse
         AuthResponse = Me.mCoreClient.StationLogOn()
         Result = True

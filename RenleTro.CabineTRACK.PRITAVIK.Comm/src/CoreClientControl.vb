@@ -515,7 +515,7 @@ Public Class CoreClientControl
 
           Select Case System.Threading.WaitHandle.WaitAny(WaitHandles, TimeOutPeriod, False)
             ' 258 is the value WaitAny returns when it times out.
-            Case 258 'WaitHandle.WaitTimeout
+            Case System.Threading.WaitHandle.WaitTimeout
               If IsConnected Then
                 SetNewStationStatus()
               End If

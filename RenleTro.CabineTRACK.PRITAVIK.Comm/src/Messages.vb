@@ -54,10 +54,8 @@ Public MustInherit Class HostMessage
         ' several types becomes the earlier one. Any failure, including the cast, moves on to the
         ' next type; no match returns Nothing.
         For Each theType In ConcreteMessageTypes
-            Dim result As Object
             Try
-                result = Utility.XmlHelper.XmlDeserialize(XmlText, theType)
-                Return DirectCast(result, HostMessage)
+                Return DirectCast(Utility.XmlHelper.XmlDeserialize(XmlText, theType), HostMessage)
             Catch
                 Continue For
             End Try

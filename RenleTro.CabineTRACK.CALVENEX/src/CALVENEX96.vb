@@ -22,8 +22,8 @@ Partial Public Class CALVENEX96
 
 #Region "Validation Regex Patterns"
 
-    Private Const r_generic as string = "[0-2]"
-    Private Const r_gen1a As String = "[0-7]"
+    Private Const UriRegexPattern_FilterValue as string = "[0-2]"
+    Private Const UriRegexPattern_ProcCode As String = "[0-7]"
     Public Const RegexPattern_ItemNumber As String = "[WXTP][0-9]{7,12}"
     Public Const RegexPattern_MfgCode As String = "([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])"
     Public Const RegexPattern_PlantCode As String = "([1-9]|[1-2][0-9]|3[0-1])"
@@ -31,10 +31,10 @@ Partial Public Class CALVENEX96
     Public Const RegexPattern_ShiftDate As String = "(200[8-9]|20[1-2][0-9]|203[0-1])-(0?[1-9]|1[0-2])-(0?[1-9]|[1-2][0-9]|3[0-1])"
     Public Const RegexPattern_Shift As String = "[1-3]"
     Public Const RegexPattern_SerialNumber As String = "([1-9]|[1-9][0-9]|[1-9][0-9][0-9]|[1-9][0-9][0-9][0-9]|1[0-5][0-9][0-9][0-9]|16[0-2][0-9][0-9]|163[0-7][0-9]|1638[0-3])"
-    Public Const UriRegexPatternTagBody As String = r_generic & "\." & _
-                                                    r_gen1a & "\." & _
+    Public Const UriRegexPatternTagBody As String = UriRegexPattern_FilterValue & "\." & _
+                                                    UriRegexPattern_ProcCode & "\." & _
                                                     RegexPattern_ItemNumber & "\." & _
-                                                    r_gen1a & "\." & _
+                                                    UriRegexPattern_ProcCode & "\." & _
                                                     RegexPattern_MfgCode & "\." & _
                                                     RegexPattern_PlantCode & "\." & _
                                                     RegexPattern_StationId & "\." & _
@@ -85,9 +85,9 @@ Partial Public Class CALVENEX96
         Get
             ' The AFI held by the base class is turned back into a filter value and checked to
             ' be 0 to 2 on every read.
-            Dim AFI As FilterValues = AFIToFilterValue(MyBase.AFI)
-            ValidateFilterValue(AFI)
-            Return AFI
+            Dim filter As FilterValues = AFIToFilterValue(MyBase.AFI)
+            ValidateFilterValue(filter)
+            Return filter
         End Get
         Set(value As FilterValues)
             ValidateFilterValue(value)
@@ -406,13 +406,13 @@ Partial Public Class CALVENEX96
             Dim inum As String = tagFields(2)
             Dim pcCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
             Dim mfr As Byte = CByte(tagFields(4))
-            Dim pc2 As Byte = CByte(tagFields(5))
+            Dim plant As Byte = CByte(tagFields(5))
             Dim sid As Byte = CType(CByte(tagFields(6)), Byte)
             Dim sdate As String = tagFields(7)
             Dim shift As Byte = CByte(tagFields(8))
             Dim sern As UInt16 = CUShort(tagFields(9))
             Try
-                Dim calvenex96 As New CALVENEX96(fv, pc, inum, pcCheck, mfr, pc2, sid, sdate, shift, sern)
+                Dim calvenex96 As New CALVENEX96(fv, pc, inum, pcCheck, mfr, plant, sid, sdate, shift, sern)
                 Return calvenex96
             Catch ex As Exception
                 Throw ex
@@ -537,17 +537,17 @@ Partial Public Class CALVENEX96
         End If
         Dim alphaCode As Char = ItemNumber.Chars(0)
         Dim itemNum As String
-        Dim itemNum5bit As Byte = 3  '2-bit value to prepend on original ItemNumber absent alpha-character.  Default is 3 for error-state/unknown
+        Dim itemNum2bit As Byte = 3  '2-bit value to prepend on original ItemNumber absent alpha-character.  Default is 3 for error-state/unknown
 
         Select Case alphaCode
             Case "P"c
-                itemNum5bit = 3
+                itemNum2bit = 3
             Case "W"c
-                itemNum5bit = 0
+                itemNum2bit = 0
             Case "X"c
-                itemNum5bit = 1
+                itemNum2bit = 1
             Case "T"c
-                itemNum5bit = 2
+                itemNum2bit = 2
             Case Else
                 Throw New EPCFieldInvalidException("CALVENEX-96", "Item Number", ItemNumber, "Item Number string does not begin with valid alpha character.")
         End Select
@@ -577,7 +577,7 @@ Partial Public Class CALVENEX96
         ' The alpha code goes in bits 40 and 41, above the 40-bit number, giving the 42-bit
         ' value stored at EPC bits 92 to 51. Example: "X" with 912345678 gives (1 << 40) Or
         ' 912345678.
-        sf = CULng(itemNum5bit) << 40
+        sf = CULng(itemNum2bit) << 40
         encodedItemNumber = sf Or itemNum40bit
         Return encodedItemNumber
     End Function

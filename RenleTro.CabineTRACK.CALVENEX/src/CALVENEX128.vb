@@ -1166,11 +1166,11 @@ Partial Public Class CALVENEX128
 
         Else
 
-            Dim Filter As Byte = Functions.GetAFIFromPC(Gen2PC)
+            Dim AFI As Byte = Functions.GetAFIFromPC(Gen2PC)
 
             Try
 
-                CALVENEX128.AFIToFilterValue(Filter)
+                CALVENEX128.AFIToFilterValue(AFI)
 
             Catch ex As Exception
 

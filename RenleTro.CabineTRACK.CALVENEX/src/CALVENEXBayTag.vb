@@ -539,13 +539,13 @@ Public Class CALVENEXBayTag
             Dim warehouseRef As String = fields(2)
             Dim aisleRef As String = fields(3)
             ' Holds the bay number, the fifth field of the body.
-            Dim section As Byte = CByte(fields(4))
+            Dim bay As Byte = CByte(fields(4))
             Dim shelf As Byte = CByte(fields(5))
             Dim slot As UInt16 = CUShort(fields(6))
             Dim antennaConfig As UInt16 = CUShort(fields(7))
 
             Try
-                Return New CALVENEXBayTag(warehouseRef, aisleRef, section, shelf, slot, antennaConfig)
+                Return New CALVENEXBayTag(warehouseRef, aisleRef, bay, shelf, slot, antennaConfig)
             Catch ex As Exception
                 Throw ex
             End Try

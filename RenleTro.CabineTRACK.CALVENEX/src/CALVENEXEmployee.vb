@@ -351,8 +351,8 @@ Dim UriParts() As String = Uri.Split(":"c)
 ' Splitting the long form on ':' gives urn, mellelio, tag, calvenex-employee and the
 ' body, so the body is at index 4. The regex admits no ':' or '.' inside the badge
 ' ID.
-Dim UriHeader As String = UriParts(4)
-Dim Components() As String = UriHeader.Split("."c)
+Dim UriBody As String = UriParts(4)
+Dim Components() As String = UriBody.Split("."c)
             Dim Header As Byte = CByte(Components(0))
             Dim SubHeader As Byte = CByte(Components(1))
             Dim BadgeID As String = Components(2)

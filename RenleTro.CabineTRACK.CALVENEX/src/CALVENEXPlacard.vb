@@ -84,7 +84,7 @@ Public Class CALVENEXPlacard
     ''' <summary>
     ''' The separator between the PC hex and the EPC hex in the text handed to EPCEncodingFactory.TryParseHex.
     ''' </summary>
-    Private Const HeaderBody As String = "-"
+    Private Const PCHexSeparator As String = "-"
 
 
 #Region " Header Field Ranges "
@@ -440,9 +440,9 @@ Public Class CALVENEXPlacard
     Public Shared Function TryConvertTagDataToEPCEncoding(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As EPCEncoding
         ' Any exception while building the hex string or parsing it becomes a Nothing result.
         Try
-            ' The hex string is the PC as four digits, then HeaderBody, then each EPC word as
+            ' The hex string is the PC as four digits, then PCHexSeparator, then each EPC word as
             ' four digits with no separator. For example, PC &H3107 gives "3107".
-            Dim TagHex As String = Gen2PC.ToString("X4") & HeaderBody & ArrayEx.AsString(EPCData, "X4", "")
+            Dim TagHex As String = Gen2PC.ToString("X4") & PCHexSeparator & ArrayEx.AsString(EPCData, "X4", "")
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseHex(TagHex, o)
             Return o
@@ -508,10 +508,10 @@ Public Class CALVENEXPlacard
         Dim TempTag As CALVENEXPlacard
         ' Splitting "urn:mellelio:tag:calvenex-placard:1.0.RED" on ':' gives urn, mellelio, tag,
         ' calvenex-placard and the body "1.0.RED" at index 4.
-        Const ClassListIdx As Integer = 4
+        Const BodyIdx As Integer = 4
         If m.Success Then
             Dim Parts() As String = Uri.Split(":"c)
-            Dim Body As String = Parts(ClassListIdx)
+            Dim Body As String = Parts(BodyIdx)
             Dim TypeParts() As String = Body.Split("."c)
             ' The pattern allows only "1" here and "0" for the sub-header, the same values the
             ' constructor writes, so these are not passed on.

@@ -839,7 +839,7 @@ Partial Public Class CALVENEX128
         ' holding the 128 EPC bits.
         If Data Is Nothing Then Return Nothing
         If Data.Length <> 9 Then Return Nothing
-        Dim oPC As UShort = CType(Data(0), UShort)
+        Dim oPC As UShort = Data(0)
         Dim oEPCData() As UShort = Data.GetSubset(1, 8)
         Return TryConvertTagDataToCALVENEX128(oPC, oEPCData)
 
@@ -1444,11 +1444,11 @@ Partial Public Class CALVENEX128
     Protected Overloads Shared Function DecodeShiftDate(ByVal EncodedShiftDate As UShort) As DateTime
 
         ' The field is 14 bits, so the year offset is at most 31.
-        Dim oYearValue As Integer = CType((EncodedShiftDate >> 9), UShort)
+        Dim oYearValue As Integer = EncodedShiftDate >> 9
         Dim oFullYear As Integer = 2000 + oYearValue
 
         ' The low 9 bits hold the day of year, counted from 1, so day 1 is 1 January.
-        Dim oDayOfYearValue As Integer = CType(EncodedShiftDate And &B111111111, Integer)
+        Dim oDayOfYearValue As Integer = EncodedShiftDate And &B111111111
 
         ' Day 366 is valid only in leap years such as 2012. Larger day values are always
         ' rejected.

@@ -304,7 +304,7 @@ Partial Public Class CALVENEX96
     Public Shared Shadows Function Compare(v1 As MelleLioTag, v2 As MelleLioTag) As Integer
         ' Both sides are compared as EPC memory. An object that is not a MelleLioTag reaches
         ' the comparison as Nothing.
-        Return EPCMemory.Compare(TryCast(v1, EPCMemory), TryCast(v2, EPCMemory))
+        Return EPCMemory.Compare(v1, v2)
     End Function
     Public Overrides Function ToString() As String Implements IAWCTag.ToString
         Return MyBase.ToString
@@ -407,7 +407,7 @@ Partial Public Class CALVENEX96
             Dim pcCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
             Dim mfr As Byte = CByte(tagFields(4))
             Dim plant As Byte = CByte(tagFields(5))
-            Dim sid As Byte = CType(CByte(tagFields(6)), Byte)
+            Dim sid As Byte = CByte(tagFields(6))
             Dim sdate As String = tagFields(7)
             Dim shift As Byte = CByte(tagFields(8))
             Dim sern As UInt16 = CUShort(tagFields(9))

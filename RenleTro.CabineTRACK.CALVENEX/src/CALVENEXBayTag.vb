@@ -236,7 +236,7 @@ Public Class CALVENEXBayTag
             Return CByte(Me.GetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL, CType(value, UInt64))
+            Me.SetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL, value)
         End Set
     End Property
 
@@ -256,7 +256,7 @@ Public Class CALVENEXBayTag
             Return CByte(Me.GetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL, CType(value, UInt64))
+            Me.SetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL, value)
         End Set
     End Property
 
@@ -265,7 +265,7 @@ Public Class CALVENEXBayTag
             Return CUShort(Me.GetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL, CType(value, UInt64))
+            Me.SetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL, value)
         End Set
     End Property
 
@@ -274,7 +274,7 @@ Public Class CALVENEXBayTag
             Return CUShort(Me.GetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL, CType(value, UInt64))
+            Me.SetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL, value)
         End Set
     End Property
 

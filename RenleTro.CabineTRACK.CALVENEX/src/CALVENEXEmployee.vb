@@ -194,7 +194,7 @@ End Function
 Public Shared Shadows Function Compare(ByVal v1 As MelleLio.MelleLioTag, ByVal v2 As MelleLio.MelleLioTag) As Integer
 ' Accepts any MelleLioTag, not just employee tags. The comparison is done on the EPC
 ' memory.
-Return EPCMemory.Compare(DirectCast(v1, EPCMemory), DirectCast(v2, EPCMemory))
+Return EPCMemory.Compare(v1, v2)
 End Function
 
 ''' <summary>

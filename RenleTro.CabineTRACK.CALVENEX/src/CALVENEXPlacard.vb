@@ -461,7 +461,7 @@ Public Class CALVENEXPlacard
         Try
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseHex(TagHex, o)
-            Return DirectCast(o, EPCEncoding)
+            Return o
         Catch ex As Exception
             Return Nothing
         End Try
@@ -477,7 +477,7 @@ Public Class CALVENEXPlacard
         Try
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseRawUri(RawURI, o)
-            Return DirectCast(o, EPCEncoding)
+            Return o
         Catch ex As Exception
             Return Nothing
         End Try

@@ -139,7 +139,7 @@ Namespace MelleLio
             Dim EPCData(NumWords - 1) As UShort
 
             'Set the header, sub-header, and initialize class id value.
-            EPCData(0) = CUShort(CUShort(Header) << 8US Or CUShort(SubHeader))
+            EPCData(0) = CUShort(Header) << 8US Or CUShort(SubHeader)
 
             Return EPCData
         End Function

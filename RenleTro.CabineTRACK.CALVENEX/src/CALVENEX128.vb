@@ -1038,8 +1038,7 @@ Partial Public Class CALVENEX128
             ' Constructor failures, such as an item number that fails EncodeItemNumber,
             ' propagate to the caller. TryParseTagEncodingURI turns them into False.
             Try
-                Dim RetTag As New CALVENEX128(oFilterValue, oProcCode, oItemNumber, oProcCodeCheck, oMfgCode, oPlantCode, oStationId, oShiftDate, oShift, oSerialNumber)
-                Return RetTag
+                Return New CALVENEX128(oFilterValue, oProcCode, oItemNumber, oProcCodeCheck, oMfgCode, oPlantCode, oStationId, oShiftDate, oShift, oSerialNumber)
             Catch ex As Exception
                 Throw ex
             End Try

@@ -198,14 +198,12 @@ Partial Public Class CALVENEX96
         Get
             ' Within the shift date range this is 8 to 31, the same offset stored in the date
             ' field.
-            Dim y As Integer = ShiftDate.Year - 2000
-            Return CByte(y)
+            Return CByte(ShiftDate.Year - 2000)
         End Get
     End Property
     Public ReadOnly Property DayOfYear As UInt16
         Get
-            Dim d As Integer = ShiftDate.DayOfYear
-            Return CUShort(d)
+            Return CUShort(ShiftDate.DayOfYear)
         End Get
     End Property
     ''' <summary>
@@ -412,8 +410,7 @@ Partial Public Class CALVENEX96
             Dim shift As Byte = CByte(tagFields(8))
             Dim sern As UInt16 = CUShort(tagFields(9))
             Try
-                Dim calvenex96 As New CALVENEX96(fv, pc, inum, pcCheck, mfr, plant, sid, sdate, shift, sern)
-                Return calvenex96
+                Return New CALVENEX96(fv, pc, inum, pcCheck, mfr, plant, sid, sdate, shift, sern)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -571,15 +568,11 @@ Partial Public Class CALVENEX96
         If (itemNum40bit < MinItemNumericValue) OrElse (itemNum40bit > MaxItemNumericValue) Then
             Throw New EPCFieldOutOfRangeException("CALVENEX-96", "Item Number", ItemNumber, MinItemNumericValue, MaxItemNumericValue)
         End If
-        Dim encodedItemNumber As ULong
-        Dim sf As ULong
 
         ' The alpha code goes in bits 40 and 41, above the 40-bit number, giving the 42-bit
         ' value stored at EPC bits 92 to 51. Example: "X" with 912345678 gives (1 << 40) Or
         ' 912345678.
-        sf = CULng(itemNum2bit) << 40
-        encodedItemNumber = sf Or itemNum40bit
-        Return encodedItemNumber
+        Return (CULng(itemNum2bit) << 40) Or itemNum40bit
     End Function
     Protected Shared Function DecodeItemNumber(EncodedItemNumber As ULong) As String
         Dim AlphaChar As Char

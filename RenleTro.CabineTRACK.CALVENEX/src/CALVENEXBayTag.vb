@@ -374,15 +374,13 @@ Public Class CALVENEXBayTag
     ''' <returns>CALVENEXBayTag or null if byte array is not convertible without any loss of information</returns>
     Public Shared Function TryConvertTagDataToCALVENEXBayTag(ByVal Data As UInt16()) As CALVENEXBayTag
         ' Expects the PC word followed by six EPC words.
-        Dim ByArrayLen As Integer
 
         ' Check for valid conversion arguments
         If (Data Is Nothing) Then Return Nothing
-        ByArrayLen = Data.Length
         ' Check for valid actual parameters length
         ' Extract Gen2PC and EPCData encodings from Data byte array
         ' Check for valid actual parameter length
-        If (ByArrayLen <> 6 + 1) Then Return Nothing
+        If (Data.Length <> 6 + 1) Then Return Nothing
         ' Attempt conversion frpm Gen2PC and EPCData encodings
         Return TryConvertTagDataToCALVENEXBayTag(Data(0), ArrayEx.GetSubset(Data, 1, 6))
     End Function
@@ -398,16 +396,13 @@ Public Class CALVENEXBayTag
     ''' Object EPCData may contain fewer than the maximum required UInt16's. Pad the EPCData with 0x0000.
     ''' </remarks>
     Public Shared Function TryConvertTagDataToCALVENEXBayTag(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16()) As CALVENEXBayTag
-        Dim ByArrayLen As Integer
-
         ' Check for valid conversion arguments
         If (EPCData Is Nothing) Then Return Nothing
         ' Check for valid actual parameters length
         '  96's Gen2PC, EPCData and Reserved portion encodings from Data byte array
         ' Check for valid actual parameter length
-        ByArrayLen = EPCData.Length
         ' Exactly six words (6 × 16 = 96 bits). Any other length gives Nothing.
-        If (ByArrayLen <> 6) Then Return Nothing
+        If (EPCData.Length <> 6) Then Return Nothing
         ' TryCast gives Nothing when the registered factories parse the data as a different tag
         ' type, even if that tag is valid.
         Return TryCast(TryConvertTagDataToEPCEncoding(Gen2PC, EPCData), CALVENEXBayTag)

@@ -294,8 +294,7 @@ Public Class CALVENEXPlacard
     Public Overrides Function GetEncodingString() As String
         ' Header and SubHeader are read from word 0 of tag memory, so the URI shows whatever
         ' the tag holds there. Reading ColorCode may throw EPCFieldInvalidException.
-        Dim Uri As String = String.Format(UriTagBodyStringFormat, Header, SubHeader, ColorCode)
-        Return Uri
+        Return String.Format(UriTagBodyStringFormat, Header, SubHeader, ColorCode)
     End Function
 
     Protected Overrides ReadOnly Property _EncodingScheme() As String

@@ -212,10 +212,10 @@ Partial Public Class CALVENEX96
     Public Property Shift As Byte Implements IAWCTag.Shift
         Get
             ' Shift is a 2-bit field, so a stored 0 falls outside the range 1 to 3.
-            Return CByte(GetEPCField("Shift", 15, 14, 1, 3))
+            Return CByte(GetEPCField("Shift", 15, 14, MinShift, MaxShift))
         End Get
         Set(value As Byte)
-            SetEPCField("Shift", 15, 14, 1, 3, value)
+            SetEPCField("Shift", 15, 14, MinShift, MaxShift, value)
         End Set
     End Property
     Public Property SerialNumber As UInt16 Implements IAWCTag.SerialNumber
@@ -325,7 +325,7 @@ Partial Public Class CALVENEX96
         If bIsValid Then bIsValid = IsEPCFieldInRange("Plant Code", 39, 35, MinPlantCode, MaxPlantCode)
         If bIsValid Then bIsValid = IsEPCFieldInRange("Station Id", 34, 30, MinStationId, MaxStationId)
         If bIsValid Then bIsValid = IsShiftDateValid(CUShort(GetEPCField("Shift Date", 29, 16)))
-        If bIsValid Then bIsValid = IsEPCFieldInRange("Shift", 15, 14, 1, 3)
+        If bIsValid Then bIsValid = IsEPCFieldInRange("Shift", 15, 14, MinShift, MaxShift)
         If bIsValid Then bIsValid = IsEPCFieldInRange("Serial Number", 13, 0, MinSerialNumber, MaxSerialNumber)
 
         Return bIsValid
@@ -388,7 +388,7 @@ Partial Public Class CALVENEX96
         ' The short form "calvenex-96:..." is turned into the full URN so one pattern handles
         ' both.
         If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
-            Uri = "urn:mellelio:tag:" & Uri
+            Uri = UriMelleLioTagTypePrefix & Uri
         End If
         ' The pattern is anchored, so nothing may stand before or after the URI.
         Dim calvenex96rx As Regex = New Regex(UriRegexPatternTag)

@@ -233,10 +233,10 @@ Public Class CALVENEXBayTag
 
     Public Property Bay() As Byte
         Get
-            Return CByte(Me.GetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL))
+            Return CByte(Me.GetEPCField("Bay", &H37L, &H31L, MinBay, MaxBay))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL, value)
+            Me.SetEPCField("Bay", &H37L, &H31L, MinBay, MaxBay, value)
         End Set
     End Property
 
@@ -253,28 +253,28 @@ Public Class CALVENEXBayTag
 
     Public Property Shelf() As Byte
         Get
-            Return CByte(Me.GetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL))
+            Return CByte(Me.GetEPCField("Shelf", &H30L, &H2AL, MinShelf, MaxShelf))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL, value)
+            Me.SetEPCField("Shelf", &H30L, &H2AL, MinShelf, MaxShelf, value)
         End Set
     End Property
 
     Public Property Slot() As UInt16
         Get
-            Return CUShort(Me.GetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL))
+            Return CUShort(Me.GetEPCField("Slot", &H29L, &H20L, MinSlot, MaxSlot))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL, value)
+            Me.SetEPCField("Slot", &H29L, &H20L, MinSlot, MaxSlot, value)
         End Set
     End Property
 
     Public Property AntennaConfig() As UInt16
         Get
-            Return CUShort(Me.GetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL))
+            Return CUShort(Me.GetEPCField("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL, value)
+            Me.SetEPCField("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig, value)
         End Set
     End Property
 
@@ -333,10 +333,10 @@ Public Class CALVENEXBayTag
 
         isOK = True
         ' Check fixed header
-        isOK = Me.IsEPCFieldInRange("Header", &H5FL, &H58L, 1UL, 1UL)
+        isOK = Me.IsEPCFieldInRange("Header", &H5FL, &H58L, MinHeaderValue, MaxHeaderValue)
         ' Check fixed sub-header
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Sub-Header", &H57L, &H50L, 2UL, 2UL)
+            isOK = Me.IsEPCFieldInRange("Sub-Header", &H57L, &H50L, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         ' Check fields from Warehouse to AntennaConfig are OK
         If (isOK = True) Then
@@ -348,16 +348,16 @@ Public Class CALVENEXBayTag
             isOK = CALVENEXBayTag.IsAisleValid(Me.GetEPCField("Aisle", &H47L, &H38L))
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Bay", &H37L, &H31L, 0UL, &H7FUL)
+            isOK = Me.IsEPCFieldInRange("Bay", &H37L, &H31L, MinBay, MaxBay)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Shelf", &H30L, &H2AL, 0UL, &H7FUL)
+            isOK = Me.IsEPCFieldInRange("Shelf", &H30L, &H2AL, MinShelf, MaxShelf)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Slot", &H29L, &H20L, 0UL, &H3FFUL)
+            isOK = Me.IsEPCFieldInRange("Slot", &H29L, &H20L, MinSlot, MaxSlot)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL)
+            isOK = Me.IsEPCFieldInRange("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig)
         End If
         If (isOK = True) Then
             ' The low 16 bits are reserved and must be all zero for the tag to be valid.
@@ -714,7 +714,7 @@ Public Class CALVENEXBayTag
             ' A PC word with any AFI other than 7 throws ArgumentException naming Gen2PC.
             Throw New ArgumentException([String].Format(ExceptionResources.CalvenexTagAFIMismatchCALVENEX_BAYTAG, Gen2PC, afi), NameOf(Gen2PC))
         End If
-        InitMelleLioTag(96, Gen2PC, EPCData)
+        InitMelleLioTag(NumBits, Gen2PC, EPCData)
     End Sub
 
 #End Region

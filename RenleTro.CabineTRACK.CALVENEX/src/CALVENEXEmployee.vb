@@ -203,9 +203,9 @@ End Function
 Public Function IsValid() As Boolean
         ' Full 96-bit layout: bits 95-88 must be 1, bits 87-80 must be 1, bits 79-16 hold the
         ' badge ID, and bits 15-0 must be 0. Each check runs only if the previous ones passed.
-        Dim Valid As Boolean = Me.IsEPCFieldInRange("Filter", 95, 88, 1UL, 1UL)
+        Dim Valid As Boolean = Me.IsEPCFieldInRange("Filter", 95, 88, MinHeaderValue, MaxHeaderValue)
         If Valid Then
-            Valid = Me.IsEPCFieldInRange("SuperFilter", 87, 80, 1UL, 1UL)
+            Valid = Me.IsEPCFieldInRange("SuperFilter", 87, 80, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         If (Valid) Then
 ' The field is read undecoded and tested with IsBadgeIdValid, so bad content

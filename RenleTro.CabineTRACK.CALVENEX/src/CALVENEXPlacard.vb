@@ -204,9 +204,9 @@ Public Class CALVENEXPlacard
         Dim Result As Boolean = False
         ' Each check runs only if the previous one passed, so the first bad field decides the
         ' result.
-        Result = IsEPCFieldInRange("HEADER", 95, 88, 1UL, 1UL)
+        Result = IsEPCFieldInRange("HEADER", 95, 88, MinHeaderValue, MaxHeaderValue)
         If Result Then
-            Result = IsEPCFieldInRange("SUB_HEADER", 87, 80, 0UL, 0UL)
+            Result = IsEPCFieldInRange("SUB_HEADER", 87, 80, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         If Result Then
             ' This reads the raw field rather than ColorCode because DecodeColorCode throws on
@@ -245,10 +245,10 @@ Public Class CALVENEXPlacard
     Protected Shared Function EncodeColorCode(ByVal ColorCode As String) As UInteger
         ' Length is checked separately because the 32-bit field has room for at most four
         ' one-byte characters.
-        If ColorCode.Length < 1 Then
+        If ColorCode.Length < MinColorCodeRefLength Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code must have at least 1 character.")
         End If
-        If ColorCode.Length > 4 Then
+        If ColorCode.Length > MaxColorCodeRefLength Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code cannot exceed 4 characters.")
         End If
         If Not Regex.IsMatch(ColorCode, "^" & UriRegexPatternTagDisplayTextCode & "$") Then

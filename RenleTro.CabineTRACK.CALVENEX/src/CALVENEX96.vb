@@ -392,17 +392,17 @@ Partial Public Class CALVENEX96
         End If
         ' The pattern is anchored, so nothing may stand before or after the URI.
         Dim calvenex96rx As Regex = New Regex(UriRegexPatternTag)
-        Dim matches As Match = calvenex96rx.Match(Uri)
-        If matches.Success() Then
+        Dim match As Match = calvenex96rx.Match(Uri)
+        If match.Success() Then
             ' The full prefix contains four colons, so the fifth colon-separated part is the
             ' dotted tag body.
             Dim tagData As String = Uri.Split(":"c)(4)
             Dim tagFields As String() = tagData.Split("."c)
             'Filter Value , ProcCode , Item Number , ProcCode , Mfr Code , Plant Code , Station Id , ShiftDate , Shift , Serial Number
             Dim fv As FilterValues = CType(CByte(tagFields(0)), FilterValues)
-            Dim pc As ProcessCodes = CType(CByte(tagFields(1)), ProcessCodes)
+            Dim proc As ProcessCodes = CType(CByte(tagFields(1)), ProcessCodes)
             Dim inum As String = tagFields(2)
-            Dim pcCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
+            Dim procCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
             Dim mfr As Byte = CByte(tagFields(4))
             Dim plant As Byte = CByte(tagFields(5))
             Dim sid As Byte = CByte(tagFields(6))
@@ -410,7 +410,7 @@ Partial Public Class CALVENEX96
             Dim shift As Byte = CByte(tagFields(8))
             Dim sern As UInt16 = CUShort(tagFields(9))
             Try
-                Return New CALVENEX96(fv, pc, inum, pcCheck, mfr, plant, sid, sdate, shift, sern)
+                Return New CALVENEX96(fv, proc, inum, procCheck, mfr, plant, sid, sdate, shift, sern)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -629,12 +629,12 @@ Partial Public Class CALVENEX96
     End Function
     Protected Shared Function DecodeShiftDate(EncodedShiftDate As UInt16) As Date
         Dim year As Integer = CUShort((EncodedShiftDate >> 9) And &H7F) 'Word 1, Mask off year 7-bit year value at bit position 16-9
-        Dim year16 As Integer = 2000 + year
+        Dim fullYear As Integer = 2000 + year
         Dim dayofyear As Integer = (EncodedShiftDate) And &H1FF 'Word 1, Mask off the left-most 7-bits => 9-bit value
         ' Rejects day numbers past the end of the decoded year, such as day 366 in a non-leap
         ' year.
-        If (dayofyear > CInt(IIf(Date.IsLeapYear(year16), 366, 365))) Then Throw New EPCFieldInvalidException("CALVENEX-96", "Shift Date", EncodedShiftDate, "Day of Year is invalid.")
-        Dim newDate As Date = New Date(year16, 1, 1)
+        If (dayofyear > CInt(IIf(Date.IsLeapYear(fullYear), 366, 365))) Then Throw New EPCFieldInvalidException("CALVENEX-96", "Shift Date", EncodedShiftDate, "Day of Year is invalid.")
+        Dim newDate As Date = New Date(fullYear, 1, 1)
         ' Day of year counts from 1, so day 1 adds no days to January 1.
         newDate = newDate.AddDays(dayofyear - 1)
         If (newDate.CompareTo(MinShiftDate) < 0) OrElse (newDate.CompareTo(MaxShiftDate) > 0) Then Throw New EPCFieldOutOfRangeException("CALVENEX-96", "Shift Date", EncodedShiftDate, MinShiftDate, MaxShiftDate)

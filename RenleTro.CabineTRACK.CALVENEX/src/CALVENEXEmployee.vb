@@ -474,8 +474,8 @@ Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, My.Reso
 Else
 ' Padding to 8 characters always gives 8 bytes, which is 64 bits. For example,
 ' "AB12" becomes "AB12    ", which is the bytes 41 42 31 32 20 20 20 20.
-Dim Ret() As Byte = System.Text.Encoding.ASCII.GetBytes(BadgeId.PadRight(8, " "c))
-Return New ByteReader(Ret).ReadUInt64
+Dim TextBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(BadgeId.PadRight(8, " "c))
+Return New ByteReader(TextBytes).ReadUInt64
         End If
     End Function
     ''' <summary>

@@ -511,13 +511,13 @@ Public Class CALVENEXPlacard
         If m.Success Then
             Dim Parts() As String = Uri.Split(":"c)
             Dim Body As String = Parts(BodyIdx)
-            Dim TypeParts() As String = Body.Split("."c)
+            Dim BodyParts() As String = Body.Split("."c)
             ' The pattern allows only "1" here and "0" for the sub-header, the same values the
             ' constructor writes, so these are not passed on.
-            Dim Header As Byte = CByte(TypeParts(0))
+            Dim Header As Byte = CByte(BodyParts(0))
 
-            Dim SubHeader As Byte = CByte(TypeParts(1))
-            Dim DisplayTextCode As String = TypeParts(2)
+            Dim SubHeader As Byte = CByte(BodyParts(1))
+            Dim DisplayTextCode As String = BodyParts(2)
 
             Try
                 ' The tag is built from the color code alone, and EncodeColorCode can still

@@ -22,8 +22,8 @@ Partial Public Class CALVENEX96
 
 #Region "Validation Regex Patterns"
 
-    Private Const r_generic as string = "[0-2]"
-    Private Const r_gen1a As String = "[0-7]"
+    Private Const UriRegexPattern_FilterValue as string = "[0-2]"
+    Private Const UriRegexPattern_ProcCode As String = "[0-7]"
     Public Const RegexPattern_ItemNumber As String = "[WXTP][0-9]{7,12}"
     Public Const RegexPattern_MfgCode As String = "([1-9]|[1-9][0-9]|1[0-9][0-9]|2[0-4][0-9]|25[0-5])"
     Public Const RegexPattern_PlantCode As String = "([1-9]|[1-2][0-9]|3[0-1])"
@@ -31,10 +31,10 @@ Partial Public Class CALVENEX96
     Public Const RegexPattern_ShiftDate As String = "(200[8-9]|20[1-2][0-9]|203[0-1])-(0?[1-9]|1[0-2])-(0?[1-9]|[1-2][0-9]|3[0-1])"
     Public Const RegexPattern_Shift As String = "[1-3]"
     Public Const RegexPattern_SerialNumber As String = "([1-9]|[1-9][0-9]|[1-9][0-9][0-9]|[1-9][0-9][0-9][0-9]|1[0-5][0-9][0-9][0-9]|16[0-2][0-9][0-9]|163[0-7][0-9]|1638[0-3])"
-    Public Const UriRegexPatternTagBody As String = r_generic & "\." & _
-                                                    r_gen1a & "\." & _
+    Public Const UriRegexPatternTagBody As String = UriRegexPattern_FilterValue & "\." & _
+                                                    UriRegexPattern_ProcCode & "\." & _
                                                     RegexPattern_ItemNumber & "\." & _
-                                                    r_gen1a & "\." & _
+                                                    UriRegexPattern_ProcCode & "\." & _
                                                     RegexPattern_MfgCode & "\." & _
                                                     RegexPattern_PlantCode & "\." & _
                                                     RegexPattern_StationId & "\." & _
@@ -85,9 +85,9 @@ Partial Public Class CALVENEX96
         Get
             ' The AFI held by the base class is turned back into a filter value and checked to
             ' be 0 to 2 on every read.
-            Dim AFI As FilterValues = AFIToFilterValue(MyBase.AFI)
-            ValidateFilterValue(AFI)
-            Return AFI
+            Dim filter As FilterValues = AFIToFilterValue(MyBase.AFI)
+            ValidateFilterValue(filter)
+            Return filter
         End Get
         Set(value As FilterValues)
             ValidateFilterValue(value)
@@ -198,14 +198,12 @@ Partial Public Class CALVENEX96
         Get
             ' Within the shift date range this is 8 to 31, the same offset stored in the date
             ' field.
-            Dim y As Integer = ShiftDate.Year - 2000
-            Return CByte(y)
+            Return CByte(ShiftDate.Year - 2000)
         End Get
     End Property
     Public ReadOnly Property DayOfYear As UInt16
         Get
-            Dim d As Integer = ShiftDate.DayOfYear
-            Return CUShort(d)
+            Return CUShort(ShiftDate.DayOfYear)
         End Get
     End Property
     ''' <summary>
@@ -214,10 +212,10 @@ Partial Public Class CALVENEX96
     Public Property Shift As Byte Implements IAWCTag.Shift
         Get
             ' Shift is a 2-bit field, so a stored 0 falls outside the range 1 to 3.
-            Return CByte(GetEPCField("Shift", 15, 14, 1, 3))
+            Return CByte(GetEPCField("Shift", 15, 14, MinShift, MaxShift))
         End Get
         Set(value As Byte)
-            SetEPCField("Shift", 15, 14, 1, 3, value)
+            SetEPCField("Shift", 15, 14, MinShift, MaxShift, value)
         End Set
     End Property
     Public Property SerialNumber As UInt16 Implements IAWCTag.SerialNumber
@@ -304,7 +302,7 @@ Partial Public Class CALVENEX96
     Public Shared Shadows Function Compare(v1 As MelleLioTag, v2 As MelleLioTag) As Integer
         ' Both sides are compared as EPC memory. An object that is not a MelleLioTag reaches
         ' the comparison as Nothing.
-        Return EPCMemory.Compare(TryCast(v1, EPCMemory), TryCast(v2, EPCMemory))
+        Return EPCMemory.Compare(v1, v2)
     End Function
     Public Overrides Function ToString() As String Implements IAWCTag.ToString
         Return MyBase.ToString
@@ -327,7 +325,7 @@ Partial Public Class CALVENEX96
         If bIsValid Then bIsValid = IsEPCFieldInRange("Plant Code", 39, 35, MinPlantCode, MaxPlantCode)
         If bIsValid Then bIsValid = IsEPCFieldInRange("Station Id", 34, 30, MinStationId, MaxStationId)
         If bIsValid Then bIsValid = IsShiftDateValid(CUShort(GetEPCField("Shift Date", 29, 16)))
-        If bIsValid Then bIsValid = IsEPCFieldInRange("Shift", 15, 14, 1, 3)
+        If bIsValid Then bIsValid = IsEPCFieldInRange("Shift", 15, 14, MinShift, MaxShift)
         If bIsValid Then bIsValid = IsEPCFieldInRange("Serial Number", 13, 0, MinSerialNumber, MaxSerialNumber)
 
         Return bIsValid
@@ -390,30 +388,29 @@ Partial Public Class CALVENEX96
         ' The short form "calvenex-96:..." is turned into the full URN so one pattern handles
         ' both.
         If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
-            Uri = "urn:mellelio:tag:" & Uri
+            Uri = UriMelleLioTagTypePrefix & Uri
         End If
         ' The pattern is anchored, so nothing may stand before or after the URI.
         Dim calvenex96rx As Regex = New Regex(UriRegexPatternTag)
-        Dim matches As Match = calvenex96rx.Match(Uri)
-        If matches.Success() Then
+        Dim match As Match = calvenex96rx.Match(Uri)
+        If match.Success() Then
             ' The full prefix contains four colons, so the fifth colon-separated part is the
             ' dotted tag body.
             Dim tagData As String = Uri.Split(":"c)(4)
             Dim tagFields As String() = tagData.Split("."c)
             'Filter Value , ProcCode , Item Number , ProcCode , Mfr Code , Plant Code , Station Id , ShiftDate , Shift , Serial Number
             Dim fv As FilterValues = CType(CByte(tagFields(0)), FilterValues)
-            Dim pc As ProcessCodes = CType(CByte(tagFields(1)), ProcessCodes)
+            Dim proc As ProcessCodes = CType(CByte(tagFields(1)), ProcessCodes)
             Dim inum As String = tagFields(2)
-            Dim pcCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
+            Dim procCheck As ProcessCodes = CType(CByte(tagFields(3)), ProcessCodes)
             Dim mfr As Byte = CByte(tagFields(4))
-            Dim pc2 As Byte = CByte(tagFields(5))
-            Dim sid As Byte = CType(CByte(tagFields(6)), Byte)
+            Dim plant As Byte = CByte(tagFields(5))
+            Dim sid As Byte = CByte(tagFields(6))
             Dim sdate As String = tagFields(7)
             Dim shift As Byte = CByte(tagFields(8))
             Dim sern As UInt16 = CUShort(tagFields(9))
             Try
-                Dim calvenex96 As New CALVENEX96(fv, pc, inum, pcCheck, mfr, pc2, sid, sdate, shift, sern)
-                Return calvenex96
+                Return New CALVENEX96(fv, proc, inum, procCheck, mfr, plant, sid, sdate, shift, sern)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -537,17 +534,17 @@ Partial Public Class CALVENEX96
         End If
         Dim alphaCode As Char = ItemNumber.Chars(0)
         Dim itemNum As String
-        Dim itemNum5bit As Byte = 3  '2-bit value to prepend on original ItemNumber absent alpha-character.  Default is 3 for error-state/unknown
+        Dim itemNum2bit As Byte = 3  '2-bit value to prepend on original ItemNumber absent alpha-character.  Default is 3 for error-state/unknown
 
         Select Case alphaCode
             Case "P"c
-                itemNum5bit = 3
+                itemNum2bit = 3
             Case "W"c
-                itemNum5bit = 0
+                itemNum2bit = 0
             Case "X"c
-                itemNum5bit = 1
+                itemNum2bit = 1
             Case "T"c
-                itemNum5bit = 2
+                itemNum2bit = 2
             Case Else
                 Throw New EPCFieldInvalidException("CALVENEX-96", "Item Number", ItemNumber, "Item Number string does not begin with valid alpha character.")
         End Select
@@ -571,15 +568,11 @@ Partial Public Class CALVENEX96
         If (itemNum40bit < MinItemNumericValue) OrElse (itemNum40bit > MaxItemNumericValue) Then
             Throw New EPCFieldOutOfRangeException("CALVENEX-96", "Item Number", ItemNumber, MinItemNumericValue, MaxItemNumericValue)
         End If
-        Dim encodedItemNumber As ULong
-        Dim sf As ULong
 
         ' The alpha code goes in bits 40 and 41, above the 40-bit number, giving the 42-bit
         ' value stored at EPC bits 92 to 51. Example: "X" with 912345678 gives (1 << 40) Or
         ' 912345678.
-        sf = CULng(itemNum5bit) << 40
-        encodedItemNumber = sf Or itemNum40bit
-        Return encodedItemNumber
+        Return (CULng(itemNum2bit) << 40) Or itemNum40bit
     End Function
     Protected Shared Function DecodeItemNumber(EncodedItemNumber As ULong) As String
         Dim AlphaChar As Char
@@ -636,12 +629,12 @@ Partial Public Class CALVENEX96
     End Function
     Protected Shared Function DecodeShiftDate(EncodedShiftDate As UInt16) As Date
         Dim year As Integer = CUShort((EncodedShiftDate >> 9) And &H7F) 'Word 1, Mask off year 7-bit year value at bit position 16-9
-        Dim year16 As Integer = 2000 + year
+        Dim fullYear As Integer = 2000 + year
         Dim dayofyear As Integer = (EncodedShiftDate) And &H1FF 'Word 1, Mask off the left-most 7-bits => 9-bit value
         ' Rejects day numbers past the end of the decoded year, such as day 366 in a non-leap
         ' year.
-        If (dayofyear > CInt(IIf(Date.IsLeapYear(year16), 366, 365))) Then Throw New EPCFieldInvalidException("CALVENEX-96", "Shift Date", EncodedShiftDate, "Day of Year is invalid.")
-        Dim newDate As Date = New Date(year16, 1, 1)
+        If (dayofyear > CInt(IIf(Date.IsLeapYear(fullYear), 366, 365))) Then Throw New EPCFieldInvalidException("CALVENEX-96", "Shift Date", EncodedShiftDate, "Day of Year is invalid.")
+        Dim newDate As Date = New Date(fullYear, 1, 1)
         ' Day of year counts from 1, so day 1 adds no days to January 1.
         newDate = newDate.AddDays(dayofyear - 1)
         If (newDate.CompareTo(MinShiftDate) < 0) OrElse (newDate.CompareTo(MaxShiftDate) > 0) Then Throw New EPCFieldOutOfRangeException("CALVENEX-96", "Shift Date", EncodedShiftDate, MinShiftDate, MaxShiftDate)

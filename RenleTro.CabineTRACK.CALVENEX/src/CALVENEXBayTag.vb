@@ -233,10 +233,10 @@ Public Class CALVENEXBayTag
 
     Public Property Bay() As Byte
         Get
-            Return CByte(Me.GetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL))
+            Return CByte(Me.GetEPCField("Bay", &H37L, &H31L, MinBay, MaxBay))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Bay", &H37L, &H31L, 0UL, &H7FUL, CType(value, UInt64))
+            Me.SetEPCField("Bay", &H37L, &H31L, MinBay, MaxBay, value)
         End Set
     End Property
 
@@ -253,28 +253,28 @@ Public Class CALVENEXBayTag
 
     Public Property Shelf() As Byte
         Get
-            Return CByte(Me.GetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL))
+            Return CByte(Me.GetEPCField("Shelf", &H30L, &H2AL, MinShelf, MaxShelf))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Shelf", &H30L, &H2AL, 0UL, &H7FUL, CType(value, UInt64))
+            Me.SetEPCField("Shelf", &H30L, &H2AL, MinShelf, MaxShelf, value)
         End Set
     End Property
 
     Public Property Slot() As UInt16
         Get
-            Return CUShort(Me.GetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL))
+            Return CUShort(Me.GetEPCField("Slot", &H29L, &H20L, MinSlot, MaxSlot))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Slot", &H29L, &H20L, 0UL, &H3FFUL, CType(value, UInt64))
+            Me.SetEPCField("Slot", &H29L, &H20L, MinSlot, MaxSlot, value)
         End Set
     End Property
 
     Public Property AntennaConfig() As UInt16
         Get
-            Return CUShort(Me.GetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL))
+            Return CUShort(Me.GetEPCField("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig))
         End Get
         Set(ByVal value As UInt16)
-            Me.SetEPCField("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL, CType(value, UInt64))
+            Me.SetEPCField("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig, value)
         End Set
     End Property
 
@@ -333,10 +333,10 @@ Public Class CALVENEXBayTag
 
         isOK = True
         ' Check fixed header
-        isOK = Me.IsEPCFieldInRange("Header", &H5FL, &H58L, 1UL, 1UL)
+        isOK = Me.IsEPCFieldInRange("Header", &H5FL, &H58L, MinHeaderValue, MaxHeaderValue)
         ' Check fixed sub-header
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Sub-Header", &H57L, &H50L, 2UL, 2UL)
+            isOK = Me.IsEPCFieldInRange("Sub-Header", &H57L, &H50L, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         ' Check fields from Warehouse to AntennaConfig are OK
         If (isOK = True) Then
@@ -348,16 +348,16 @@ Public Class CALVENEXBayTag
             isOK = CALVENEXBayTag.IsAisleValid(Me.GetEPCField("Aisle", &H47L, &H38L))
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Bay", &H37L, &H31L, 0UL, &H7FUL)
+            isOK = Me.IsEPCFieldInRange("Bay", &H37L, &H31L, MinBay, MaxBay)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Shelf", &H30L, &H2AL, 0UL, &H7FUL)
+            isOK = Me.IsEPCFieldInRange("Shelf", &H30L, &H2AL, MinShelf, MaxShelf)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Slot", &H29L, &H20L, 0UL, &H3FFUL)
+            isOK = Me.IsEPCFieldInRange("Slot", &H29L, &H20L, MinSlot, MaxSlot)
         End If
         If (isOK = True) Then
-            isOK = Me.IsEPCFieldInRange("Antenna", &H1FL, &H10L, 0UL, &HFFFFUL)
+            isOK = Me.IsEPCFieldInRange("Antenna", &H1FL, &H10L, MinAntennaConfig, MaxAntennaConfig)
         End If
         If (isOK = True) Then
             ' The low 16 bits are reserved and must be all zero for the tag to be valid.
@@ -374,15 +374,13 @@ Public Class CALVENEXBayTag
     ''' <returns>CALVENEXBayTag or null if byte array is not convertible without any loss of information</returns>
     Public Shared Function TryConvertTagDataToCALVENEXBayTag(ByVal Data As UInt16()) As CALVENEXBayTag
         ' Expects the PC word followed by six EPC words.
-        Dim ByArrayLen As Integer
 
         ' Check for valid conversion arguments
         If (Data Is Nothing) Then Return Nothing
-        ByArrayLen = Data.Length
         ' Check for valid actual parameters length
         ' Extract Gen2PC and EPCData encodings from Data byte array
         ' Check for valid actual parameter length
-        If (ByArrayLen <> 6 + 1) Then Return Nothing
+        If (Data.Length <> 6 + 1) Then Return Nothing
         ' Attempt conversion frpm Gen2PC and EPCData encodings
         Return TryConvertTagDataToCALVENEXBayTag(Data(0), ArrayEx.GetSubset(Data, 1, 6))
     End Function
@@ -398,16 +396,13 @@ Public Class CALVENEXBayTag
     ''' Object EPCData may contain fewer than the maximum required UInt16's. Pad the EPCData with 0x0000.
     ''' </remarks>
     Public Shared Function TryConvertTagDataToCALVENEXBayTag(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16()) As CALVENEXBayTag
-        Dim ByArrayLen As Integer
-
         ' Check for valid conversion arguments
         If (EPCData Is Nothing) Then Return Nothing
         ' Check for valid actual parameters length
         '  96's Gen2PC, EPCData and Reserved portion encodings from Data byte array
         ' Check for valid actual parameter length
-        ByArrayLen = EPCData.Length
         ' Exactly six words (6 × 16 = 96 bits). Any other length gives Nothing.
-        If (ByArrayLen <> 6) Then Return Nothing
+        If (EPCData.Length <> 6) Then Return Nothing
         ' TryCast gives Nothing when the registered factories parse the data as a different tag
         ' type, even if that tag is valid.
         Return TryCast(TryConvertTagDataToEPCEncoding(Gen2PC, EPCData), CALVENEXBayTag)
@@ -539,13 +534,13 @@ Public Class CALVENEXBayTag
             Dim warehouseRef As String = fields(2)
             Dim aisleRef As String = fields(3)
             ' Holds the bay number, the fifth field of the body.
-            Dim section As Byte = CByte(fields(4))
+            Dim bay As Byte = CByte(fields(4))
             Dim shelf As Byte = CByte(fields(5))
             Dim slot As UInt16 = CUShort(fields(6))
             Dim antennaConfig As UInt16 = CUShort(fields(7))
 
             Try
-                Return New CALVENEXBayTag(warehouseRef, aisleRef, section, shelf, slot, antennaConfig)
+                Return New CALVENEXBayTag(warehouseRef, aisleRef, bay, shelf, slot, antennaConfig)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -719,7 +714,7 @@ Public Class CALVENEXBayTag
             ' A PC word with any AFI other than 7 throws ArgumentException naming Gen2PC.
             Throw New ArgumentException([String].Format(ExceptionResources.CalvenexTagAFIMismatchCALVENEX_BAYTAG, Gen2PC, afi), NameOf(Gen2PC))
         End If
-        InitMelleLioTag(96, Gen2PC, EPCData)
+        InitMelleLioTag(NumBits, Gen2PC, EPCData)
     End Sub
 
 #End Region

@@ -194,7 +194,7 @@ End Function
 Public Shared Shadows Function Compare(ByVal v1 As MelleLio.MelleLioTag, ByVal v2 As MelleLio.MelleLioTag) As Integer
 ' Accepts any MelleLioTag, not just employee tags. The comparison is done on the EPC
 ' memory.
-Return EPCMemory.Compare(DirectCast(v1, EPCMemory), DirectCast(v2, EPCMemory))
+Return EPCMemory.Compare(v1, v2)
 End Function
 
 ''' <summary>
@@ -203,9 +203,9 @@ End Function
 Public Function IsValid() As Boolean
         ' Full 96-bit layout: bits 95-88 must be 1, bits 87-80 must be 1, bits 79-16 hold the
         ' badge ID, and bits 15-0 must be 0. Each check runs only if the previous ones passed.
-        Dim Valid As Boolean = Me.IsEPCFieldInRange("Filter", 95, 88, 1UL, 1UL)
+        Dim Valid As Boolean = Me.IsEPCFieldInRange("Filter", 95, 88, MinHeaderValue, MaxHeaderValue)
         If Valid Then
-            Valid = Me.IsEPCFieldInRange("SuperFilter", 87, 80, 1UL, 1UL)
+            Valid = Me.IsEPCFieldInRange("SuperFilter", 87, 80, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         If (Valid) Then
 ' The field is read undecoded and tested with IsBadgeIdValid, so bad content
@@ -351,8 +351,8 @@ Dim UriParts() As String = Uri.Split(":"c)
 ' Splitting the long form on ':' gives urn, mellelio, tag, calvenex-employee and the
 ' body, so the body is at index 4. The regex admits no ':' or '.' inside the badge
 ' ID.
-Dim UriHeader As String = UriParts(4)
-Dim Components() As String = UriHeader.Split("."c)
+Dim UriBody As String = UriParts(4)
+Dim Components() As String = UriBody.Split("."c)
             Dim Header As Byte = CByte(Components(0))
             Dim SubHeader As Byte = CByte(Components(1))
             Dim BadgeID As String = Components(2)
@@ -474,8 +474,8 @@ Throw New EPCFieldInvalidException(My.Resources.UriTagFormatMellelioTag, My.Reso
 Else
 ' Padding to 8 characters always gives 8 bytes, which is 64 bits. For example,
 ' "AB12" becomes "AB12    ", which is the bytes 41 42 31 32 20 20 20 20.
-Dim Ret() As Byte = System.Text.Encoding.ASCII.GetBytes(BadgeId.PadRight(8, " "c))
-Return New ByteReader(Ret).ReadUInt64
+Dim TextBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(BadgeId.PadRight(8, " "c))
+Return New ByteReader(TextBytes).ReadUInt64
         End If
     End Function
     ''' <summary>

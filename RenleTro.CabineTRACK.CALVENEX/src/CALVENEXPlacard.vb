@@ -84,7 +84,7 @@ Public Class CALVENEXPlacard
     ''' <summary>
     ''' The separator between the PC hex and the EPC hex in the text handed to EPCEncodingFactory.TryParseHex.
     ''' </summary>
-    Private Const HeaderBody As String = "-"
+    Private Const PCHexSeparator As String = "-"
 
 
 #Region " Header Field Ranges "
@@ -204,9 +204,9 @@ Public Class CALVENEXPlacard
         Dim Result As Boolean = False
         ' Each check runs only if the previous one passed, so the first bad field decides the
         ' result.
-        Result = IsEPCFieldInRange("HEADER", 95, 88, 1UL, 1UL)
+        Result = IsEPCFieldInRange("HEADER", 95, 88, MinHeaderValue, MaxHeaderValue)
         If Result Then
-            Result = IsEPCFieldInRange("SUB_HEADER", 87, 80, 0UL, 0UL)
+            Result = IsEPCFieldInRange("SUB_HEADER", 87, 80, MinSubHeaderValue, MaxSubHeaderValue)
         End If
         If Result Then
             ' This reads the raw field rather than ColorCode because DecodeColorCode throws on
@@ -245,10 +245,10 @@ Public Class CALVENEXPlacard
     Protected Shared Function EncodeColorCode(ByVal ColorCode As String) As UInteger
         ' Length is checked separately because the 32-bit field has room for at most four
         ' one-byte characters.
-        If ColorCode.Length < 1 Then
+        If ColorCode.Length < MinColorCodeRefLength Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code must have at least 1 character.")
         End If
-        If ColorCode.Length > 4 Then
+        If ColorCode.Length > MaxColorCodeRefLength Then
             Throw New EPCFieldInvalidException(EncodingScheme, "TAG_DISPLAY_TEXT_CODE", ColorCode, "The color code cannot exceed 4 characters.")
         End If
         If Not Regex.IsMatch(ColorCode, "^" & UriRegexPatternTagDisplayTextCode & "$") Then
@@ -294,8 +294,7 @@ Public Class CALVENEXPlacard
     Public Overrides Function GetEncodingString() As String
         ' Header and SubHeader are read from word 0 of tag memory, so the URI shows whatever
         ' the tag holds there. Reading ColorCode may throw EPCFieldInvalidException.
-        Dim Uri As String = String.Format(UriTagBodyStringFormat, Header, SubHeader, ColorCode)
-        Return Uri
+        Return String.Format(UriTagBodyStringFormat, Header, SubHeader, ColorCode)
     End Function
 
     Protected Overrides ReadOnly Property _EncodingScheme() As String
@@ -440,9 +439,9 @@ Public Class CALVENEXPlacard
     Public Shared Function TryConvertTagDataToEPCEncoding(ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As EPCEncoding
         ' Any exception while building the hex string or parsing it becomes a Nothing result.
         Try
-            ' The hex string is the PC as four digits, then HeaderBody, then each EPC word as
+            ' The hex string is the PC as four digits, then PCHexSeparator, then each EPC word as
             ' four digits with no separator. For example, PC &H3107 gives "3107".
-            Dim TagHex As String = Gen2PC.ToString("X4") & HeaderBody & ArrayEx.AsString(EPCData, "X4", "")
+            Dim TagHex As String = Gen2PC.ToString("X4") & PCHexSeparator & ArrayEx.AsString(EPCData, "X4", "")
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseHex(TagHex, o)
             Return o
@@ -461,7 +460,7 @@ Public Class CALVENEXPlacard
         Try
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseHex(TagHex, o)
-            Return DirectCast(o, EPCEncoding)
+            Return o
         Catch ex As Exception
             Return Nothing
         End Try
@@ -477,7 +476,7 @@ Public Class CALVENEXPlacard
         Try
             Dim o As EPCEncoding = Nothing
             EPCEncodingFactory.TryParseRawUri(RawURI, o)
-            Return DirectCast(o, EPCEncoding)
+            Return o
         Catch ex As Exception
             Return Nothing
         End Try
@@ -508,17 +507,17 @@ Public Class CALVENEXPlacard
         Dim TempTag As CALVENEXPlacard
         ' Splitting "urn:mellelio:tag:calvenex-placard:1.0.RED" on ':' gives urn, mellelio, tag,
         ' calvenex-placard and the body "1.0.RED" at index 4.
-        Const ClassListIdx As Integer = 4
+        Const BodyIdx As Integer = 4
         If m.Success Then
             Dim Parts() As String = Uri.Split(":"c)
-            Dim Body As String = Parts(ClassListIdx)
-            Dim TypeParts() As String = Body.Split("."c)
+            Dim Body As String = Parts(BodyIdx)
+            Dim BodyParts() As String = Body.Split("."c)
             ' The pattern allows only "1" here and "0" for the sub-header, the same values the
             ' constructor writes, so these are not passed on.
-            Dim Header As Byte = CByte(TypeParts(0))
+            Dim Header As Byte = CByte(BodyParts(0))
 
-            Dim SubHeader As Byte = CByte(TypeParts(1))
-            Dim DisplayTextCode As String = TypeParts(2)
+            Dim SubHeader As Byte = CByte(BodyParts(1))
+            Dim DisplayTextCode As String = BodyParts(2)
 
             Try
                 ' The tag is built from the color code alone, and EncodeColorCode can still

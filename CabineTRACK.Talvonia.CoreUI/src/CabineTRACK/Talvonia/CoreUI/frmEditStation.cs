@@ -219,7 +219,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = delegate (object p, EventArgs e)
+                EventHandler handler = delegate (object p, EventArgs e)
                 {
                     if (_formValidator.AllControlsAreValid() && (_aliasValidator == null || _aliasValidator.AllControlsAreValid()) && IsStationUnique())
                     {
@@ -231,13 +231,13 @@ namespace CabineTRACK.Talvonia.CoreUI
                 Button button = _btnOK;
                 if (button != null)
                 {
-                    button.Click -= value2;
+                    button.Click -= handler;
                 }
                 _btnOK = value;
                 button = _btnOK;
                 if (button != null)
                 {
-                    button.Click += value2;
+                    button.Click += handler;
                 }
             }
         }
@@ -247,20 +247,20 @@ namespace CabineTRACK.Talvonia.CoreUI
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = delegate (object p, EventArgs e)
+                EventHandler handler = delegate (object p, EventArgs e)
                 {
                     Close();
                 };
                 Button button = _btnCancel;
                 if (button != null)
                 {
-                    button.Click -= value2;
+                    button.Click -= handler;
                 }
                 _btnCancel = value;
                 button = _btnCancel;
                 if (button != null)
                 {
-                    button.Click += value2;
+                    button.Click += handler;
                 }
             }
         }
@@ -280,7 +280,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             [MethodImpl(MethodImplOptions.Synchronized)]
             set
             {
-                EventHandler value2 = delegate
+                EventHandler handler = delegate
                 {
                     pnlAliasName.Enabled = cbEnableStationAlias.Checked;
                     if (cbEnableStationAlias.Checked)
@@ -301,13 +301,13 @@ namespace CabineTRACK.Talvonia.CoreUI
                 CheckBox checkBox = _cbEnableStationAlias;
                 if (checkBox != null)
                 {
-                    checkBox.CheckedChanged -= value2;
+                    checkBox.CheckedChanged -= handler;
                 }
                 _cbEnableStationAlias = value;
                 checkBox = _cbEnableStationAlias;
                 if (checkBox != null)
                 {
-                    checkBox.CheckedChanged += value2;
+                    checkBox.CheckedChanged += handler;
                 }
             }
         }
@@ -409,26 +409,26 @@ namespace CabineTRACK.Talvonia.CoreUI
         }
         private bool IsStationUnique()
         {
-            string text = txtName.Text.Trim();
+            string stationName = txtName.Text.Trim();
             if (txtName.Enabled)
             {
-                foreach (StationMaster item in _stnList)
+                foreach (StationMaster station in _stnList)
                 {
-                    if (Operators.CompareString(text, item.Name, false) == 0)
+                    if (Operators.CompareString(stationName, station.Name, false) == 0)
                     {
-                        MessageBox.Show(string.Format("The new station name '{0}' already exists. Please use a different Station Name.", text), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                        MessageBox.Show(string.Format("The new station name '{0}' already exists. Please use a different Station Name.", stationName), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         return false;
                     }
                 }
             }
-            string text2 = txtIPAddress.Text.Trim();
-            if (Operators.CompareString(text2, "255.255.255.255", false) != 0)
+            string ipAddress = txtIPAddress.Text.Trim();
+            if (Operators.CompareString(ipAddress, "255.255.255.255", false) != 0)
             {
-                foreach (StationMaster item2 in _stnList)
+                foreach (StationMaster station in _stnList)
                 {
-                    if (Operators.CompareString(text, item2.Name, false) != 0 && Operators.CompareString(text2, item2.IPAddress, false) == 0)
+                    if (Operators.CompareString(stationName, station.Name, false) != 0 && Operators.CompareString(ipAddress, station.IPAddress, false) == 0)
                     {
-                        MessageBox.Show(string.Format("The new IP address '{0}' is already assigned to station '{1}'. Please use a different IP Address.", text2, item2.Name), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
+                        MessageBox.Show(string.Format("The new IP address '{0}' is already assigned to station '{1}'. Please use a different IP Address.", ipAddress, station.Name), "COMM - Add New Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                         return false;
                     }
                 }

@@ -288,7 +288,7 @@ namespace CabineTRACK.Talvonia.CoreUI
                         if (_aliasValidator == null)
                         {
                             _aliasValidator = new FormValidator();
-                            _aliasValidator.AddCustomRegEx(txtStationAliasName, txtStationAliasName.Text, "^[A-Za-z][A-Za-z0-9_-]{0,19}$");
+                            _aliasValidator.AddCustomRegEx(txtStationAliasName, txtStationAliasName.Text, StationAliasNamePattern);
                             _aliasValidator.ControlValidated += FormValidator_ControlValidated;
                         }
                     }
@@ -370,7 +370,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             if (_aliasValidator == null)
             {
                 _aliasValidator = new FormValidator();
-                _aliasValidator.AddCustomRegEx(txtStationAliasName, stationMaster.StationAlias, "^[A-Za-z][A-Za-z0-9_-]{0,19}$");
+                _aliasValidator.AddCustomRegEx(txtStationAliasName, stationMaster.StationAlias, StationAliasNamePattern);
             }
         }
         protected bool ValidateActivationKey(Control Ctrl)

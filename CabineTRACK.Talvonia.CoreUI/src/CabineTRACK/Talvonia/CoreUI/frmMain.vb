@@ -354,11 +354,11 @@ Public Class frmMain
                 ' service name is ignored.
                 Select Case sst.ServiceName
 
-                    Case "CabineTRACK DB"
-                        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", sst.State)
+                    Case CoreUICallbackHandler.SVC_CABINETRACK_DB
+                        SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, sst.State)
 
-                    Case "PRITAVIK ODBC"
-                        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", sst.State)
+                    Case CoreUICallbackHandler.SVC_PRITAVIK_DB
+                        SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, sst.State)
 
                 End Select
 
@@ -396,7 +396,7 @@ Public Class frmMain
 
         ' The Boolean overload shows only the name, so the core service state is shown by colour
         ' alone.
-        SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", connected)
+        SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, connected)
 
         If connected Then
 
@@ -424,9 +424,9 @@ Public Class frmMain
 
             mnuToolsEditStations.Enabled = False
             dgvStationStatus.Rows.Clear()
-            SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-            SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
-            SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
+            SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, False)
+            SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
+            SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
 
         End If
 
@@ -461,9 +461,9 @@ Public Class frmMain
                  "GUI.frmMain.InitApplication", "NA")
 
         'show the initial (off-line) status...
-        SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
-        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
+        SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, False)
+        SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
+        SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
 
         ' Prepare the system tray manager...
         If _mtstmMinToSysTrayMgr Is Nothing Then _mtstmMinToSysTrayMgr = New MinToSysTrayMgr(Me)

@@ -18,23 +18,23 @@ namespace CabineTRACK.Talvonia.CoreUI
 
         public static List<StationMaster> GetStationList()
         {
-            List<StationMaster> gs = new List<StationMaster>();
+            List<StationMaster> stations = new List<StationMaster>();
             CoreUIClient client = null;
 
             try
             {
                 client = new CoreUIClient(context, App.Configuration.CoreEndpointName);
-                gs = client.GetStationList();
+                stations = client.GetStationList();
                 client.Close();
             }
             catch (Exception ex)
             {
                 AppLogger.LogMsg(LogLevel.Error, "Method: GetStationList Service Failure", ex);
                 client?.Abort();
-                gs = null;
+                stations = null;
             }
             
-            return gs;
+            return stations;
         }
 
         public static bool UpdateStation(StationMaster StnInfo)
@@ -57,7 +57,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             return bResult;
         }
 
-        private static bool AddStation(StationMaster e)
+        private static bool AddStation(StationMaster stnInfo)
         {
             CoreUIClient client = null;
             bool bResult = false;
@@ -65,7 +65,7 @@ namespace CabineTRACK.Talvonia.CoreUI
             try
             {
                 client = new CoreUIClient(context, App.Configuration.CoreEndpointName);
-                bResult = client.InsertStation(e);
+                bResult = client.InsertStation(stnInfo);
                 client.Close();
             }
             catch (Exception ex)

@@ -9,24 +9,24 @@ Public Class DBManager
     ''' All clients share this one InstanceContext, so duplex callbacks from the service reach the
     ''' same CoreUICallbackHandler instance.
     ''' </summary>
-    Private Shared DataSource As InstanceContext = New InstanceContext(New CoreUICallbackHandler)
+    Private Shared CallbackContext As InstanceContext = New InstanceContext(New CoreUICallbackHandler)
     Public Shared Function GetStationList() As List(Of StationMaster)
-        Dim Item As List(Of StationMaster) = New List(Of StationMaster)
+        Dim Stations As List(Of StationMaster) = New List(Of StationMaster)
         Dim _Client As CoreUIClient = Nothing
         Try
             ' A new client is opened per call and dropped once it returns.
-            _Client = New CoreUIClient(DataSource, App.Configuration.GetSection)
-            Item = _Client.GetStationList()
+            _Client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
+            Stations = _Client.GetStationList()
             AbortClient(_Client)
         Catch ex As Exception
             App.SmartLogLog(LogLevel.ERROR, Logging.LogHeaderFormat(), ex)
             AbortClient(_Client)
             ' On failure this returns Nothing rather than an empty list, so callers can tell a
             ' failed fetch from a list with no stations.
-            Item = Nothing
+            Stations = Nothing
             AbortAndReinstantiate()
         End Try
-        Return Item
+        Return Stations
     End Function
 
     Public Shared Function UpdateStation(ByVal StnInfo As StationMaster) As Boolean
@@ -35,7 +35,7 @@ Public Class DBManager
         ' update or the call failed.
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
             Result = _client.UpdateStation(StnInfo)
             AbortClient(_client)
         Catch ex As Exception
@@ -55,7 +55,7 @@ Public Class DBManager
         Dim _client As CoreUIClient = Nothing
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
             Result = _client.InsertStation(StnInfo)
             AbortClient(_client)
         Catch ex As Exception
@@ -72,7 +72,7 @@ Public Class DBManager
         Dim _client As CoreUIClient = Nothing
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(DataSource, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
             Result = _client.DeleteStation(LineNumber)
             AbortClient(_client)
         Catch ex As Exception
@@ -88,8 +88,8 @@ Public Class DBManager
     ''' call.
     ''' </summary>
     Private Shared Sub AbortAndReinstantiate()
-        DataSource.Abort()
-        DataSource = New InstanceContext(New CoreUICallbackHandler)
+        CallbackContext.Abort()
+        CallbackContext = New InstanceContext(New CoreUICallbackHandler)
     End Sub
 
     ''' <summary>

@@ -65,7 +65,7 @@ Public Class AppConfig
     ''' <summary>
     ''' The endpoint name DBManager's per-call clients use: the same as the connection's.
     ''' </summary>
-    Public Function GetSection() As String
+    Public Function GetEndpointName() As String
         Return CoreUIClientSettings
     End Function
 

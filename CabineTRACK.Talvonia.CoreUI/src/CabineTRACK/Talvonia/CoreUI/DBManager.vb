@@ -15,7 +15,7 @@ Public Class DBManager
         Dim _Client As CoreUIClient = Nothing
         Try
             ' A new client is opened per call and dropped once it returns.
-            _Client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
+            _Client = New CoreUIClient(CallbackContext, App.Configuration.GetEndpointName)
             Stations = _Client.GetStationList()
             AbortClient(_Client)
         Catch ex As Exception
@@ -35,7 +35,7 @@ Public Class DBManager
         ' update or the call failed.
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetEndpointName)
             Result = _client.UpdateStation(StnInfo)
             AbortClient(_client)
         Catch ex As Exception
@@ -55,7 +55,7 @@ Public Class DBManager
         Dim _client As CoreUIClient = Nothing
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetEndpointName)
             Result = _client.InsertStation(StnInfo)
             AbortClient(_client)
         Catch ex As Exception
@@ -72,7 +72,7 @@ Public Class DBManager
         Dim _client As CoreUIClient = Nothing
         Dim Result As Boolean = False
         Try
-            _client = New CoreUIClient(CallbackContext, App.Configuration.GetSection)
+            _client = New CoreUIClient(CallbackContext, App.Configuration.GetEndpointName)
             Result = _client.DeleteStation(LineNumber)
             AbortClient(_client)
         Catch ex As Exception

@@ -308,13 +308,13 @@ Public Class AdminUITests
     Public Sub OptionsSetTheLogLevelAndTheUIReconnectsOnceAndAboutShowsTheProgram()
         Dim main As frmMain = fx.OpenMain()
         Try
-            Dim before As CoreUIClientControl = AdminUIFixture.Member(Of CoreUIClientControl)(main, "_cucCoreUIClientCOntrol")
+            Dim before As CoreUIClientControl = AdminUIFixture.Member(Of CoreUIClientControl)(main, "_coreUIClientControl")
             fx.Click(AdminUIFixture.Member(Of Object)(main, "mnuToolsOptions"))
             Dim opts As Form = fx.Dialog("frmOptions")
             Assert.Equal("CoreUIClientEndpoint", fx.Run(Function() AdminUIFixture.Member(Of ComboBox)(opts, "cboEndpoint").Text))
             fx.Run(Sub() AdminUIFixture.Member(Of ComboBox)(opts, "cboLogLevel").Text = "Warn")
             fx.Click(AdminUIFixture.Member(Of Button)(opts, "btnOK"))
-            fx.WaitUntil(Function() AdminUIFixture.Member(Of CoreUIClientControl)(main, "_cucCoreUIClientCOntrol"), Function(c) c IsNot before AndAlso c.IsConnected, 30, "reconnected")
+            fx.WaitUntil(Function() AdminUIFixture.Member(Of CoreUIClientControl)(main, "_coreUIClientControl"), Function(c) c IsNot before AndAlso c.IsConnected, 30, "reconnected")
             Assert.Equal(RenleTro.Logger.LogLevel.Warn, Logger.LogLevel)
             For Each e In {"StationEventEvent", "ServiceStateStateChangedEvent"}
                 Assert.Single(CType(GetType(CoreUICallbackHandler).GetField(e, BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing), [Delegate]).GetInvocationList(), Function(d) d.Target Is main)
@@ -344,7 +344,7 @@ Public Class AdminUITests
                        AdminUIFixture.Member(Of CheckBox)(main, "chkMinimizeToSysTray").Checked = True
                        main.Bounds = New Rectangle(40, 30, 760, 320)
                    End Sub)
-            Assert.Equal("True True", fx.Run(Function() $"{main.TopMost} {AdminUIFixture.Member(Of RenleTro.Windows.Forms.MinToSysTrayMgr)(main, "_mtstmMinToSysTrayMgr").Enabled}"))
+            Assert.Equal("True True", fx.Run(Function() $"{main.TopMost} {AdminUIFixture.Member(Of RenleTro.Windows.Forms.MinToSysTrayMgr)(main, "_minToSysTrayMgr").Enabled}"))
             fx.Run(Sub()
                        Dim row As DataGridViewRow = grid.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells(0).Value) = "Line_7")
                        grid.CurrentCell = row.Cells(2)
@@ -356,7 +356,7 @@ Public Class AdminUITests
                 Thread.Sleep(200)
             Loop
 
-            Dim control As CoreUIClientControl = AdminUIFixture.Member(Of CoreUIClientControl)(main, "_cucCoreUIClientCOntrol")
+            Dim control As CoreUIClientControl = AdminUIFixture.Member(Of CoreUIClientControl)(main, "_coreUIClientControl")
             fx.Run(Sub() AdminUIFixture.Member(Of ToolStripMenuItem)(main, "mnuFileExit").PerformClick())
             Assert.True(main.IsDisposed)
             Assert.False(control.IsConnected)

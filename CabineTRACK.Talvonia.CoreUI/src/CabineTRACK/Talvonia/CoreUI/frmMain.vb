@@ -32,17 +32,17 @@ Public Class frmMain
 
 #Region "Private state variables"
 
-    Private _mtstsMinToSysTrayStatus As Boolean = False
+    Private _minimizeToSysTray As Boolean = False
 
 #End Region 'Private state variables
 
 #Region "Private instances"
 
-    Private _mtstmMinToSysTrayMgr As MinToSysTrayMgr
+    Private _minToSysTrayMgr As MinToSysTrayMgr
 
     Private _sllServices As List(Of StationMaster)
 
-    Private _cucCoreUIClientCOntrol As CoreUIClientControl
+    Private _coreUIClientControl As CoreUIClientControl
 
 #End Region
 
@@ -115,12 +115,12 @@ Public Class frmMain
     ''' </summary>
     Protected Property MinimizeToSysTray As Boolean
         Get
-            Return _mtstsMinToSysTrayStatus
+            Return _minimizeToSysTray
         End Get
         Set(value As Boolean)
-            If value <> _mtstsMinToSysTrayStatus Then
-                _mtstsMinToSysTrayStatus = value
-                If _mtstmMinToSysTrayMgr IsNot Nothing Then _mtstmMinToSysTrayMgr.Enabled = _mtstsMinToSysTrayStatus
+            If value <> _minimizeToSysTray Then
+                _minimizeToSysTray = value
+                If _minToSysTrayMgr IsNot Nothing Then _minToSysTrayMgr.Enabled = _minimizeToSysTray
                 chkMinimizeToSysTray.Checked = Me.MinimizeToSysTray
             End If
         End Set
@@ -169,10 +169,10 @@ Public Class frmMain
 
             If ces.StationCOntrolAdded Then
 
-                _cucCoreUIClientCOntrol.UpdateStationList()
+                _coreUIClientControl.UpdateStationList()
                 ' Refreshing every station adds rows for any new ones and redraws the rest. A
                 ' failed call gives Nothing, and then no row is refreshed.
-                Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
+                Dim stations As List(Of StationInfo) = _coreUIClientControl.GetAllStations()
                 If stations IsNot Nothing Then
                     For Each sci As StationInfo In stations
 
@@ -403,7 +403,7 @@ Public Class frmMain
             mnuToolsEditStations.Enabled = True
 
             'show the current state of the services...
-            Dim services As List(Of ServiceStatus) = _cucCoreUIClientCOntrol.GetServiceStatuses()
+            Dim services As List(Of ServiceStatus) = _coreUIClientControl.GetServiceStatuses()
             ' The services list may be Nothing, and then no database labels are updated here.
             If services IsNot Nothing Then
                 For Each sst As ServiceStatus In services
@@ -412,7 +412,7 @@ Public Class frmMain
             End If
 
             'show the current stations...
-            Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
+            Dim stations As List(Of StationInfo) = _coreUIClientControl.GetAllStations()
             ' Nothing when the call failed, as for the services.
             If stations IsNot Nothing Then
                 For Each sci As StationInfo In stations
@@ -466,13 +466,13 @@ Public Class frmMain
         SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
 
         ' Prepare the system tray manager...
-        If _mtstmMinToSysTrayMgr Is Nothing Then _mtstmMinToSysTrayMgr = New MinToSysTrayMgr(Me)
+        If _minToSysTrayMgr Is Nothing Then _minToSysTrayMgr = New MinToSysTrayMgr(Me)
         ' The manager takes its first state from the checkbox, not from the backing field.
-        _mtstmMinToSysTrayMgr.Enabled = chkMinimizeToSysTray.Checked
+        _minToSysTrayMgr.Enabled = chkMinimizeToSysTray.Checked
 
         'read services and start connection...
-        _cucCoreUIClientCOntrol = New CoreUIClientControl(App.Configuration.CoreUIClientSettings)
-        AddHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
+        _coreUIClientControl = New CoreUIClientControl(App.Configuration.CoreUIClientSettings)
+        AddHandler _coreUIClientControl.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
 
         'get any station updates...
         AddHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
@@ -482,7 +482,7 @@ Public Class frmMain
 
         ' Start is called only after all handlers are attached, so the first connection and
         ' station events reach this form.
-        Me._cucCoreUIClientCOntrol.Start()
+        Me._coreUIClientControl.Start()
 
     End Sub
 
@@ -493,15 +493,15 @@ Public Class frmMain
     Private Sub ReleaseAppResources()
 
         'release services and disconnect...
-        If _cucCoreUIClientCOntrol IsNot Nothing Then
+        If _coreUIClientControl IsNot Nothing Then
 
-            RemoveHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
+            RemoveHandler _coreUIClientControl.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
             RemoveHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
             RemoveHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf sClient_ServiceStateChanged
 
         End If
 
-        ThreadManager.ShutdownThreads(3000, _cucCoreUIClientCOntrol)
+        ThreadManager.ShutdownThreads(3000, _coreUIClientControl)
 
         'write final log and shutdown application...
         Logger.LogInfoMessage(

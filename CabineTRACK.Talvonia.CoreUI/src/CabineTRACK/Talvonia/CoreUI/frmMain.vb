@@ -525,7 +525,7 @@ Public Class frmMain
     '''       owns it. In other prc the calling procedure must
     '''       make sure of this...
     ''' </summary>
-    Private Sub SetStatusItem(cbox As ToolStripStatusLabel,
+    Private Sub SetStatusItem(statusLabel As ToolStripStatusLabel,
                                Name As String,
                                State As ServiceStatus.ServiceState)
 
@@ -534,18 +534,18 @@ Public Class frmMain
         ' Only the Open state counts as on-line, and every other state is shown as OFF-LINE.
         ' Disabling the label greys it.
         If State = ServiceStatus.ServiceState.Open Then
-            cbox.Text = String.Format("{0}: ON-LINE", Name)
-            cbox.ForeColor = Color.Black
-            cbox.BackColor = Color.LimeGreen
-            cbox.ToolTipText = Nothing
-            cbox.Enabled = True
+            statusLabel.Text = String.Format("{0}: ON-LINE", Name)
+            statusLabel.ForeColor = Color.Black
+            statusLabel.BackColor = Color.LimeGreen
+            statusLabel.ToolTipText = Nothing
+            statusLabel.Enabled = True
         Else
-            cbox.Text = String.Format("{0}: OFF-LINE", Name)
-            cbox.ForeColor = Color.White
-            cbox.BackColor = Color.Red
+            statusLabel.Text = String.Format("{0}: OFF-LINE", Name)
+            statusLabel.ForeColor = Color.White
+            statusLabel.BackColor = Color.Red
             ' The tooltip is set only in the off-line case and cleared when on-line.
-            cbox.ToolTipText = "" & Name & ""
-            cbox.Enabled = False
+            statusLabel.ToolTipText = "" & Name & ""
+            statusLabel.Enabled = False
         End If
 
         Me.ResumeLayout()
@@ -554,23 +554,23 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub SetStatusItem(cbox As ToolStripStatusLabel,
+    Private Sub SetStatusItem(statusLabel As ToolStripStatusLabel,
                                Name As String,
                                IsOnline As Boolean)
 
         Me.SuspendLayout()
 
         If IsOnline Then
-            cbox.Text = Name & ""
-            cbox.ForeColor = Color.Black
-            cbox.BackColor = Color.LimeGreen
-            cbox.ToolTipText = Nothing
-            cbox.Enabled = True
+            statusLabel.Text = Name & ""
+            statusLabel.ForeColor = Color.Black
+            statusLabel.BackColor = Color.LimeGreen
+            statusLabel.ToolTipText = Nothing
+            statusLabel.Enabled = True
         Else
-            cbox.Text = Name & ""
-            cbox.ForeColor = Color.White
-            cbox.BackColor = Color.Red
-            cbox.Enabled = False
+            statusLabel.Text = Name & ""
+            statusLabel.ForeColor = Color.White
+            statusLabel.BackColor = Color.Red
+            statusLabel.Enabled = False
         End If
 
         Me.ResumeLayout()

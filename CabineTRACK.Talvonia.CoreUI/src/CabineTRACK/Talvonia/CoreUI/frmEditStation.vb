@@ -160,7 +160,7 @@ Public Class frmEditStation
                 ' editing. The comparison is exact and case-sensitive.
                 For Each StnMasterObj As RenleTro.CabineTRACK.PRITAVIK.Comm.UI.StationMaster In StnList
                     If name = StnMasterObj.Name Then
-                        Dim yesNo = MessageBox.Show($"A Station with the name '{name}' already exists.", "Station Exists", MessageBoxButtons.YesNo, MessageBoxIcon.Error)
+                        MessageBox.Show($"A Station with the name '{name}' already exists.", "Station Exists", MessageBoxButtons.YesNo, MessageBoxIcon.Error)
 
                         Return True
                     End If

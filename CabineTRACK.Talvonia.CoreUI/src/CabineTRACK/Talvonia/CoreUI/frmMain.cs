@@ -944,7 +944,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
             if (e.ColumnIndex == 2) {
                 //Display a browser page to the IP Address
                 string ipStr = dgvStationStatus.CurrentCell.Value.ToString();
-                var m = Regex.IsMatch(ipStr, @" 
+                Regex.IsMatch(ipStr, @" 
     ^(?:(?<Byte>1?\d?\d|2(?:[0-4]\d|5[0-5]))\.){3}
     (?<Byte>1?\d?\d|2(?:[0-4]\d|5[0-5]))$");
 

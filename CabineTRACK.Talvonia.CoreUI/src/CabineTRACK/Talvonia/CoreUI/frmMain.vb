@@ -298,7 +298,7 @@ Public Class frmMain
                 ' The array order must match the delegate's parameters: type, then info.
                 Dim objArgs() As Object = {type, info}
                 'invoke it to prevent any collisions
-                Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+                Me.BeginInvoke(d, objArgs)
 
             Else
 
@@ -346,7 +346,7 @@ Public Class frmMain
                 Dim d As New ServiceStateChangedDelegate(AddressOf Me.sClient_ServiceStateChanged)
                 Dim objArgs() As Object = {sst}
                 'invoke it to prevent any collisions
-                Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+                Me.BeginInvoke(d, objArgs)
 
             Else
 
@@ -387,7 +387,7 @@ Public Class frmMain
             Dim d As New CoreUIClientControl.ConnectionStatusChangedDelegate(AddressOf cControl_ServerConnectionStatusChanged)
             Dim objArgs() As Object = {sender, connected}
             'invoke it to prevent any collisions
-            Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+            Me.BeginInvoke(d, objArgs)
             ' Returning here keeps the UI updates below on the form thread. The queued call
             ' re-enters this method there.
             Return
@@ -600,8 +600,6 @@ Public Class frmMain
         App.Configuration.OptionsKeepWindowOnTop = Me.KeepWindowOnTop
         App.Configuration.MinimizeToSysTray = Me.MinimizeToSysTray
 
-        Dim blOptimized As Boolean = App.Configuration.WindowStateOptimization
-
         App.Configuration.Write()
 
     End Sub
@@ -653,7 +651,7 @@ Public Class frmMain
         Me.SuspendLayout()
 
         DisplayStationInfo(row, info)
-        Dim rowIndex As Integer = dgvStationStatus.Rows.Add(row)
+        dgvStationStatus.Rows.Add(row)
 
         ' A new row is appended at the end, then the configured order is reapplied so the station
         ' moves to its listed slot.

@@ -820,7 +820,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
                 tss.Text = svcName + " Running.";
                 tss.ForeColor = Color.Black;
                 tss.BackColor = Color.LimeGreen;
-                tss.ToolTipText = (string)null;
+                tss.ToolTipText = null;
                 tss.AutoToolTip = true;
             }
             else {
@@ -843,7 +843,7 @@ namespace CabineTRACK.Talvonia.CoreUI {
                 tss.Text = svcName + " Running.";
                 tss.ForeColor = Color.Black;
                 tss.BackColor = Color.LimeGreen;
-                tss.ToolTipText = (string)null;
+                tss.ToolTipText = null;
                 tss.AutoToolTip = true;
             }
             else {

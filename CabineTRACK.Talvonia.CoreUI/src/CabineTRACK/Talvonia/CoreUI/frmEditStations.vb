@@ -2,15 +2,15 @@ Namespace CabineTRACK.Talvonia.CoreUI
 
 ''' <summary>
 ''' Tools > Edit Stations: lists the stations the Core keeps and adds, edits and deletes them through
-''' DBManager; after a change the Core accepted, StationCOntrolAdded is set, so that frmMain has the
+''' DBManager; after a change the Core accepted, StationsChanged is set, so that frmMain has the
 ''' Core reload its stations and redraws the grid. Move Up/Down set the grid's display order (the
-''' list's order, StationDisplayOrder) and StationsUpdated, so that frmMain reorders the grid.
+''' list's order, StationDisplayOrder) and StationOrderChanged, so that frmMain reorders the grid.
 ''' </summary>
 Public Class frmEditStations
     Inherits Form
 
-    Public Property StationsUpdated As Boolean
-    Public Property StationCOntrolAdded As Boolean
+    Public Property StationOrderChanged As Boolean
+    Public Property StationsChanged As Boolean
 
     Private mStations As New List(Of StationMaster)
 
@@ -97,7 +97,7 @@ Public Class frmEditStations
     ''' </summary>
     Private Sub Saved(Accepted As Boolean)
         If Accepted Then
-            StationCOntrolAdded = True
+            StationsChanged = True
         Else
             MessageBox.Show("The Core did not save the change.", Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End If
@@ -117,7 +117,7 @@ Public Class frmEditStations
         Item.Selected = True
         App.Configuration.StationDisplayOrder = String.Join(",", lvStations.Items.Cast(Of ListViewItem).Select(Function(I) I.Text))
         App.Configuration.Write()
-        StationsUpdated = True
+        StationOrderChanged = True
     End Sub
 
 End Class

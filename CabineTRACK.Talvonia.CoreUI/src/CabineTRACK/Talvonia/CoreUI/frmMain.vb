@@ -161,13 +161,13 @@ Public Class frmMain
 
             ' The dialog result is not checked. Only the flags the dialog sets decide what is
             ' redone.
-            If ces.StationsUpdated Then
+            If ces.StationOrderChanged Then
 
                 ApplyStationOrder()
 
             End If
 
-            If ces.StationCOntrolAdded Then
+            If ces.StationsChanged Then
 
                 _coreUIClientControl.UpdateStationList()
                 ' Refreshing every station adds rows for any new ones and redraws the rest. A

@@ -1,7 +1,7 @@
 Namespace CabineTRACK.Talvonia.CoreUI
 
 ''' <summary>
-''' The admin UI's settings, kept like the Core's (002 App.vb): a settings file in the current
+''' The admin UI's settings, kept like the Core's (its App.vb): a settings file in the current
 ''' user's local data folder, written with the defaults on the first start.
 ''' </summary>
 Public Class AppConfig

@@ -150,24 +150,24 @@ Public Class frmMain
 
     Private Sub mnuToolsEditStations_Click(sender As Object, e As EventArgs) Handles mnuToolsEditStations.Click
 
-        Using ces As New frmEditStations
+        Using dlgEditStations As New frmEditStations
 
             ' NOTE: This object is now only displayed as a dialog.
             '
             ' Make sure we reorder the displayed stations after we return from the form and
             ' trigger updates...
-            Select Case ces.ShowDialog()
+            Select Case dlgEditStations.ShowDialog()
             End Select
 
             ' The dialog result is not checked. Only the flags the dialog sets decide what is
             ' redone.
-            If ces.StationOrderChanged Then
+            If dlgEditStations.StationOrderChanged Then
 
                 ApplyStationOrder()
 
             End If
 
-            If ces.StationsChanged Then
+            If dlgEditStations.StationsChanged Then
 
                 _coreUIClientControl.UpdateStationList()
                 ' Refreshing every station adds rows for any new ones and redraws the rest. A
@@ -193,11 +193,11 @@ Public Class frmMain
 
     Private Sub mnuToolsOptions_Click(sender As Object, e As EventArgs) Handles mnuToolsOptions.Click
 
-        Using cdbo As New frmOptions
+        Using dlgOptions As New frmOptions
 
             ' NOTE: This object is now only displayed as a dialog. It can only be
             ' invoked via an options_click event handler..
-            Select Case cdbo.ShowDialog
+            Select Case dlgOptions.ShowDialog
 
             End Select
 

@@ -1,7 +1,7 @@
 Namespace CabineTRACK.Talvonia.CoreUI
 
 ''' <summary>
-''' The admin UI's settings, kept like the Core's (002 App.vb): a settings file in the current
+''' The admin UI's settings, kept like the Core's (its App.vb): a settings file in the current
 ''' user's local data folder, written with the defaults on the first start.
 ''' </summary>
 Public Class AppConfig
@@ -65,7 +65,7 @@ Public Class AppConfig
     ''' <summary>
     ''' The endpoint name DBManager's per-call clients use: the same as the connection's.
     ''' </summary>
-    Public Function GetSection() As String
+    Public Function GetEndpointName() As String
         Return CoreUIClientSettings
     End Function
 

@@ -32,17 +32,17 @@ Public Class frmMain
 
 #Region "Private state variables"
 
-    Private _mtstsMinToSysTrayStatus As Boolean = False
+    Private _minimizeToSysTray As Boolean = False
 
 #End Region 'Private state variables
 
 #Region "Private instances"
 
-    Private _mtstmMinToSysTrayMgr As MinToSysTrayMgr
+    Private _minToSysTrayMgr As MinToSysTrayMgr
 
     Private _sllServices As List(Of StationMaster)
 
-    Private _cucCoreUIClientCOntrol As CoreUIClientControl
+    Private _coreUIClientControl As CoreUIClientControl
 
 #End Region
 
@@ -115,12 +115,12 @@ Public Class frmMain
     ''' </summary>
     Protected Property MinimizeToSysTray As Boolean
         Get
-            Return _mtstsMinToSysTrayStatus
+            Return _minimizeToSysTray
         End Get
         Set(value As Boolean)
-            If value <> _mtstsMinToSysTrayStatus Then
-                _mtstsMinToSysTrayStatus = value
-                If _mtstmMinToSysTrayMgr IsNot Nothing Then _mtstmMinToSysTrayMgr.Enabled = _mtstsMinToSysTrayStatus
+            If value <> _minimizeToSysTray Then
+                _minimizeToSysTray = value
+                If _minToSysTrayMgr IsNot Nothing Then _minToSysTrayMgr.Enabled = _minimizeToSysTray
                 chkMinimizeToSysTray.Checked = Me.MinimizeToSysTray
             End If
         End Set
@@ -150,29 +150,29 @@ Public Class frmMain
 
     Private Sub mnuToolsEditStations_Click(sender As Object, e As EventArgs) Handles mnuToolsEditStations.Click
 
-        Using ces As New frmEditStations
+        Using dlgEditStations As New frmEditStations
 
             ' NOTE: This object is now only displayed as a dialog.
             '
             ' Make sure we reorder the displayed stations after we return from the form and
             ' trigger updates...
-            Select Case ces.ShowDialog()
+            Select Case dlgEditStations.ShowDialog()
             End Select
 
             ' The dialog result is not checked. Only the flags the dialog sets decide what is
             ' redone.
-            If ces.StationsUpdated Then
+            If dlgEditStations.StationOrderChanged Then
 
                 ApplyStationOrder()
 
             End If
 
-            If ces.StationCOntrolAdded Then
+            If dlgEditStations.StationsChanged Then
 
-                _cucCoreUIClientCOntrol.UpdateStationList()
+                _coreUIClientControl.UpdateStationList()
                 ' Refreshing every station adds rows for any new ones and redraws the rest. A
                 ' failed call gives Nothing, and then no row is refreshed.
-                Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
+                Dim stations As List(Of StationInfo) = _coreUIClientControl.GetAllStations()
                 If stations IsNot Nothing Then
                     For Each sci As StationInfo In stations
 
@@ -193,11 +193,11 @@ Public Class frmMain
 
     Private Sub mnuToolsOptions_Click(sender As Object, e As EventArgs) Handles mnuToolsOptions.Click
 
-        Using cdbo As New frmOptions
+        Using dlgOptions As New frmOptions
 
             ' NOTE: This object is now only displayed as a dialog. It can only be
             ' invoked via an options_click event handler..
-            Select Case cdbo.ShowDialog
+            Select Case dlgOptions.ShowDialog
 
             End Select
 
@@ -298,7 +298,7 @@ Public Class frmMain
                 ' The array order must match the delegate's parameters: type, then info.
                 Dim objArgs() As Object = {type, info}
                 'invoke it to prevent any collisions
-                Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+                Me.BeginInvoke(d, objArgs)
 
             Else
 
@@ -346,7 +346,7 @@ Public Class frmMain
                 Dim d As New ServiceStateChangedDelegate(AddressOf Me.sClient_ServiceStateChanged)
                 Dim objArgs() As Object = {sst}
                 'invoke it to prevent any collisions
-                Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+                Me.BeginInvoke(d, objArgs)
 
             Else
 
@@ -354,11 +354,11 @@ Public Class frmMain
                 ' service name is ignored.
                 Select Case sst.ServiceName
 
-                    Case "CabineTRACK DB"
-                        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", sst.State)
+                    Case CoreUICallbackHandler.SVC_CABINETRACK_DB
+                        SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, sst.State)
 
-                    Case "PRITAVIK ODBC"
-                        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", sst.State)
+                    Case CoreUICallbackHandler.SVC_PRITAVIK_DB
+                        SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, sst.State)
 
                 End Select
 
@@ -387,7 +387,7 @@ Public Class frmMain
             Dim d As New CoreUIClientControl.ConnectionStatusChangedDelegate(AddressOf cControl_ServerConnectionStatusChanged)
             Dim objArgs() As Object = {sender, connected}
             'invoke it to prevent any collisions
-            Dim result As IAsyncResult = Me.BeginInvoke(d, objArgs)
+            Me.BeginInvoke(d, objArgs)
             ' Returning here keeps the UI updates below on the form thread. The queued call
             ' re-enters this method there.
             Return
@@ -396,14 +396,14 @@ Public Class frmMain
 
         ' The Boolean overload shows only the name, so the core service state is shown by colour
         ' alone.
-        SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", connected)
+        SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, connected)
 
         If connected Then
 
             mnuToolsEditStations.Enabled = True
 
             'show the current state of the services...
-            Dim services As List(Of ServiceStatus) = _cucCoreUIClientCOntrol.GetServiceStatuses()
+            Dim services As List(Of ServiceStatus) = _coreUIClientControl.GetServiceStatuses()
             ' The services list may be Nothing, and then no database labels are updated here.
             If services IsNot Nothing Then
                 For Each sst As ServiceStatus In services
@@ -412,7 +412,7 @@ Public Class frmMain
             End If
 
             'show the current stations...
-            Dim stations As List(Of StationInfo) = _cucCoreUIClientCOntrol.GetAllStations()
+            Dim stations As List(Of StationInfo) = _coreUIClientControl.GetAllStations()
             ' Nothing when the call failed, as for the services.
             If stations IsNot Nothing Then
                 For Each sci As StationInfo In stations
@@ -424,9 +424,9 @@ Public Class frmMain
 
             mnuToolsEditStations.Enabled = False
             dgvStationStatus.Rows.Clear()
-            SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-            SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
-            SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
+            SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, False)
+            SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
+            SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
 
         End If
 
@@ -461,18 +461,18 @@ Public Class frmMain
                  "GUI.frmMain.InitApplication", "NA")
 
         'show the initial (off-line) status...
-        SetStatusItem(tsslCoreServiceStatus, "CabineTRACK Core - Talvonia", False)
-        SetStatusItem(tsslCabineTRACKDBStatus, "CabineTRACK DB", ServiceStatus.ServiceState.Closed)
-        SetStatusItem(tsslCWSDBStatus, "PRITAVIK ODBC", ServiceStatus.ServiceState.Closed)
+        SetStatusItem(tsslCoreServiceStatus, CORE_SERVICE_STATUS_ITEM_NAME, False)
+        SetStatusItem(tsslCabineTRACKDBStatus, CTDB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
+        SetStatusItem(tsslCWSDBStatus, PRITAVIK_DB_STATUS_ITEM_NAME, ServiceStatus.ServiceState.Closed)
 
         ' Prepare the system tray manager...
-        If _mtstmMinToSysTrayMgr Is Nothing Then _mtstmMinToSysTrayMgr = New MinToSysTrayMgr(Me)
+        If _minToSysTrayMgr Is Nothing Then _minToSysTrayMgr = New MinToSysTrayMgr(Me)
         ' The manager takes its first state from the checkbox, not from the backing field.
-        _mtstmMinToSysTrayMgr.Enabled = chkMinimizeToSysTray.Checked
+        _minToSysTrayMgr.Enabled = chkMinimizeToSysTray.Checked
 
         'read services and start connection...
-        _cucCoreUIClientCOntrol = New CoreUIClientControl(App.Configuration.CoreUIClientSettings)
-        AddHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
+        _coreUIClientControl = New CoreUIClientControl(App.Configuration.CoreUIClientSettings)
+        AddHandler _coreUIClientControl.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
 
         'get any station updates...
         AddHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
@@ -482,7 +482,7 @@ Public Class frmMain
 
         ' Start is called only after all handlers are attached, so the first connection and
         ' station events reach this form.
-        Me._cucCoreUIClientCOntrol.Start()
+        Me._coreUIClientControl.Start()
 
     End Sub
 
@@ -493,15 +493,15 @@ Public Class frmMain
     Private Sub ReleaseAppResources()
 
         'release services and disconnect...
-        If _cucCoreUIClientCOntrol IsNot Nothing Then
+        If _coreUIClientControl IsNot Nothing Then
 
-            RemoveHandler _cucCoreUIClientCOntrol.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
+            RemoveHandler _coreUIClientControl.ConnectionStatusChanged, AddressOf cControl_ServerConnectionStatusChanged
             RemoveHandler CoreUICallbackHandler.StationEvent, AddressOf cServer_TrackingStationChanged
             RemoveHandler CoreUICallbackHandler.ServiceStateStateChanged, AddressOf sClient_ServiceStateChanged
 
         End If
 
-        ThreadManager.ShutdownThreads(3000, _cucCoreUIClientCOntrol)
+        ThreadManager.ShutdownThreads(3000, _coreUIClientControl)
 
         'write final log and shutdown application...
         Logger.LogInfoMessage(
@@ -525,7 +525,7 @@ Public Class frmMain
     '''       owns it. In other prc the calling procedure must
     '''       make sure of this...
     ''' </summary>
-    Private Sub SetStatusItem(cbox As ToolStripStatusLabel,
+    Private Sub SetStatusItem(statusLabel As ToolStripStatusLabel,
                                Name As String,
                                State As ServiceStatus.ServiceState)
 
@@ -534,18 +534,18 @@ Public Class frmMain
         ' Only the Open state counts as on-line, and every other state is shown as OFF-LINE.
         ' Disabling the label greys it.
         If State = ServiceStatus.ServiceState.Open Then
-            cbox.Text = String.Format("{0}: ON-LINE", Name)
-            cbox.ForeColor = Color.Black
-            cbox.BackColor = Color.LimeGreen
-            cbox.ToolTipText = Nothing
-            cbox.Enabled = True
+            statusLabel.Text = String.Format("{0}: ON-LINE", Name)
+            statusLabel.ForeColor = Color.Black
+            statusLabel.BackColor = Color.LimeGreen
+            statusLabel.ToolTipText = Nothing
+            statusLabel.Enabled = True
         Else
-            cbox.Text = String.Format("{0}: OFF-LINE", Name)
-            cbox.ForeColor = Color.White
-            cbox.BackColor = Color.Red
+            statusLabel.Text = String.Format("{0}: OFF-LINE", Name)
+            statusLabel.ForeColor = Color.White
+            statusLabel.BackColor = Color.Red
             ' The tooltip is set only in the off-line case and cleared when on-line.
-            cbox.ToolTipText = "" & Name & ""
-            cbox.Enabled = False
+            statusLabel.ToolTipText = "" & Name & ""
+            statusLabel.Enabled = False
         End If
 
         Me.ResumeLayout()
@@ -554,23 +554,23 @@ Public Class frmMain
 
     End Sub
 
-    Private Sub SetStatusItem(cbox As ToolStripStatusLabel,
+    Private Sub SetStatusItem(statusLabel As ToolStripStatusLabel,
                                Name As String,
                                IsOnline As Boolean)
 
         Me.SuspendLayout()
 
         If IsOnline Then
-            cbox.Text = Name & ""
-            cbox.ForeColor = Color.Black
-            cbox.BackColor = Color.LimeGreen
-            cbox.ToolTipText = Nothing
-            cbox.Enabled = True
+            statusLabel.Text = Name & ""
+            statusLabel.ForeColor = Color.Black
+            statusLabel.BackColor = Color.LimeGreen
+            statusLabel.ToolTipText = Nothing
+            statusLabel.Enabled = True
         Else
-            cbox.Text = Name & ""
-            cbox.ForeColor = Color.White
-            cbox.BackColor = Color.Red
-            cbox.Enabled = False
+            statusLabel.Text = Name & ""
+            statusLabel.ForeColor = Color.White
+            statusLabel.BackColor = Color.Red
+            statusLabel.Enabled = False
         End If
 
         Me.ResumeLayout()
@@ -599,8 +599,6 @@ Public Class frmMain
         App.Configuration.YourWindowState = Me.WindowState
         App.Configuration.OptionsKeepWindowOnTop = Me.KeepWindowOnTop
         App.Configuration.MinimizeToSysTray = Me.MinimizeToSysTray
-
-        Dim blOptimized As Boolean = App.Configuration.WindowStateOptimization
 
         App.Configuration.Write()
 
@@ -653,7 +651,7 @@ Public Class frmMain
         Me.SuspendLayout()
 
         DisplayStationInfo(row, info)
-        Dim rowIndex As Integer = dgvStationStatus.Rows.Add(row)
+        dgvStationStatus.Rows.Add(row)
 
         ' A new row is appended at the end, then the configured order is reapplied so the station
         ' moves to its listed slot.

@@ -99,13 +99,13 @@ Public Class StationInfo
     ''' </summary>
     Public Overrides Function ToString() As String
         Return String.Format("{0}, {1}, {2}, {3}, {4}, {5}, {6}",
-                                          Name,
-                                          IPAddress,
-                                          IsOnLine.ToString,
-                                          LastTxTime.ToString,
-                                          LastTransaction,
-                                          LoggedOn.ToString,
-                                          LoggedOff.ToString)
+                             Name,
+                             IPAddress,
+                             IsOnLine.ToString,
+                             LastTxTime.ToString,
+                             LastTransaction,
+                             LoggedOn.ToString,
+                             LoggedOff.ToString)
     End Function
 
 End Class

@@ -514,7 +514,6 @@ Public Class CoreClientControl
           End If
 
           Select Case System.Threading.WaitHandle.WaitAny(WaitHandles, TimeOutPeriod, False)
-            ' 258 is the value WaitAny returns when it times out.
             Case System.Threading.WaitHandle.WaitTimeout
               If IsConnected Then
                 SetNewStationStatus()

@@ -142,9 +142,9 @@ Namespace CabineTRACK.Talvonia.Core
 
             ' Remove the expired records from each table
             For Each TableName As String In mTableNames
-                ' Startup removal uses a cutoff of one copy interval before now; its results are
-                ' not checked.
-                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval), TableName)
+                ' Startup removal uses a cutoff of HostRecordExpirationDays days before now; its
+                ' results are not checked.
+                Dim RecordsRemoved As Boolean = RemoveExpiredRecords(Now.AddDays(-App.Configuration.HostRecordExpirationDays), TableName)
             Next
 
             mConsecutiveFailedAttempts = 0
@@ -199,7 +199,7 @@ Namespace CabineTRACK.Talvonia.Core
                                 ' The next removal time moves forward when any table's delete
                                 ' succeeds. If every delete fails, it stays in the past and
                                 ' removal is attempted again after the retry interval (below).
-                                If RemoveExpiredRecords(Now.AddSeconds(-IniCopyTableOnHostDatabaseInterval), TableName) Then
+                                If RemoveExpiredRecords(Now.AddDays(-App.Configuration.HostRecordExpirationDays), TableName) Then
                                     mNextRemoveExpiredHostRecordsTime = Now.AddSeconds(IniCopyTableOnHostDatabaseInterval)
                                 End If
 

@@ -60,7 +60,7 @@ Public Class SnapshotTests
         Return CDec(Date.Today.AddDays(n).ToString("yyyyMMdd"))
     End Function
 
-    ''' <summary>Three runs in the source (one made 10 days ago) and three proctl rows (2 and 10 days old, and one of yesterday with NULLs).</summary>
+    ''' <summary>Four runs in the source (one made 10 days ago, one 200) and three proctl rows (2 and 10 days old, and one of yesterday with NULLs).</summary>
     Private Sub Seed()
         Source("DELETE FROM rfidp1l1")
         Source("DELETE FROM proctl")
@@ -68,6 +68,7 @@ Public Class SnapshotTests
         Source(run, "00012345", Day(0), #12/31/1899#)
         Source(run, "00012346", Day(0), #3/1/2015 10:45:00 AM#)
         Source(run, "00012347", Day(-10), #3/1/2015 10:45:00 AM#)
+        Source(run, "00012349", Day(-200), #3/1/2015 10:45:00 AM#)
         Dim ctl = "INSERT INTO proctl VALUES ('P1', ?, '00012300', 1, 'R001', 1, 2, 'C00042', 'DOOR', 'SHAKER', 'X012345678', 4, 23.5, 30, '23 1/2', '30', 23.25, 29.75, 4711, ?, 103000, 20150101, 0, 1, 'PROF', 0.25, 0.125, 0.5)"
         Source(ctl, "00012345", Day(-2))
         Source(ctl, "00012347", Day(-10))
@@ -132,8 +133,9 @@ Public Class SnapshotTests
     <Fact>
     Public Sub ExpiredHostRowsAreRemoved()
         RestartCore()
-        ' 00012347 (made 10 days ago) is copied with the others and removed as expired.
-        ServiceTests.Poll(AddressOf Runs, Function(r) r = "00012345,00012346", "the expired row was not removed")
+        ' All are copied; 00012349, made 200 days ago (past HostRecordExpirationDays, 120), is removed
+        ' as expired and 00012347, made 10 days ago, stays.
+        ServiceTests.Poll(AddressOf Runs, Function(r) r = "00012345,00012346,00012347", "the expired row was not removed, or a recent one was")
     End Sub
 
     <Fact>

@@ -42,15 +42,20 @@ Public Class CoreUIFixture
     End Function
 
     ''' <summary>
-    ''' A client made per call, as the admin UI's DBManager makes it (default timeouts). Mono's NetTcpBinding
+    ''' A client made per call, as the admin UI's DBManager makes it (default timeouts), and opened. Mono's NetTcpBinding
     ''' opens the channel factory in a transaction scope it never ends: the opening thread (the tests')
     ''' would keep that ambient transaction, and later connections on it enlist and lock their database.
+    ''' Mono's net.tcp listener can drop, unanswered, a connection that comes while it ends another
+    ''' session, and that open waits for ever: one not done in 10 s is aborted and made again.
     ''' </summary>
     Public Shared Function Client(Optional callback As Object = Nothing) As CoreUIClient
-        Dim c As New CoreUIClient(New InstanceContext(If(callback, New CoreUICallbackHandler())), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
-        c.ChannelFactory.Open()
-        Transactions.Transaction.Current = Nothing
-        Return c
+        Do
+            Dim c As New CoreUIClient(New InstanceContext(If(callback, New CoreUICallbackHandler())), New NetTcpBinding(SecurityMode.None), New EndpointAddress(ServiceTests.Address("ICoreUIService")))
+            c.ChannelFactory.Open()
+            Transactions.Transaction.Current = Nothing
+            If Task.Run(Sub() c.Open()).Wait(10000) Then Return c
+            c.Abort()
+        Loop
     End Function
 
     Public Shadows Sub Dispose() Implements IDisposable.Dispose
